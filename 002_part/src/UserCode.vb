@@ -1,0 +1,30 @@
+Option Compare Text
+
+Imports System.Windows.Forms
+Imports Foxtable
+Imports Foxtable.Forms
+Imports Foxtable.Com
+Imports Foxtable.Charting
+Imports Foxtable.Command
+Imports da3a01b8.Public
+Imports da3a01b8.Public.Common
+
+Public Module UserCode
+    Public Sub DataColChanged(ByVal e As DataColEventArgs)
+        Select Case e.DataCol.Name
+            Case "合同名称0", "合同名称1", "合同名称2"
+                e.DataRow("合同名称") = e.DataRow("合同名称0") & "\" & e.DataRow("合同名称1") & "\" & e.DataRow("合同名称2")
+        End Select
+
+
+        ' Runs on every column change and checks the current row, not e.DataRow.
+        Dim curRow As Row = GlobalProperties.Tables("合同名称").Current
+
+        '统计符合要求的记录数
+        Dim i As Integer = GlobalProperties.Tables("合同名称").Compute("count(合同名称)", "合同名称='" & Replace(curRow("合同名称") & "", "'", "''") & "'and " & GlobalProperties.Vars.Var("filter") & "")
+
+        ' Count includes the current row, so above 1 means another row shares its name.
+        If i > 1 Then curRow.Delete() '删除当前行
+
+    End Sub
+End Module

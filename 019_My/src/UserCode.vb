@@ -1,0 +1,50 @@
+Option Compare Text
+Imports System.Math
+Imports System.DateTime
+Imports System.Convert
+Imports Foxtable
+Imports Foxtable.Data
+Imports Foxtable.Drawing
+Imports Foxtable.Controls
+Imports Foxtable.Security
+Imports Foxtable.Analysis
+Imports Foxtable.Reports
+Imports Foxtable.Util
+Imports Foxtable.Misc
+Imports Foxtable.Print
+Imports System.Windows.Forms.Form
+Imports System.Data.DataRow
+Imports System.Web.Exception
+Imports MP = Microsoft.Office.Interop.Excel
+Imports Excel = Microsoft.Office.Interop.Excel
+Imports System.io
+Imports System.text.RegularExpressions
+Imports System.Data.OleDb
+
+'-----------------------------------------------------------------------------
+'命名为UserCode的模块，其中的过程将被视为自定义事件并加入到Foxtable的自定义代码列表中
+'-----------------------------------------------------------------------------
+Public Module UserCode
+
+    Sub KeyDown(ByVal e As KeyEventArgs)
+        Dim r = CurrentTable.Current
+
+        ' Any key press unlocks the current record, whatever the key or the value of 审核.
+        r.Locked = False
+
+    End Sub
+    Sub KeyUp(ByVal e As KeyEventArgs)
+        Dim r = CurrentTable.Current
+        ' An empty 审核 field leaves the record editable after release; any value locks it again.
+        If (r("审核") = Nothing) Then
+
+            r.Locked = False
+        Else
+
+            r.Locked = True
+        End If
+
+    End Sub
+
+
+End Module

@@ -1,0 +1,23 @@
+Imports Foxtable
+Imports Foxtable.GlobalProperties
+Imports Foxtable.GlobalProperties.Vars
+
+Public Module UserCode
+    Public Sub DoubleClick(ByVal e As Foxtable.RowColEventArgs)
+        Var("单据编号") = CurrentTable.Current("单据编号")
+
+        Dim strValue As String = Right(CurrentTable.Current("单据编号"), 11)
+
+        ' Replace drops every occurrence of those 11 characters; numbers of 11 or fewer characters
+        ' leave empty.
+        strValue = CurrentTable.Current("单据编号").Replace("" & strValue & "", "")
+
+        Var("单据类型") = strValue
+
+        Forms("工业明细账_显示单据").Open(Integer.MaxValue, Integer.MaxValue)
+
+
+    End Sub
+
+
+End Module
