@@ -4,7 +4,7 @@ Imports Foxtable.GlobalProperties.Vars
 
 Public Module UserCode
     Public Sub DoubleClick(ByVal e As Foxtable.RowColEventArgs)
-        Var("单据编号") = CurrentTable.Current("单据编号")
+        Vars("单据编号") = CurrentTable.Current("单据编号")
 
         Dim strValue As String = Right(CurrentTable.Current("单据编号"), 11)
 
@@ -12,7 +12,7 @@ Public Module UserCode
         ' leave empty.
         strValue = CurrentTable.Current("单据编号").Replace("" & strValue & "", "")
 
-        Var("单据类型") = strValue
+        Vars("单据类型") = strValue
 
         Forms("工业明细账_显示单据").Open(Integer.MaxValue, Integer.MaxValue)
 

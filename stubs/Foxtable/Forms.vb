@@ -1,0 +1,849 @@
+' Stands in for the host program, which is not here: the project's forms (Foxtable.WinForm),
+' built from project/forms.xml as real WinForms windows and controls. A control may be bound to
+' a Vars entry (var="…") or to a column of a table's current row (field="table.column"); each
+' event the definition names calls that 009 handler with e.Form and e.Sender.
+Imports System.Collections.Generic
+Imports System.Linq
+Imports System.Xml.Linq
+Imports SWF = System.Windows.Forms
+
+Namespace Foxtable.WinForm
+
+    Public Class FormCollection
+        Friend ReadOnly Items As New Dictionary(Of String, Form)(StringComparer.OrdinalIgnoreCase)
+
+        Default Public ReadOnly Property Item(name As String) As Form
+            Get
+                Dim f As Form = Nothing
+                If Not Items.TryGetValue(name, f) Then
+                    Dim def = Host.FormsXml.Elements("form").FirstOrDefault(Function(x) String.Equals(x.@name, name, StringComparison.OrdinalIgnoreCase))
+                    If def Is Nothing Then Host.Trace("窗口 " & name & " 未定义")
+                    f = New Form(If(def?.@name, name), def)
+                    Items(name) = f
+                End If
+                Return f
+            End Get
+        End Property
+
+        Public Function Contains(name As String) As Boolean
+            Return Host.FormsXml.Elements("form").Any(Function(x) String.Equals(x.@name, name, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        Public Shared Sub CloseAll()
+            For Each f In GlobalProperties.Forms.Items.Values.ToList()
+                If f.Opened Then f.Dispose()
+            Next
+        End Sub
+    End Class
+
+    Public Class Form
+        Public ReadOnly Property Name As String
+        Friend ReadOnly Def As XElement
+        Private _base As SWF.Form
+        Private ReadOnly list As New List(Of Control)
+        Private timer As SWF.Timer
+        Public Property DropDownBox As DropDownBox
+
+        Friend Sub New(name As String, def As XElement)
+            Me.Name = name
+            Me.Def = def
+        End Sub
+
+        Friend ReadOnly Property Part As String()
+            Get
+                Return {CStr(Host.FormsXml.@part)}
+            End Get
+        End Property
+
+        ''' <summary>The real window (built when first asked for, or on Open).</summary>
+        Public ReadOnly Property BaseForm As SWF.Form
+            Get
+                If _base Is Nothing OrElse _base.IsDisposed Then Build()
+                Return _base
+            End Get
+        End Property
+
+        Public ReadOnly Property Opened As Boolean
+            Get
+                Return _base IsNot Nothing AndAlso Not _base.IsDisposed AndAlso _base.Visible
+            End Get
+        End Property
+
+        Public ReadOnly Property Modal As Boolean
+            Get
+                Return Def IsNot Nothing AndAlso Def.@modal = "true"
+            End Get
+        End Property
+
+        Public Property Text As String
+            Get
+                Return BaseForm.Text
+            End Get
+            Set(value As String)
+                BaseForm.Text = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Controls As ControlCollection
+            Get
+                If _base Is Nothing OrElse _base.IsDisposed Then Build()
+                Return New ControlCollection(Me, list)
+            End Get
+        End Property
+
+        Private Sub Build()
+            list.Clear()
+            _base = New SWF.Form With {.Text = If(Def?.@text, Name), .Name = Name, .Width = 820, .Height = 560, .StartPosition = SWF.FormStartPosition.CenterScreen}
+            Dim panel As New SWF.FlowLayoutPanel With {.Dock = SWF.DockStyle.Fill, .AutoScroll = True}
+            _base.Controls.Add(panel)
+            If Def IsNot Nothing Then
+                For Each x In Def.Elements()
+                    Control.Create(Me, x, panel.Controls, list)
+                Next
+                Dim f = Me
+                AddHandler _base.Load, Sub() f.Raise(Def.@AfterLoad, New Object())
+                AddHandler _base.FormClosing, Sub(s, a)
+                                                  Dim e = f.Raise(Def.@BeforeClose, New Object())
+                                                  If e IsNot Nothing AndAlso CType(e, FormEventArgs).Cancel Then a.Cancel = True
+                                              End Sub
+                AddHandler _base.FormClosed, Sub()
+                                                 If f.timer IsNot Nothing Then f.timer.Stop()
+                                                 f.Raise(Def.@AfterClose, New Object())
+                                             End Sub
+                If Def.@TimerTick IsNot Nothing Then
+                    timer = New SWF.Timer With {.Interval = CInt(If(Def.@interval, "1000"))}
+                    AddHandler timer.Tick, Sub() f.Raise(Def.@TimerTick, New Object())
+                    AddHandler _base.Shown, Sub() f.timer.Start()
+                End If
+            End If
+        End Sub
+
+        ''' <summary>Calls the 009 handler an event of this form is bound to; returns its e.</summary>
+        Friend Function Raise(handler As String, sender As Object, Optional extra As Dictionary(Of String, Object) = Nothing) As Object
+            If String.IsNullOrEmpty(handler) Then Return Nothing
+            Dim e = Host.NewArgs(Part(0), handler)
+            Dim fe = CType(e, FormEventArgs)
+            fe.Form = Me
+            If TypeOf e Is ControlEventArgs Then CType(e, ControlEventArgs).Sender = sender
+            If extra IsNot Nothing Then
+                For Each kv In extra
+                    e.GetType().GetProperty(kv.Key).SetValue(e, kv.Value)
+                Next
+            End If
+            Host.Raise(Part, handler, e)
+            Return e
+        End Function
+
+        ''' <summary>Shows the form (modal where the project says so), raising AfterLoad.</summary>
+        Public Sub Open(Optional x As Integer = Integer.MaxValue, Optional y As Integer = Integer.MaxValue)
+            Host.Trace("打开窗口 " & Name)
+            If Opened Then
+                BaseForm.Activate()
+                Return
+            End If
+            Dim f = BaseForm
+            If x <> Integer.MaxValue AndAlso y <> Integer.MaxValue Then
+                f.StartPosition = SWF.FormStartPosition.Manual
+                f.Location = New System.Drawing.Point(x, y)
+            End If
+            If Modal Then
+                f.ShowDialog()
+                f.Dispose()
+            Else
+                f.Show()
+            End If
+        End Sub
+
+        ''' <summary>Closes the form, raising BeforeClose (which may cancel) and AfterClose.</summary>
+        Public Sub Close()
+            If Opened Then _base.Close()
+        End Sub
+
+        Friend Sub Dispose()
+            If _base IsNot Nothing Then
+                If timer IsNot Nothing Then timer.Stop()
+                _base.Dispose()
+            End If
+        End Sub
+    End Class
+
+    ''' <summary>The cell editor a drop-down form (DropForm of a column) was opened for.</summary>
+    Public Class DropDownBox
+        Friend Form As Form
+        Friend Row As Row
+        Friend Col As String
+
+        Public Property Value As Object
+            Get
+                Return Row(Col)
+            End Get
+            Set(value As Object)
+                Row(Col) = value
+            End Set
+        End Property
+
+        Public Sub CloseDropdown()
+            Form.Close()
+        End Sub
+    End Class
+
+    Public Class ControlCollection
+        Implements IEnumerable(Of Control)
+        Private ReadOnly owner As Form
+        Private ReadOnly list As List(Of Control)
+
+        Friend Sub New(f As Form, l As List(Of Control))
+            owner = f
+            list = l
+        End Sub
+
+        Default Public ReadOnly Property Item(name As String) As Object
+            Get
+                Dim c = list.FirstOrDefault(Function(x) String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
+                If c Is Nothing Then Throw New ArgumentException("窗口 " & owner.Name & " 没有控件 " & name)
+                Return c
+            End Get
+        End Property
+
+        Public Function Contains(name As String) As Boolean
+            Return list.Any(Function(x) String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator(Of Control) Implements IEnumerable(Of Control).GetEnumerator
+            Return list.ToList().GetEnumerator()
+        End Function
+
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
+    ''' <summary>A control of a project form over a real WinForms control (BaseControl).</summary>
+    Public Class Control
+        Public ReadOnly Property Form As Form
+        Public ReadOnly Property BaseControl As SWF.Control
+        Friend Def As XElement
+        Friend ReadOnly ChildList As New List(Of Control)
+
+        Friend Sub Init(f As Form, c As SWF.Control, x As XElement)
+            _Form = f
+            _BaseControl = c
+            Def = x
+            c.Name = x.@name
+            If x.@text IsNot Nothing Then c.Text = x.@text
+            If x.@visible = "false" Then c.Visible = False
+            If x.@enabled = "false" Then c.Enabled = False
+        End Sub
+
+        Public ReadOnly Property Name As String
+            Get
+                Return BaseControl.Name
+            End Get
+        End Property
+
+        Public Overridable Property Text As String
+            Get
+                Return BaseControl.Text
+            End Get
+            Set(value As String)
+                BaseControl.Text = value
+            End Set
+        End Property
+
+        ''' <summary>The control's value: its text, unless the control holds another kind of value.</summary>
+        Public Overridable Property Value As Object
+            Get
+                Return Text
+            End Get
+            Set(value As Object)
+                Text = CStr(value & "")
+            End Set
+        End Property
+
+        Public Property Visible As Boolean
+            Get
+                Return Def.@visible <> "false"
+            End Get
+            Set(value As Boolean)
+                BaseControl.Visible = value
+                Def.SetAttributeValue("visible", If(value, Nothing, "false"))
+            End Set
+        End Property
+
+        Public Property Enabled As Boolean
+            Get
+                Return BaseControl.Enabled
+            End Get
+            Set(value As Boolean)
+                BaseControl.Enabled = value
+            End Set
+        End Property
+
+        Public Property BackColor As System.Drawing.Color
+            Get
+                Return BaseControl.BackColor
+            End Get
+            Set(value As System.Drawing.Color)
+                BaseControl.BackColor = value
+            End Set
+        End Property
+
+        Public Property ForeColor As System.Drawing.Color
+            Get
+                Return BaseControl.ForeColor
+            End Get
+            Set(value As System.Drawing.Color)
+                BaseControl.ForeColor = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Children As List(Of Control)
+            Get
+                Return ChildList
+            End Get
+        End Property
+
+        Public Sub [Select]()
+            BaseControl.Select()
+        End Sub
+
+        Public Sub Focus()
+            BaseControl.Focus()
+        End Sub
+
+        ''' <summary>Clicks the control as the user does.</summary>
+        Public Sub PerformClick()
+            If TypeOf BaseControl Is SWF.Button Then
+                CType(BaseControl, SWF.Button).PerformClick()
+            Else
+                Form.Raise(Def.@Click, Me)
+            End If
+        End Sub
+
+        ''' <summary>Builds a control from its definition and binds its events.</summary>
+        Friend Shared Function Create(f As Form, x As XElement, parent As SWF.Control.ControlCollection, list As List(Of Control)) As Control
+            Dim c As Control
+            Select Case x.Name.LocalName
+                Case "Button" : c = New Button()
+                Case "Label" : c = New Label()
+                Case "CheckBox" : c = New CheckBox()
+                Case "RadioButton" : c = New RadioButton()
+                Case "ComboBox" : c = New ComboBox()
+                Case "ListBox" : c = New ListBox()
+                Case "CheckedListBox" : c = New CheckedListBox()
+                Case "DateTimePicker" : c = New DateTimePicker()
+                Case "MonthCalendar" : c = New MonthCalendar()
+                Case "TreeView" : c = New TreeView()
+                Case "ProgressBar" : c = New ProgressBar()
+                Case "Table" : c = New TableControl()
+                Case "GroupBox" : c = New GroupBox()
+                Case "TopicBox" : c = New TopicBox()
+                Case Else : c = New TextBox()
+            End Select
+            c.Setup(f, x)
+            If Not TypeOf c Is Button AndAlso Not TypeOf c Is Label AndAlso Not TypeOf c Is GroupBox AndAlso Not TypeOf c Is CheckBox AndAlso Not TypeOf c Is RadioButton Then
+                parent.Add(New SWF.Label With {.Text = If(x.@label, x.@name), .AutoSize = True, .Margin = New SWF.Padding(6, 8, 0, 0)})
+            End If
+            parent.Add(c.BaseControl)
+            list.Add(c)
+            For Each child In x.Elements()
+                c.ChildList.Add(Create(f, child, CType(c, GroupBox).Panel.Controls, list))
+            Next
+            c.Bind()
+            Dim me1 = c
+            For Each a In x.Attributes()
+                Dim handler = a.Value
+                Select Case a.Name.LocalName
+                    Case "Click" : AddHandler c.BaseControl.Click, Sub() f.Raise(handler, me1)
+                    Case "DoubleClick" : AddHandler c.BaseControl.DoubleClick, Sub() f.Raise(handler, me1)
+                    Case "TextChanged" : AddHandler c.BaseControl.TextChanged, Sub() f.Raise(handler, me1)
+                    Case "Enter" : AddHandler c.BaseControl.Enter, Sub() f.Raise(handler, me1)
+                    Case "Leave" : AddHandler c.BaseControl.Leave, Sub() f.Raise(handler, me1)
+                    Case "MouseEnter" : AddHandler c.BaseControl.MouseEnter, Sub() f.Raise(handler, me1)
+                    Case "Validating"
+                        AddHandler c.BaseControl.Validating, Sub(s, ev)
+                                                                 Dim e = f.Raise(handler, me1)
+                                                                 If CType(e, FormEventArgs).Cancel Then ev.Cancel = True
+                                                             End Sub
+                    Case Else : c.BindEvent(a.Name.LocalName, handler)
+                End Select
+            Next
+            Return c
+        End Function
+
+        Friend Overridable Sub Setup(f As Form, x As XElement)
+        End Sub
+
+        ''' <summary>Binds the control's value to a Vars entry or to a column of a table's current row.</summary>
+        Friend Overridable Sub Bind()
+            Dim v = Def.@var
+            If v IsNot Nothing Then
+                Dim me1 = Me
+                If GlobalProperties.Vars(v) IsNot Nothing Then ShowVar(GlobalProperties.Vars(v))
+                AddHandler GlobalProperties.Vars.Changed, Sub(n)
+                                                              If String.Equals(n, v, StringComparison.OrdinalIgnoreCase) AndAlso Not me1.BaseControl.IsDisposed AndAlso Not me1.writing Then me1.ShowVar(GlobalProperties.Vars(v))
+                                                          End Sub
+                AddHandler BaseControl.Validated, Sub() me1.WriteVar()
+                ValueChangedHook(Sub() me1.WriteVar())
+            End If
+            Dim fld = Def.@field
+            If fld IsNot Nothing Then
+                Dim p = fld.Split("."c)
+                BaseControl.DataBindings.Add(BoundProperty, GlobalProperties.Tables(p(0)).Binding, p(1), True, SWF.DataSourceUpdateMode.OnPropertyChanged)
+            End If
+        End Sub
+
+        Private writing As Boolean
+
+        Private Sub WriteVar()
+            writing = True
+            Try
+                GlobalProperties.Vars(Def.@var) = Value
+            Finally
+                writing = False
+            End Try
+        End Sub
+
+        Friend Overridable Sub ShowVar(v As Object)
+            Value = v
+        End Sub
+
+        Friend Overridable Sub ValueChangedHook(a As Action)
+            AddHandler BaseControl.TextChanged, Sub() a()
+        End Sub
+
+        Friend Overridable ReadOnly Property BoundProperty As String
+            Get
+                Return "Text"
+            End Get
+        End Property
+
+        Friend Overridable Sub BindEvent(name As String, handler As String)
+            Throw New NotSupportedException("窗口 " & Form.Name & " 的控件 " & Me.Name & " 没有事件 " & name)
+        End Sub
+    End Class
+
+    Public Class Button
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.Button With {.AutoSize = True}, x)
+        End Sub
+    End Class
+
+    Public Class Label
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.Label With {.AutoSize = True, .Margin = New SWF.Padding(6, 8, 6, 0)}, x)
+        End Sub
+    End Class
+
+    Public Class TextBox
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.TextBox With {.Width = 140, .UseSystemPasswordChar = x.@password = "true"}, x)
+        End Sub
+    End Class
+
+    Public Class GroupBox
+        Inherits Control
+        Friend Panel As SWF.FlowLayoutPanel
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Dim g = New SWF.GroupBox With {.AutoSize = True}
+            Panel = New SWF.FlowLayoutPanel With {.Dock = SWF.DockStyle.Fill, .AutoSize = True}
+            g.Controls.Add(Panel)
+            Init(f, g, x)
+        End Sub
+    End Class
+
+    Public Class CheckBox
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.CheckBox With {.AutoSize = True, .Checked = x.@checked = "true"}, x)
+        End Sub
+
+        Public Property Checked As Boolean
+            Get
+                Return CType(BaseControl, SWF.CheckBox).Checked
+            End Get
+            Set(value As Boolean)
+                CType(BaseControl, SWF.CheckBox).Checked = value
+            End Set
+        End Property
+
+        Public Overrides Property Value As Object
+            Get
+                Return Checked
+            End Get
+            Set(value As Object)
+                Checked = CBool(If(value, False))
+            End Set
+        End Property
+
+        Friend Overrides Sub ValueChangedHook(a As Action)
+            AddHandler CType(BaseControl, SWF.CheckBox).CheckedChanged, Sub() a()
+        End Sub
+
+        Friend Overrides ReadOnly Property BoundProperty As String
+            Get
+                Return "Checked"
+            End Get
+        End Property
+
+        Friend Overrides Sub BindEvent(name As String, handler As String)
+            If name <> "CheckedChanged" Then MyBase.BindEvent(name, handler)
+            Dim me1 = Me
+            AddHandler CType(BaseControl, SWF.CheckBox).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
+        End Sub
+    End Class
+
+    Public Class RadioButton
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.RadioButton With {.AutoSize = True, .Checked = x.@checked = "true"}, x)
+        End Sub
+
+        Public Property Checked As Boolean
+            Get
+                Return CType(BaseControl, SWF.RadioButton).Checked
+            End Get
+            Set(value As Boolean)
+                CType(BaseControl, SWF.RadioButton).Checked = value
+            End Set
+        End Property
+
+        Public Overrides Property Value As Object
+            Get
+                Return Checked
+            End Get
+            Set(value As Object)
+                Checked = CBool(If(value, False))
+            End Set
+        End Property
+
+        Friend Overrides Sub ValueChangedHook(a As Action)
+            AddHandler CType(BaseControl, SWF.RadioButton).CheckedChanged, Sub() a()
+        End Sub
+
+        Friend Overrides Sub BindEvent(name As String, handler As String)
+            If name <> "CheckedChanged" Then MyBase.BindEvent(name, handler)
+            Dim me1 = Me
+            AddHandler CType(BaseControl, SWF.RadioButton).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
+        End Sub
+    End Class
+
+    Public Class ComboBox
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.ComboBox With {.Width = 140}, x)
+            If x.@items IsNot Nothing Then ComboList = x.@items
+        End Sub
+
+        Private ReadOnly Property Box As SWF.ComboBox
+            Get
+                Return CType(BaseControl, SWF.ComboBox)
+            End Get
+        End Property
+
+        ''' <summary>The list to pick from, as "a|b|c".</summary>
+        Public Property ComboList As String
+            Get
+                Return String.Join("|", Box.Items.Cast(Of Object)())
+            End Get
+            Set(value As String)
+                Box.Items.Clear()
+                Box.Items.AddRange((value & "").Split({"|"c}, StringSplitOptions.RemoveEmptyEntries))
+            End Set
+        End Property
+
+        Public ReadOnly Property Items As SWF.ComboBox.ObjectCollection
+            Get
+                Return Box.Items
+            End Get
+        End Property
+
+        Public Property SelectedIndex As Integer
+            Get
+                Return Box.SelectedIndex
+            End Get
+            Set(value As Integer)
+                Box.SelectedIndex = value
+            End Set
+        End Property
+
+        Public ReadOnly Property SelectedValue As Object
+            Get
+                Return Box.SelectedItem
+            End Get
+        End Property
+
+        Friend Overrides Sub BindEvent(name As String, handler As String)
+            If name <> "SelectedIndexChanged" Then MyBase.BindEvent(name, handler)
+            Dim me1 = Me
+            AddHandler Box.SelectedIndexChanged, Sub() me1.Form.Raise(handler, me1)
+        End Sub
+    End Class
+
+    Public Class ListBox
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.ListBox With {.Width = 160, .Height = 160}, x)
+            If x.@items IsNot Nothing Then Items.AddRange(x.@items.Split("|"c))
+        End Sub
+
+        Private ReadOnly Property Box As SWF.ListBox
+            Get
+                Return CType(BaseControl, SWF.ListBox)
+            End Get
+        End Property
+
+        Public ReadOnly Property Items As SWF.ListBox.ObjectCollection
+            Get
+                Return Box.Items
+            End Get
+        End Property
+
+        Public Property SelectedIndex As Integer
+            Get
+                Return Box.SelectedIndex
+            End Get
+            Set(value As Integer)
+                Box.SelectedIndex = value
+            End Set
+        End Property
+
+        Public ReadOnly Property SelectedValue As Object
+            Get
+                Return Box.SelectedItem
+            End Get
+        End Property
+
+        Public Overrides Property Value As Object
+            Get
+                Return Box.SelectedItem
+            End Get
+            Set(value As Object)
+                Box.SelectedItem = value
+            End Set
+        End Property
+
+        Friend Overrides Sub ValueChangedHook(a As Action)
+            AddHandler Box.SelectedIndexChanged, Sub() a()
+        End Sub
+
+        Friend Overrides Sub BindEvent(name As String, handler As String)
+            If name <> "SelectedIndexChanged" Then MyBase.BindEvent(name, handler)
+            Dim me1 = Me
+            AddHandler Box.SelectedIndexChanged, Sub() me1.Form.Raise(handler, me1)
+        End Sub
+    End Class
+
+    Public Class CheckedListBox
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.CheckedListBox With {.Width = 180, .Height = 200, .CheckOnClick = True}, x)
+            If x.@items IsNot Nothing Then Items.AddRange(x.@items.Split("|"c))
+        End Sub
+
+        Private ReadOnly Property Box As SWF.CheckedListBox
+            Get
+                Return CType(BaseControl, SWF.CheckedListBox)
+            End Get
+        End Property
+
+        Public ReadOnly Property Items As SWF.CheckedListBox.ObjectCollection
+            Get
+                Return Box.Items
+            End Get
+        End Property
+
+        Public Property SelectedIndex As Integer
+            Get
+                Return Box.SelectedIndex
+            End Get
+            Set(value As Integer)
+                Box.SelectedIndex = value
+            End Set
+        End Property
+
+        Public ReadOnly Property SelectedValue As Object
+            Get
+                Return Box.SelectedItem
+            End Get
+        End Property
+
+        Public Overrides Property Value As Object
+            Get
+                Return Box.SelectedItem
+            End Get
+            Set(value As Object)
+                Box.SelectedItem = value
+            End Set
+        End Property
+
+        Public Sub SetItemChecked(index As Integer, value As Boolean)
+            Box.SetItemChecked(index, value)
+        End Sub
+
+        Public Function GetItemChecked(index As Integer) As Boolean
+            Return Box.GetItemChecked(index)
+        End Function
+
+        Friend Overrides Sub BindEvent(name As String, handler As String)
+            If name <> "ItemCheck" Then MyBase.BindEvent(name, handler)
+            Dim me1 = Me
+            AddHandler Box.ItemCheck, Sub(s, a)
+                                          me1.Box.SelectedIndex = a.Index
+                                          me1.Form.Raise(handler, me1, New Dictionary(Of String, Object) From {{"Checked", a.NewValue = SWF.CheckState.Checked}, {"Index", a.Index}})
+                                      End Sub
+        End Sub
+    End Class
+
+    ''' <summary>A date box: empty, or a date typed as yyyy-MM-dd.</summary>
+    Public Class DateTimePicker
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.TextBox With {.Width = 100}, x)
+        End Sub
+
+        Public Overrides Property Value As Object
+            Get
+                Dim d As Date
+                If Date.TryParse(Text, d) Then Return d
+                Return Nothing
+            End Get
+            Set(value As Object)
+                Text = If(value Is Nothing OrElse value Is DBNull.Value, "", CDate(value).ToString("yyyy-MM-dd"))
+            End Set
+        End Property
+    End Class
+
+    Public Class MonthCalendar
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.MonthCalendar With {.MaxSelectionCount = 1}, x)
+        End Sub
+
+        Public Overrides Property Value As Object
+            Get
+                Return CType(BaseControl, SWF.MonthCalendar).SelectionStart
+            End Get
+            Set(value As Object)
+                CType(BaseControl, SWF.MonthCalendar).SetDate(CDate(value))
+            End Set
+        End Property
+
+        Friend Overrides Sub BindEvent(name As String, handler As String)
+            If name <> "DateSelected" Then MyBase.BindEvent(name, handler)
+            Dim me1 = Me
+            AddHandler CType(BaseControl, SWF.MonthCalendar).DateSelected, Sub() me1.Form.Raise(handler, me1)
+        End Sub
+    End Class
+
+    Public Class ProgressBar
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.ProgressBar With {.Width = 300}, x)
+        End Sub
+
+        Private ReadOnly Property Bar As SWF.ProgressBar
+            Get
+                Return CType(BaseControl, SWF.ProgressBar)
+            End Get
+        End Property
+
+        Public Property Minimum As Integer
+            Get
+                Return Bar.Minimum
+            End Get
+            Set(value As Integer)
+                Bar.Minimum = value
+            End Set
+        End Property
+
+        Public Property Maximum As Integer
+            Get
+                Return Bar.Maximum
+            End Get
+            Set(value As Integer)
+                Bar.Maximum = value
+            End Set
+        End Property
+
+        Public Overrides Property Value As Object
+            Get
+                Return Bar.Value
+            End Get
+            Set(value As Object)
+                Bar.Value = Math.Max(Bar.Minimum, Math.Min(Bar.Maximum, CInt(value)))
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>A grid on a form: the Table named "form_control" (e.g. 房产单据_Table1).</summary>
+    Public Class TableControl
+        Inherits Control
+        Private _table As Foxtable.Table
+
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Dim source = GlobalProperties.DataTables(If(x.@source, "临时表"))
+            Dim parts = If(x.@events Is Nothing, source.Parts, x.@events.Split({" "c}, StringSplitOptions.RemoveEmptyEntries))
+            _table = GlobalProperties.Tables.Put(New Foxtable.Table(f.Name & "_" & x.@name, source, parts))
+            If x.@cols IsNot Nothing Then
+                Dim shown = x.@cols.Split(" "c)
+                For Each c In _table.Cols
+                    c.Visible = shown.Contains(c.Name)
+                Next
+            End If
+            For Each c In (x.@readonly & "").Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                _table.Cols(c).AllowEdit = False
+            Next
+            For Each c In (x.@buttons & "").Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                _table.Cols(c).ButtonVisible = True
+            Next
+            Dim grid As New TableGrid(_table) With {.Width = 780, .Height = 300}
+            Init(f, grid, x)
+        End Sub
+
+        Public ReadOnly Property Table As Foxtable.Table
+            Get
+                Return _table
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Shows a help topic's text; a [[topic]] in it is a link that raises TopicLinkClick.</summary>
+    Public Class TopicBox
+        Inherits Control
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.LinkLabel With {.Width = 500, .Height = 200, .AutoSize = False}, x)
+            Dim me1 = Me
+            AddHandler BaseControl.TextChanged, Sub() me1.ShowLinks()
+        End Sub
+
+        Private Sub ShowLinks()
+            Dim l = CType(BaseControl, SWF.LinkLabel)
+            l.Links.Clear()
+            For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(l.Text, "\[\[([^\]]+)\]\]")
+                l.Links.Add(m.Index, m.Length, m.Groups(1).Value)
+            Next
+        End Sub
+
+        ''' <summary>Follows a link of the topic as a click on it does.</summary>
+        Public Sub ClickLink(topic As String)
+            Form.Raise(Def.@TopicLinkClick, Me, New Dictionary(Of String, Object) From {{"Link", New TopicLink With {.Text = topic}}})
+        End Sub
+
+        Friend Overrides Sub BindEvent(name As String, handler As String)
+            If name <> "TopicLinkClick" Then MyBase.BindEvent(name, handler)
+            Dim me1 = Me
+            AddHandler CType(BaseControl, SWF.LinkLabel).LinkClicked, Sub(s, a) me1.ClickLink(CStr(a.Link.LinkData))
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,245 @@
+' Stands in for the host program, which is not here: the grid that shows a Table (a real
+' DataGridView). Its edits, keys, cell buttons, double-clicks and painting raise the table's
+' events in the parts that serve it, as the host's grid does.
+Imports System.Collections.Generic
+Imports System.Linq
+Imports SWF = System.Windows.Forms
+
+Namespace Foxtable
+
+    Public Class TableGrid
+        Inherits SWF.DataGridView
+        Public ReadOnly Property Table As Table
+        Private editOld As Object
+
+        Public Sub New(t As Table)
+            Table = t
+            t.Grid = Me
+            AllowUserToAddRows = False
+            AutoGenerateColumns = True
+            Font = t.Font
+            DataSource = t.Binding
+            Build()
+        End Sub
+
+        ''' <summary>Shows the table's columns as its Cols say (visible, editable, caption, frozen).</summary>
+        Friend Sub Build()
+            If Columns.Count = 0 Then Return
+            Dim cols = Table.Cols
+            For Each c As SWF.DataGridViewColumn In Columns
+                Dim i = cols.IndexOf(c.DataPropertyName)
+                c.Visible = i >= 0 AndAlso cols(i).Visible
+                If i >= 0 Then
+                    c.HeaderText = cols(i).Caption
+                    c.ReadOnly = Not cols(i).AllowEdit OrElse Not Table.AllowEdit OrElse Not Table.DataTable.AllowEdit
+                    c.Frozen = i < Table.FrozenCols
+                End If
+            Next
+            Invalidate()
+        End Sub
+
+        Protected Overrides Sub OnDataBindingComplete(e As SWF.DataGridViewBindingCompleteEventArgs)
+            MyBase.OnDataBindingComplete(e)
+            Build()
+        End Sub
+
+        Private Function ColAt(index As Integer) As Col
+            If index < 0 Then Return Nothing
+            Dim name = Columns(index).DataPropertyName
+            Return If(Table.Cols.Contains(name), Table.Cols(name), Nothing)
+        End Function
+
+        Private Function RowAt(index As Integer) As Row
+            Return If(index >= 0 AndAlso index < Table.Rows.Count, Table.Rows(index), Nothing)
+        End Function
+
+        Private Function Raise(procedure As String, e As TableEventArgs) As Boolean
+            e.Table = Table
+            Host.Raise(Table.Parts, procedure, e)
+            Return e.Cancel
+        End Function
+
+        Protected Overrides Sub OnEnter(e As EventArgs)
+            GlobalProperties.CurrentTable = Table
+            MyBase.OnEnter(e)
+        End Sub
+
+        Protected Overrides Sub OnCurrentCellChanged(e As EventArgs)
+            MyBase.OnCurrentCellChanged(e)
+            If CurrentCell IsNot Nothing Then
+                Dim c = ColAt(CurrentCell.ColumnIndex)
+                If c IsNot Nothing Then Table.ColSel = c.Index
+                Table.RowSel = CurrentCell.RowIndex
+            End If
+        End Sub
+
+        Protected Overrides Sub OnSelectionChanged(e As EventArgs)
+            MyBase.OnSelectionChanged(e)
+            Dim cells = SelectedCells.Cast(Of SWF.DataGridViewCell)().Where(Function(c) ColAt(c.ColumnIndex) IsNot Nothing).ToList()
+            If cells.Count = 0 Then Return
+            Table.TopRow = cells.Min(Function(c) c.RowIndex)
+            Table.BottomRow = cells.Max(Function(c) c.RowIndex)
+            Table.LeftCol = cells.Min(Function(c) ColAt(c.ColumnIndex).Index)
+            Table.RightCol = cells.Max(Function(c) ColAt(c.ColumnIndex).Index)
+        End Sub
+
+        ''' <summary>Selects a block of cells as the user does with the mouse (row and Cols indexes).</summary>
+        Public Sub SelectCells(top As Integer, left As Integer, bottom As Integer, right As Integer)
+            ClearSelection()
+            For r = top To bottom
+                For c = left To right
+                    Dim gc = Columns.Cast(Of SWF.DataGridViewColumn)().FirstOrDefault(Function(x) x.DataPropertyName = Table.Cols(c).Name)
+                    If gc IsNot Nothing AndAlso r < Rows.Count Then Rows(r).Cells(gc.Index).Selected = True
+                Next
+            Next
+            Table.TopRow = top : Table.BottomRow = bottom : Table.LeftCol = left : Table.RightCol = right
+            Table.ColSel = left : Table.RowSel = top
+            If top < Table.Rows.Count Then Table.Position = top
+            GlobalProperties.CurrentTable = Table
+        End Sub
+
+        Protected Overrides Sub OnCellBeginEdit(e As SWF.DataGridViewCellCancelEventArgs)
+            Dim row = RowAt(e.RowIndex), col = ColAt(e.ColumnIndex)
+            If row Is Nothing OrElse col Is Nothing OrElse row.Locked OrElse BeginEdit(row, col) Then
+                e.Cancel = True
+            Else
+                editOld = row.DataRow.Base(col.Name)
+            End If
+            MyBase.OnCellBeginEdit(e)
+        End Sub
+
+        ''' <summary>Starts editing a cell: PrepareEdit may refuse it; a drop-down form opens.</summary>
+        Public Function BeginEdit(row As Row, col As Col) As Boolean
+            GlobalProperties.CurrentTable = Table
+            If Raise("PrepareEdit", New RowColEventArgs With {.Row = row, .Col = col}) Then Return True
+            If col.DropForm <> "" Then
+                Dim f = GlobalProperties.Forms(col.DropForm)
+                f.DropDownBox = New WinForm.DropDownBox With {.Form = f, .Row = row, .Col = col.Name}
+                f.Open()
+                Return True
+            End If
+            Return False
+        End Function
+
+        Protected Overrides Sub OnCellEndEdit(e As SWF.DataGridViewCellEventArgs)
+            MyBase.OnCellEndEdit(e)
+            Dim row = RowAt(e.RowIndex), col = ColAt(e.ColumnIndex)
+            If row IsNot Nothing AndAlso col IsNot Nothing AndAlso Not Object.Equals(editOld, row.DataRow.Base(col.Name)) Then
+                Host.Edited(row.DataRow.Base, col.Name, editOld, row.DataRow.Base(col.Name))
+            End If
+        End Sub
+
+        ''' <summary>Sets a cell as the user's edit does (refused for a locked row or a read-only column).</summary>
+        Public Sub EditCell(row As Integer, col As String, value As Object)
+            Dim r = Table.Rows(row), c = Table.Cols(col)
+            Table.Position = row
+            If r.Locked OrElse Not c.AllowEdit OrElse Not Table.AllowEdit OrElse BeginEdit(r, c) Then Return
+            Dim old = r.DataRow.Base(col)
+            r(col) = value
+            If Not Object.Equals(old, r.DataRow.Base(col)) Then Host.Edited(r.DataRow.Base, col, old, r.DataRow.Base(col))
+        End Sub
+
+        Protected Overrides Sub OnEditingControlShowing(e As SWF.DataGridViewEditingControlShowingEventArgs)
+            MyBase.OnEditingControlShowing(e)
+            RemoveHandler e.Control.KeyPress, AddressOf EditKeyPress
+            RemoveHandler e.Control.KeyDown, AddressOf EditKeyDown
+            AddHandler e.Control.KeyPress, AddressOf EditKeyPress
+            AddHandler e.Control.KeyDown, AddressOf EditKeyDown
+        End Sub
+
+        Private Sub EditKeyPress(sender As Object, e As SWF.KeyPressEventArgs)
+            If CurrentCell IsNot Nothing AndAlso TypeEdit(CurrentCell.RowIndex, ColAt(CurrentCell.ColumnIndex), e.KeyChar) Then e.Handled = True
+        End Sub
+
+        Private Sub EditKeyDown(sender As Object, e As SWF.KeyEventArgs)
+            If CurrentCell IsNot Nothing AndAlso KeyDownEdit(CurrentCell.RowIndex, ColAt(CurrentCell.ColumnIndex), e.KeyCode) Then e.SuppressKeyPress = True : e.Handled = True
+        End Sub
+
+        ''' <summary>A character typed into a cell being edited; True when the part refuses it.</summary>
+        Public Function TypeEdit(row As Integer, col As Col, c As Char) As Boolean
+            Return col IsNot Nothing AndAlso Raise("KeyPressEdit", New KeyPressEditEventArgs With {.Row = RowAt(row), .Col = col, .KeyChar = c})
+        End Function
+
+        ''' <summary>A key pressed in a cell being edited; True when the part refuses it.</summary>
+        Public Function KeyDownEdit(row As Integer, col As Col, k As SWF.Keys) As Boolean
+            Return col IsNot Nothing AndAlso Raise("KeyDownEdit", New KeyEditEventArgs With {.Row = RowAt(row), .Col = col, .KeyCode = k})
+        End Function
+
+        Protected Overrides Sub OnKeyDown(e As SWF.KeyEventArgs)
+            If PressKey(e.KeyCode) Then
+                e.Handled = True
+                e.SuppressKeyPress = True
+                Return
+            End If
+            MyBase.OnKeyDown(e)
+        End Sub
+
+        Protected Overrides Sub OnKeyUp(e As SWF.KeyEventArgs)
+            If ReleaseKey(e.KeyCode) Then e.Handled = True : Return
+            MyBase.OnKeyUp(e)
+        End Sub
+
+        ''' <summary>A key pressed on the grid; True when the part cancels it.</summary>
+        Public Function PressKey(k As SWF.Keys) As Boolean
+            Return Raise("KeyDown", New KeyEventArgs With {.KeyCode = k})
+        End Function
+
+        Public Function ReleaseKey(k As SWF.Keys) As Boolean
+            Return Raise("KeyUp", New KeyEventArgs With {.KeyCode = k})
+        End Function
+
+        Protected Overrides Sub OnCellDoubleClick(e As SWF.DataGridViewCellEventArgs)
+            MyBase.OnCellDoubleClick(e)
+            If e.RowIndex >= 0 Then DoubleClickCell(e.RowIndex, ColAt(e.ColumnIndex))
+        End Sub
+
+        ''' <summary>A double-click on a cell.</summary>
+        Public Sub DoubleClickCell(row As Integer, col As Col)
+            Table.Position = row
+            Raise("DoubleClick", New RowColEventArgs With {.Row = RowAt(row), .Col = col})
+        End Sub
+
+        ''' <summary>A click on a cell's button (the right end of a cell of a column with ButtonVisible).</summary>
+        Public Sub ClickCellButton(row As Integer, col As Col)
+            Table.Position = row
+            Raise("CellButtonClick", New RowColEventArgs With {.Row = RowAt(row), .Col = col})
+        End Sub
+
+        Protected Overrides Sub OnCellMouseClick(e As SWF.DataGridViewCellMouseEventArgs)
+            MyBase.OnCellMouseClick(e)
+            Dim col = ColAt(e.ColumnIndex)
+            If e.RowIndex >= 0 AndAlso col IsNot Nothing AndAlso col.ButtonVisible AndAlso e.X > Columns(e.ColumnIndex).Width - 18 Then ClickCellButton(e.RowIndex, col)
+        End Sub
+
+        ''' <summary>The style a part gives a cell in DrawCell (Nothing for the plain style).</summary>
+        Public Function CellStyle(row As Integer, col As Col) As String
+            Dim e As New DrawCellEventArgs With {.Row = RowAt(row), .Col = col}
+            Raise("DrawCell", e)
+            Return e.Style
+        End Function
+
+        Protected Overrides Sub OnCellFormatting(e As SWF.DataGridViewCellFormattingEventArgs)
+            MyBase.OnCellFormatting(e)
+            Dim col = ColAt(e.ColumnIndex)
+            If e.RowIndex < 0 OrElse col Is Nothing OrElse Not Host.Serves(Table.Parts, "DrawCell") Then Return
+            Dim style = CellStyle(e.RowIndex, col)
+            Dim x = Host.TablesXml.Elements("style").FirstOrDefault(Function(s) s.@name = style)
+            If x IsNot Nothing Then e.CellStyle.ForeColor = System.Drawing.Color.FromName(x.@color)
+        End Sub
+
+        Protected Overrides Sub OnCellPainting(e As SWF.DataGridViewCellPaintingEventArgs)
+            MyBase.OnCellPainting(e)
+            Dim col = ColAt(e.ColumnIndex)
+            If e.RowIndex >= 0 AndAlso col IsNot Nothing AndAlso col.ButtonVisible Then
+                e.Paint(e.CellBounds, SWF.DataGridViewPaintParts.All)
+                SWF.ControlPaint.DrawButton(e.Graphics, e.CellBounds.Right - 18, e.CellBounds.Top + 1, 17, e.CellBounds.Height - 3, SWF.ButtonState.Normal)
+                e.Handled = True
+            End If
+        End Sub
+
+        Protected Overrides Sub OnDataError(displayErrorDialogIfNoHandler As Boolean, e As SWF.DataGridViewDataErrorEventArgs)
+            e.ThrowException = False
+        End Sub
+    End Class
+
+End Namespace

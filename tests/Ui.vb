@@ -1,0 +1,72 @@
+' Test helper: opens the project as the start does, on a thread of its own, and answers the
+' modal windows (MessageBox, modal project forms) the code opens, recording what they said.
+Imports System.Reflection
+Imports System.Threading
+Imports SWF = System.Windows.Forms
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public NotInheritable Class Ui
+    Private Sub New()
+    End Sub
+
+    ''' <summary>The texts of the message boxes shown, in order.</summary>
+    Public Shared ReadOnly Messages As New List(Of String)
+    Private Shared ReadOnly answers As New Queue(Of SWF.DialogResult)
+    Private Shared ReadOnly onForm As New Dictionary(Of String, Action(Of Foxtable.WinForm.Form))
+
+    ''' <summary>The answer to the next message box that asks (Yes/No).</summary>
+    Public Shared Sub Answer(result As SWF.DialogResult)
+        answers.Enqueue(result)
+    End Sub
+
+    ''' <summary>What to do in a modal project form when it opens (it is closed after).</summary>
+    Public Shared Sub WhenOpen(form As String, action As Action(Of Foxtable.WinForm.Form))
+        onForm(form) = action
+    End Sub
+
+    ''' <summary>Opens the project on a new data folder as the given user, then runs the test body.</summary>
+    Public Shared Sub Run(body As Action, Optional user As String = "开发者")
+        Dim failure As Exception = Nothing
+        Dim t As New Thread(Sub()
+                                Dim timer As New SWF.Timer With {.Interval = 30}
+                                AddHandler timer.Tick, AddressOf Tick
+                                timer.Start()
+                                Try
+                                    Messages.Clear()
+                                    answers.Clear()
+                                    onForm.Clear()
+                                    Dim drive = IO.Path.Combine(IO.Path.GetTempPath(), "fxtest-" & Guid.NewGuid().ToString("N"))
+                                    Host.Open(Host.FindProject(AppDomain.CurrentDomain.BaseDirectory), user, drive)
+                                    body()
+                                Catch ex As Exception
+                                    failure = ex
+                                Finally
+                                    timer.Stop()
+                                    Foxtable.WinForm.FormCollection.CloseAll()
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        t.Join()
+        If failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
+    End Sub
+
+    Private Shared Sub Tick(sender As Object, e As EventArgs)
+        For Each f In SWF.Application.OpenForms.Cast(Of SWF.Form)().ToList()
+            Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+            If text IsNot Nothing Then
+                Messages.Add(CStr(text.GetValue(f)))
+                f.DialogResult = If(answers.Count > 0, answers.Dequeue(), SWF.DialogResult.OK)
+            ElseIf f.Modal AndAlso f.Visible Then
+                Dim form = GlobalProperties.Forms(f.Name)
+                Dim act As Action(Of Foxtable.WinForm.Form) = Nothing
+                If onForm.TryGetValue(f.Name, act) Then
+                    onForm.Remove(f.Name)
+                    act(form)
+                End If
+                If form.Opened Then form.Close()
+            End If
+        Next
+    End Sub
+End Class
