@@ -38,7 +38,9 @@ Public NotInheritable Class Ui
                                     onForm.Clear()
                                     Dim drive = IO.Path.Combine(IO.Path.GetTempPath(), "fxtest-" & Guid.NewGuid().ToString("N"))
                                     Host.Open(Host.FindProject(AppDomain.CurrentDomain.BaseDirectory), user, drive)
+                                    tickFailure = Nothing
                                     body()
+                                    If tickFailure IsNot Nothing Then failure = tickFailure
                                 Catch ex As Exception
                                     failure = ex
                                 Finally
@@ -52,7 +54,17 @@ Public NotInheritable Class Ui
         If failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
     End Sub
 
+    Private Shared tickFailure As Exception
+
     Private Shared Sub Tick(sender As Object, e As EventArgs)
+        Try
+            AnswerOpenWindows()
+        Catch ex As Exception
+            If tickFailure Is Nothing Then tickFailure = ex
+        End Try
+    End Sub
+
+    Private Shared Sub AnswerOpenWindows()
         For Each f In SWF.Application.OpenForms.Cast(Of SWF.Form)().ToList()
             Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
             If text IsNot Nothing Then

@@ -102,8 +102,8 @@ Partial Public Module UserCode
     Public Sub Click_517c4ce1(ByVal e As ControlEventArgs)
         Dim row As Row = Vars("父表t").current  '定义行对象
         Vars("打印") = "N"
-        For Each r As Row In Vars("操作表").rows
-            For Each c As Col In Vars("操作表").cols
+        For Each r As Row In Vars("录入表").rows
+            For Each c As Col In Vars("录入表").cols
                 ' Only visible, editable columns must be filled; hidden or locked columns may stay
                 ' empty.
                 If c.Visible = True AndAlso r.IsNull(c.Name) AndAlso c.AllowEdit = True Then
@@ -261,7 +261,7 @@ Partial Public Module UserCode
 
     Public Sub TextChanged_573b2060(ByVal e As ControlEventArgs)
         Dim row As Row
-        For Each row In Vars("操作表").Rows
+        For Each row In Vars("录入表").Rows
             row("运费结算地点") = e.Form.Controls("运费结算地点").text
         Next
     End Sub

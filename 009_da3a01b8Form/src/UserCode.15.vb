@@ -28,7 +28,7 @@ Partial Module UserCode
     End Sub
 
     Public Sub Click_5e2953e4(ByVal e As Foxtable.ControlEventArgs)
-        Dim t As Table = Vars("操作表")
+        Dim t As Table = Vars("录入表")
         Dim hr As Integer = t.HeaderRows
         Dim b As New Foxtable.XLS.Book
         Dim s As Foxtable.XLS.Sheet = b.Sheets(0)

@@ -37,8 +37,8 @@ Partial Public Module UserCode
         Vars("打印") = "N"
         Dim r1 As Foxtable.Row
         Dim c As Foxtable.Col
-        For Each r1 In Vars("操作表").rows
-            For Each c In Vars("操作表").cols
+        For Each r1 In Vars("录入表").rows
+            For Each c In Vars("录入表").cols
                 ' Only visible, editable columns must be filled; the first empty one stops
                 ' everything before any deletion or save.
                 If c.Visible = True AndAlso r1.IsNull(c.Name) = True AndAlso c.AllowEdit = True Then

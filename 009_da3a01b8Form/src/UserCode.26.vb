@@ -121,7 +121,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_a1851036(ByVal e As Foxtable.ControlEventArgs)
-        For Each r As Foxtable.Row In Vars.Var("操作表").Rows
+        For Each r As Foxtable.Row In Vars.Var("录入表").Rows
             ' Runs on every keystroke and overwrites this column in all rows of the table.
             r.Item("运费结算地点") = e.Form.Controls("运费结算地点").text
         Next

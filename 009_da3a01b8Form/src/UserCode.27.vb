@@ -281,7 +281,7 @@ Partial Public Module UserCode
         Builder.Vgroups.AddDef("规格")
         Builder.Totals.AddDef("数量", False)
         Builder.Totals.AddDef("金额", False)
-        Builder.Filter = "" & GlobalProperties.Vars.Var("fil") & "  and 日期>='" & GlobalProperties.Vars.Var("起始日期") & "' and 日期<='" & GlobalProperties.Vars.Var("截止日期") & "' and 单据类型 like '%销售出库%'"
+        Builder.Filter = "" & GlobalProperties.Vars.Var("filter") & "  and 日期>='" & GlobalProperties.Vars.Var("起始日期") & "' and 日期<='" & GlobalProperties.Vars.Var("截止日期") & "' and 单据类型 like '%销售出库%'"
 
         Builder.HorizontalTotal = True
         Builder.VerticalTotal = True

@@ -98,9 +98,9 @@ Partial Public Module UserCode
         If Vars.Var("合同编号") <> Nothing Then filter = " 合同编号='" & Replace(CStr(Vars.Var("合同编号")), "'", "''") & "'"
         If Vars.Var("业务员") <> Nothing Then filter = filter & " and 业务员='" & Replace(CStr(Vars.Var("业务员")), "'", "''") & "'"
         If filter = Nothing Then
-            filter = "" & Vars.Var("fil") & " and 日期>='" & Replace(CStr(Vars.Var("起始日期")), "'", "''") & "' and 日期<='" & Replace(CStr(Vars.Var("截止日期")), "'", "''") & "'"
+            filter = "" & Vars.Var("filter") & " and 日期>='" & Replace(CStr(Vars.Var("起始日期")), "'", "''") & "' and 日期<='" & Replace(CStr(Vars.Var("截止日期")), "'", "''") & "'"
         Else
-            filter = "" & Vars.Var("fil") & " and 日期>='" & Replace(CStr(Vars.Var("起始日期")), "'", "''") & "' and 日期<='" & Replace(CStr(Vars.Var("截止日期")), "'", "''") & "' and " & filter & ""
+            filter = "" & Vars.Var("filter") & " and 日期>='" & Replace(CStr(Vars.Var("起始日期")), "'", "''") & "' and 日期<='" & Replace(CStr(Vars.Var("截止日期")), "'", "''") & "' and " & filter & ""
         End If
         filter = filter.Replace("  ", " ")
         filter = filter.Replace("and and", "and")
@@ -149,8 +149,8 @@ Partial Public Module UserCode
         Vars.Var("打印") = "N"
         ' Any visible, editable, empty cell stops the save; 打印 is left as "Y" in that case and as
         ' "N" only when every check passes.
-        For Each r In Vars.Var("操作表").rows
-            For Each c In vars.Var("操作表").cols
+        For Each r In Vars.Var("录入表").rows
+            For Each c In vars.Var("录入表").cols
                 If c.visible = True Then
                     If r.IsNull(c.Name) Then
                         If c.AllowEdit = True Then
@@ -248,7 +248,7 @@ Partial Public Module UserCode
         MyBuilder.Totals.AddDef("数量", False)
         MyBuilder.Totals.AddDef("金额", False)
         ' Only an upper date bound is applied here; 起始日期 is not used.
-        MyBuilder.Filter = "" & Vars.Var("fil") & "  and 单据类型 like '%销售出库%' and 日期<='" & Replace(CStr(Vars.Var("截止日期")), "'", "''") & "'"
+        MyBuilder.Filter = "" & Vars.Var("filter") & "  and 单据类型 like '%销售出库%' and 日期<='" & Replace(CStr(Vars.Var("截止日期")), "'", "''") & "'"
 
         MyBuilder.HorizontalTotal = True
         MyBuilder.VerticalTotal = True

@@ -54,7 +54,7 @@ Partial Public Module UserCode
         fields = "存货代码,存货名称,规格型号,单位,规格,型号"
         ' The where condition comes from fil exactly as stored, so it must already be a valid
         ' condition.
-        cmd.CommandText = "Select * From {存货名称} where " & Vars.Var("fil") & ""
+        cmd.CommandText = "Select * From {存货名称} where " & Vars.Var("filter") & ""
         dt = cmd.ExecuteReader()
         filler = New Filler
         filler.SourceTable = dt
@@ -128,8 +128,8 @@ Partial Public Module UserCode
         ' 打印 is reset first so a failed check from an earlier click does not keep blocking
         ' printing.
         Vars.Var("打印") = "N"
-        For Each rSub In Vars.Var("操作表").rows
-            For Each c In Vars.Var("操作表").cols
+        For Each rSub In Vars.Var("录入表").rows
+            For Each c In Vars.Var("录入表").cols
                 ' Only visible, editable cells are checked. The first empty one stops the whole
                 ' save, so nothing is written.
                 If c.Visible = True AndAlso rSub.IsNull(c.Name) = True AndAlso c.AllowEdit = True Then
@@ -422,8 +422,8 @@ Partial Public Module UserCode
         Dim c As Col
         Dim rSub As Row
         Vars.Var("打印") = "N"
-        For Each rSub In Vars.Var("操作表").rows
-            For Each c In Vars.Var("操作表").cols
+        For Each rSub In Vars.Var("录入表").rows
+            For Each c In Vars.Var("录入表").cols
                 ' Same check as the other save button. Any empty visible, editable cell stops the
                 ' save and blocks printing.
                 If c.Visible = True AndAlso rSub.IsNull(c.Name) = True AndAlso c.AllowEdit = True Then

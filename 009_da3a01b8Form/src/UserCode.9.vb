@@ -172,7 +172,7 @@ Partial Public Module UserCode
         Dim cmd As New SQLCommand()
 
         cmd.ConnectionName = "erp"
-        cmd.CommandText = "SELECT " & filed & " From {数据库} where " & Vars("fil") & "  and 单据类型 like '%销售出库%' and 日期<='" & Vars("截止日期") & "'"
+        cmd.CommandText = "SELECT " & filed & " From {数据库} where " & Vars("filter") & "  and 单据类型 like '%销售出库%' and 日期<='" & Vars("截止日期") & "'"
 
 
         Dim dt As Foxtable.DataTable = cmd.ExecuteReader()
@@ -183,7 +183,7 @@ Partial Public Module UserCode
         filler.DataCols = filed
         filler.Fill()
 
-        cmd.CommandText = "SELECT " & filed & " From {发票} where " & Vars("fil") & "  and 日期<='" & Vars("截止日期") & "'"
+        cmd.CommandText = "SELECT " & filed & " From {发票} where " & Vars("filter") & "  and 日期<='" & Vars("截止日期") & "'"
         dt = cmd.ExecuteReader()
         filler.SourceTable = dt
         filler.SourceCols = filed

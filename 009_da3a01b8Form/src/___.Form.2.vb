@@ -277,7 +277,7 @@ Partial Public Module UserCode
 
     Public Sub TextChanged_b3b9ad79(ByVal e As Foxtable.ControlEventArgs)
         Dim row As Foxtable.Row
-        For Each row In Vars("操作表").Rows
+        For Each row In Vars("录入表").Rows
             row("运费结算地点") = e.Form.Controls("运费结算地点").text
 
         Next row

@@ -247,7 +247,7 @@ Partial Module UserCode
     Public Sub AfterLoad_82af5d36(ByVal e As FormEventArgs)
         Vars("编辑表") = Tables("" & e.Form.Name & "_table1")
 
-        DataTables("计量单位").LoadFilter = Vars("fil")
+        DataTables("计量单位").LoadFilter = Vars("filter")
         DataTables("计量单位").Load(True)
         If Vars("事业部选项") = True Then
             Vars("编辑表").cols("事业部").visible = True

@@ -116,7 +116,7 @@ Public Module UserCode
         GlobalProperties.Vars.Add("事业部", GetType(String))
         '新窗口名称
         GlobalProperties.Vars.Add("窗口名称", GetType(String))
-        GlobalProperties.Vars.Add("filter", GetType(String))
+        GlobalProperties.Vars.Add("filter", GetType(String), "[_Identify] Is Not Null")
         GlobalProperties.Vars.Add("进度", GetType(String))
         GlobalProperties.Vars.Add("行业", GetType(String))
         '录入日期

@@ -92,7 +92,17 @@ Namespace Foxtable
         ''' </summary>
         Public Shared Function Translate(sql As String) As String
             sql = Regex.Replace(sql, "\{([^{}]+)\}", "[$1]")
-            Return Regex.Replace(sql, "#([^#']+)#", Function(m) "'" & ToText(ParseDate(m.Groups(1).Value)) & "'")
+            sql = Regex.Replace(sql, "#([^#']+)#", Function(m) "'" & ToText(ParseDate(m.Groups(1).Value)) & "'")
+            ' A date the code writes in quotes (as CStr gives it) compares as a date, as in Access.
+            Return Regex.Replace(sql, "'(\d{1,2}/\d{1,2}/\d{4}|\d{4}[-/]\d{1,2}[-/]\d{1,2})( \d{1,2}:\d{2}(:\d{2})?)?'", Function(m) "'" & ToText(ParseDate(m.Value.Trim("'"c))) & "'")
+        End Function
+
+        Private Shared ReadOnly Stamp As New Regex("^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}$")
+
+        ' A value read back: a stored date text (of an expression such as Max(日期)) is a date.
+        Private Shared Function Read(v As Object) As Object
+            If TypeOf v Is String AndAlso Stamp.IsMatch(CStr(v)) Then Return ParseDate(CStr(v))
+            Return v
         End Function
 
         Friend Shared Function ParseDate(s As String) As Date
@@ -137,7 +147,7 @@ Namespace Foxtable
                         Dim values(r.FieldCount - 1) As Object
                         For i = 0 To r.FieldCount - 1
                             Try
-                                values(i) = r.GetValue(i)
+                                values(i) = Read(r.GetValue(i))
                             Catch ex As FormatException
                                 values(i) = r.GetString(i)
                             End Try
@@ -160,7 +170,7 @@ Namespace Foxtable
             Using cn = Open(), cmd = cn.CreateCommand()
                 cmd.CommandText = Translate(sql)
                 Dim v = cmd.ExecuteScalar()
-                Return If(v Is DBNull.Value, Nothing, v)
+                Return If(v Is DBNull.Value, Nothing, Read(v))
             End Using
         End Function
 
