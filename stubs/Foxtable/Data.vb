@@ -33,6 +33,7 @@ Namespace Foxtable
                                              End Sub
             AddHandler Me.Base.ColumnChanging, AddressOf OnChanging
             AddHandler Me.Base.ColumnChanged, AddressOf OnChanged
+            AddHandler Me.Base.RowChanged, Sub(s, a) Flush(a.Row)
         End Sub
 
         Public ReadOnly Property BaseTable As System.Data.DataTable
@@ -48,9 +49,14 @@ Namespace Foxtable
             End Get
         End Property
 
+        ' The changes under way: the value each had before, for DataColChanged's OldValue.
+        Private ReadOnly pending As New Dictionary(Of Tuple(Of System.Data.DataRow, String), Object)
+
         Private Sub OnChanging(sender As Object, a As System.Data.DataColumnChangeEventArgs)
             If Loading OrElse a.Column.ColumnName.StartsWith("_") Then Return
             Dim old As Object = a.Row(a.Column)
+            Dim key = Tuple.Create(a.Row, a.Column.ColumnName)
+            pending.Remove(key)
             If New DataRow(Me, a.Row).Locked Then
                 a.ProposedValue = old
                 Return
@@ -59,16 +65,36 @@ Namespace Foxtable
             Dim e As New DataColEventArgs With {.DataTable = Me, .DataRow = New DataRow(Me, a.Row), .DataCol = DataCols(a.Column.ColumnName),
                 .OldValue = Value(old, a.Column), .NewValue = Value(a.ProposedValue, a.Column)}
             Host.Raise(Parts, "DataColChanging", e)
-            If e.Cancel Then a.ProposedValue = old
+            If e.Cancel Then
+                a.ProposedValue = old
+            Else
+                pending(key) = e.OldValue
+            End If
         End Sub
 
-        Private ReadOnly changing As New HashSet(Of String)
+        Private ReadOnly changed As New List(Of Object())
 
         Private Sub OnChanged(sender As Object, a As System.Data.DataColumnChangeEventArgs)
-            If Loading OrElse a.Column.ColumnName.StartsWith("_") OrElse a.Row.RowState = System.Data.DataRowState.Detached Then Return
-            Dim e As New DataColEventArgs With {.DataTable = Me, .DataRow = New DataRow(Me, a.Row), .DataCol = DataCols(a.Column.ColumnName),
-                .NewValue = Value(a.ProposedValue, a.Column)}
-            Host.Raise(Parts, "DataColChanged", e)
+            Dim key = Tuple.Create(a.Row, a.Column.ColumnName)
+            If Not pending.ContainsKey(key) Then Return
+            changed.Add({a.Row, a.Column.ColumnName, pending(key)})
+            pending.Remove(key)
+        End Sub
+
+        ' Raises DataColChanged for a row's changes once the row holds them (after the change is
+        ' complete, so Compute and Select already see the new value).
+        Friend Sub Flush(row As System.Data.DataRow)
+            Dim i = changed.FindIndex(Function(c) c(0) Is row)
+            While i >= 0
+                Dim c = changed(i)
+                changed.RemoveAt(i)
+                If row.RowState <> System.Data.DataRowState.Detached AndAlso row.RowState <> System.Data.DataRowState.Deleted Then
+                    Dim col = Base.Columns(CStr(c(1)))
+                    Host.Raise(Parts, "DataColChanged", New DataColEventArgs With {.DataTable = Me, .DataRow = New DataRow(Me, row), .DataCol = DataCols(col.ColumnName),
+                        .OldValue = c(2), .NewValue = Value(row(col), col)})
+                End If
+                i = changed.FindIndex(Function(x) x(0) Is row)
+            End While
         End Sub
 
         ''' <summary>A stored value as the code reads it: Nothing for a null, "" for a null text.</summary>
@@ -239,6 +265,7 @@ Namespace Foxtable
             Set(value As Object)
                 Dim c = Column(col)
                 Base(c) = DataTable.ToStored(value, c)
+                DataTable.Flush(Base)
             End Set
         End Property
 

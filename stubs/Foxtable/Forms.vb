@@ -110,6 +110,15 @@ Namespace Foxtable.WinForm
                                                  If f.timer IsNot Nothing Then f.timer.Stop()
                                                  f.Raise(Def.@AfterClose, New Object())
                                              End Sub
+                For Each kind In {"Click", "DoubleClick", "MouseEnter"}
+                    Dim handler = Def.Attribute(kind)?.Value
+                    If handler Is Nothing Then Continue For
+                    Select Case kind
+                        Case "Click" : AddHandler _base.Click, Sub() f.Raise(handler, f)
+                        Case "DoubleClick" : AddHandler _base.DoubleClick, Sub() f.Raise(handler, f)
+                        Case "MouseEnter" : AddHandler _base.MouseEnter, Sub() f.Raise(handler, f)
+                    End Select
+                Next
                 If Def.@TimerTick IsNot Nothing Then
                     timer = New SWF.Timer With {.Interval = CInt(If(Def.@interval, "1000"))}
                     AddHandler timer.Tick, Sub() f.Raise(Def.@TimerTick, New Object())
@@ -347,6 +356,7 @@ Namespace Foxtable.WinForm
                 Case Else : c = New TextBox()
             End Select
             c.Setup(f, x)
+            If x.@list IsNot Nothing Then c.Fill(x.@list)
             If Not TypeOf c Is Button AndAlso Not TypeOf c Is Label AndAlso Not TypeOf c Is GroupBox AndAlso Not TypeOf c Is CheckBox AndAlso Not TypeOf c Is RadioButton Then
                 parent.Add(New SWF.Label With {.Text = If(x.@label, x.@name), .AutoSize = True, .Margin = New SWF.Padding(6, 8, 0, 0)})
             End If
@@ -371,13 +381,24 @@ Namespace Foxtable.WinForm
                                                                  Dim e = f.Raise(handler, me1)
                                                                  If CType(e, FormEventArgs).Cancel Then ev.Cancel = True
                                                              End Sub
-                    Case Else : c.BindEvent(a.Name.LocalName, handler)
+                    Case Else
+                        ' Event attributes are capitalised (Click, AfterSelectNode ...); the others (name, text, var ...) are not.
+                        If Char.IsUpper(a.Name.LocalName(0)) Then c.BindEvent(a.Name.LocalName, handler)
                 End Select
             Next
             Return c
         End Function
 
         Friend Overridable Sub Setup(f As Form, x As XElement)
+        End Sub
+
+        ' list="table.column": the items are the column's values in the table's loaded rows.
+        Friend Sub Fill(list As String)
+            Dim p = list.Split("."c)
+            Dim items = CType(BaseControl.GetType().GetProperty("Items").GetValue(BaseControl), IList)
+            For Each v In GlobalProperties.DataTables(p(0)).GetUniqueValues("", p(1))
+                items.Add(v)
+            Next
         End Sub
 
         ''' <summary>Binds the control's value to a Vars entry or to a column of a table's current row.</summary>
@@ -791,7 +812,10 @@ Namespace Foxtable.WinForm
         Private _table As Foxtable.Table
 
         Friend Overrides Sub Setup(f As Form, x As XElement)
-            Dim source = GlobalProperties.DataTables(If(x.@source, "临时表"))
+            Dim name = If(x.@source, "临时表")
+            ' A builder's result (统计表1 ...) is an empty table until it is built.
+            If Not GlobalProperties.DataTables.Contains(name) Then GlobalProperties.DataTables.Put(New DataTable(name))
+            Dim source = GlobalProperties.DataTables(name)
             Dim parts = If(x.@events Is Nothing, source.Parts, x.@events.Split({" "c}, StringSplitOptions.RemoveEmptyEntries))
             _table = GlobalProperties.Tables.Put(New Foxtable.Table(f.Name & "_" & x.@name, source, parts))
             If x.@cols IsNot Nothing Then

@@ -111,6 +111,7 @@ Namespace Foxtable
         ''' <summary>Starts editing a cell: PrepareEdit may refuse it; a drop-down form opens.</summary>
         Public Function BeginEdit(row As Row, col As Col) As Boolean
             GlobalProperties.CurrentTable = Table
+            If row.Index >= 0 AndAlso Table.Position <> row.Index Then Table.Position = row.Index
             If Raise("PrepareEdit", New RowColEventArgs With {.Row = row, .Col = col}) Then Return True
             If col.DropForm <> "" Then
                 Dim f = GlobalProperties.Forms(col.DropForm)

@@ -469,7 +469,18 @@ Namespace Foxtable
             End Set
         End Property
 
-        Public Property AllowEdit As Boolean = True
+        Private _allowEdit As Boolean = True
+
+        Public Property AllowEdit As Boolean
+            Get
+                Return _allowEdit
+            End Get
+            Set(value As Boolean)
+                _allowEdit = value
+                If Table.Grid IsNot Nothing Then Table.Grid.Build()
+            End Set
+        End Property
+
         ''' <summary>The drop-down form the cell editor shows (e.g. 万年历).</summary>
         Public Property DropForm As String = ""
         ''' <summary>True where a button in the cell raises CellButtonClick.</summary>
