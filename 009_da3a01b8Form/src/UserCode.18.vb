@@ -212,9 +212,9 @@ Partial Public Module UserCode
     End Sub
     '= TextChanged_6fab8d38 条件改变
     Public Sub TextChanged_6fab8d38(ByVal e As ControlEventArgs)
-        ' 年 and 月 text are joined with nothing between to match [年月]. Quotes are doubled for the
+        ' 年 and 月 text are joined with nothing between to match [录入年月]. Quotes are doubled for the
         ' filter literal.
-        Vars("父表dt").LoadFilter = "[单据类型] = '" & Vars("单据类型") & "' and " & Vars("filter") & " And [年月]='" & Replace(CStr(e.Form.Controls("年").text), "'", "''") & "" & Replace(CStr(e.Form.Controls("月").text), "'", "''") & "'"
+        Vars("父表dt").LoadFilter = "[单据类型] = '" & Vars("单据类型") & "' and " & Vars("filter") & " And [录入年月]='" & Replace(CStr(e.Form.Controls("年").text), "'", "''") & "" & Replace(CStr(e.Form.Controls("月").text), "'", "''") & "'"
         Vars("父表dt").Load()
         Vars("父表t").sort = "单据编号"
     End Sub

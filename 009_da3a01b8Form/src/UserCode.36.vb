@@ -225,8 +225,8 @@ Partial Public Module UserCode
 
     Public Sub TextChanged_fea34750(ByVal e As Foxtable.ControlEventArgs)
         With Vars("父表dt")
-            ' 录入年月 is matched as the year text and month text joined by one space.
-            .LoadFilter = "[单据类型] = '" & Vars("单据类型") & "' and " & Vars("filter") & " And [录入年月]='" & Convert.ToString(e.Form.Controls("年").text).Replace("'", "''") & " " & Convert.ToString(e.Form.Controls("月").text).Replace("'", "''") & "'"
+            ' 录入年月 is matched as the year text and month text joined with no separator.
+            .LoadFilter = "[单据类型] = '" & Vars("单据类型") & "' and " & Vars("filter") & " And [录入年月]='" & Convert.ToString(e.Form.Controls("年").text).Replace("'", "''") & "" & Convert.ToString(e.Form.Controls("月").text).Replace("'", "''") & "'"
             .Load()
 
         End With

@@ -95,7 +95,7 @@ Partial Public Module UserCode
 
         times = Year(dr("录入日期")) & CStr(Month(dr("录入日期"))).PadLeft(2, "0"c)
         dr("录入年月") = times
-        b.CommandText = "Select Max(单据序号) From {" & Vars.Var("父表t").name & "} Where 单据类型 = '" & dr("单据类型") & " ' And " & Vars.Var("filter") & " And 录入年月='" & times & "'"
+        b.CommandText = "Select Max(单据序号) From {" & Vars.Var("父表t").name & "} Where 单据类型 = '" & dr("单据类型") & "' And " & Vars.Var("filter") & " And 录入年月='" & times & "'"
         sel = b.ExecuteScalar()
         If sel = 0 Then
             dr("单据序号") = times & "00001"
@@ -104,7 +104,7 @@ Partial Public Module UserCode
         End If
         dr("单据编号") = "销售定价" & dr("单据序号")
 
-        DataTables("数据库").LoadFilter = "公司名称 is null"
+        DataTables("数据库").LoadFilter = "[_Identify] is null"
         DataTables("数据库").Load(True)
         fil = New Filler
         fil.SourceTable = DataTables("统计表1")

@@ -227,6 +227,11 @@ Namespace Foxtable
 
         Public Sub Fill()
             Dim src = Cols(SourceCols, SourceTable), dst = Cols(If(DataCols, SourceCols), DataTable)
+            ' No columns given: the source's columns fill the target's columns of the same name.
+            If String.IsNullOrEmpty(SourceCols) AndAlso String.IsNullOrEmpty(DataCols) Then
+                src = src.Where(Function(c) DataTable.DataCols.Contains(c)).ToArray()
+                dst = src
+            End If
             Dim seen As New HashSet(Of String)
             If ExcludeExistValue Then
                 For Each r In DataTable.DataRows
@@ -239,7 +244,7 @@ Namespace Foxtable
                 seen.Add(k)
                 Dim n = DataTable.AddNew()
                 For i = 0 To Math.Min(src.Length, dst.Length) - 1
-                    n(dst(i)) = r(src(i))
+                    If Not r.IsNull(src(i)) Then n(dst(i)) = r(src(i))
                 Next
             Next
         End Sub

@@ -168,6 +168,11 @@ Namespace Foxtable.WinForm
             If Opened Then _base.Close()
         End Sub
 
+        ''' <summary>Clicks the form itself (not one of its controls) as the user does.</summary>
+        Public Sub PerformClick()
+            If Def IsNot Nothing Then Raise(Def.@Click, Me)
+        End Sub
+
         Friend Sub Dispose()
             If _base IsNot Nothing Then
                 If timer IsNot Nothing Then timer.Stop()
@@ -830,6 +835,7 @@ Namespace Foxtable.WinForm
             For Each c In (x.@buttons & "").Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
                 _table.Cols(c).ButtonVisible = True
             Next
+            If x.@parent IsNot Nothing Then _table.LinkTo(GlobalProperties.Tables(x.@parent.Split("."c)(0)), x.@parent.Split("."c)(1))
             Dim grid As New TableGrid(_table) With {.Width = 780, .Height = 300}
             Init(f, grid, x)
         End Sub

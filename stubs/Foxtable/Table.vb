@@ -107,13 +107,35 @@ Namespace Foxtable
 
         Public Property Filter As String
             Get
-                Return View.RowFilter
+                Return If(ParentTable Is Nothing, View.RowFilter, userFilter)
             End Get
             Set(value As String)
-                View.RowFilter = value
+                userFilter = value
+                If ParentTable Is Nothing Then View.RowFilter = value Else ShowChildren()
                 Subtotals.Clear()
             End Set
         End Property
+
+        ' A form grid over the lines of a parent table's current row (parent="表.列" in forms.xml):
+        ' the host shows the rows whose key column matches it and gives a row added here that key.
+        Friend ParentTable As Table
+        Friend ParentKey As String
+        Private userFilter As String = ""
+
+        Friend Sub LinkTo(parent As Table, key As String)
+            ParentTable = parent
+            ParentKey = key
+            AddHandler parent.Binding.CurrentChanged, Sub() ShowChildren()
+            AddHandler parent.Binding.ListChanged, Sub() ShowChildren()
+            ShowChildren()
+        End Sub
+
+        Private Sub ShowChildren()
+            Dim p = ParentTable.Current
+            Dim f = "[" & ParentKey & "] = '" & If(p Is Nothing, "", CStr(p(ParentKey) & "").Replace("'", "''")) & "'"
+            If userFilter <> "" Then f = "(" & f & ") And (" & userFilter & ")"
+            If View.RowFilter <> f Then View.RowFilter = f
+        End Sub
 
         Public Property Sort As String
             Get
@@ -176,6 +198,7 @@ Namespace Foxtable
             Dim r As DataRow = Nothing
             For i = 1 To count
                 r = dt.AddNew()
+                If ParentTable IsNot Nothing AndAlso ParentTable.Current IsNot Nothing Then r(ParentKey) = ParentTable.Current(ParentKey)
             Next
             Dim p = FindRow(r)
             If p >= 0 Then Position = p
