@@ -48,7 +48,7 @@ Partial Public Module UserCode
             com.CommandText = "Select * From {合同名称} where " & Vars("filter") & ""
 
         Else
-            com.CommandText = "Select * From {" & Vars("编辑名称") & "} where " & Vars("filter") & ""
+            com.CommandText = "Select * From {" & Vars("窗口名称") & "} where " & Vars("filter") & ""
         End If
         Dim dt As Foxtable.DataTable = com.ExecuteReader()
         Dim fl As New Filler()

@@ -97,6 +97,8 @@ Namespace Foxtable.RibbonMenu
 
         ''' <summary>A click on a button: its Click handler gets e.Button.</summary>
         Public Shared Sub Click(item As RibbonItem)
+            ' The entries of a disabled menu are greyed out: they take no click.
+            If item.Def.Parent.Name.LocalName = "menu" AndAlso Not ItemOf(item.Def.Parent).Enabled Then Return
             If item.Enabled AndAlso item.Def.@Click IsNot Nothing Then Host.Raise(Part, item.Def.@Click, New RibbonButtonEventArgs With {.Button = CType(item, RibbonButton)})
         End Sub
 

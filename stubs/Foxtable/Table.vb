@@ -47,9 +47,10 @@ Namespace Foxtable
         Public Sub New(name As String, source As DataTable, Optional parts As String() = Nothing)
             Me.Name = name
             Me.Parts = If(parts, source.Parts)
+            DataSource = source
+            ' Binding the grid to its source is no move of the current row: the grid events start after.
             AddHandler Binding.PositionChanged, Sub() Host.Raise(Me.Parts, "PositionChanged", New TableEventArgs With {.Table = Me})
             AddHandler Binding.CurrentChanged, Sub() Host.Raise(Me.Parts, "CurrentChanged", New TableEventArgs With {.Table = Me})
-            DataSource = source
         End Sub
 
         Public ReadOnly Property DataTable As DataTable
