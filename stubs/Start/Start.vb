@@ -15,6 +15,12 @@ Module Start
             If a.StartsWith("--drive=") Then drive = IO.Path.GetFullPath(a.Substring(8))
         Next
         System.Windows.Forms.Application.EnableVisualStyles()
+        ' An error in a handler is reported in the host's output, and the program goes on.
+        System.Windows.Forms.Application.SetUnhandledExceptionMode(System.Windows.Forms.UnhandledExceptionMode.CatchException)
+        AddHandler System.Windows.Forms.Application.ThreadException, Sub(s, e)
+                                                                      Console.Error.WriteLine(e.Exception)
+                                                                      Foxtable.Host.Trace("出错: " & e.Exception.Message)
+                                                                  End Sub
         Foxtable.Host.Open(project, user, drive)
         System.Windows.Forms.Application.Run(Foxtable.MainWindow.Build())
     End Sub
