@@ -101,7 +101,13 @@ Namespace Foxtable.WinForm
                     Control.Create(Me, x, panel.Controls, list)
                 Next
                 Dim f = Me
-                AddHandler _base.Load, Sub() f.Raise(Def.@AfterLoad, New Object())
+                AddHandler _base.Load, Sub()
+                                           Try
+                                               f.Raise(Def.@AfterLoad, New Object())
+                                           Catch ex As Exception
+                                               f.loadError = ex
+                                           End Try
+                                       End Sub
                 AddHandler _base.FormClosing, Sub(s, a)
                                                   Dim e = f.Raise(Def.@BeforeClose, New Object())
                                                   If e IsNot Nothing AndAlso CType(e, FormEventArgs).Cancel Then a.Cancel = True
@@ -155,13 +161,18 @@ Namespace Foxtable.WinForm
                 f.StartPosition = SWF.FormStartPosition.Manual
                 f.Location = New System.Drawing.Point(x, y)
             End If
+            loadError = Nothing
             If Modal Then
                 f.ShowDialog()
                 f.Dispose()
             Else
                 f.Show()
             End If
+            ' An error in AfterLoad reaches the caller of Open, as an error of the handler that opened the form.
+            If loadError IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(loadError).Throw()
         End Sub
+
+        Private loadError As Exception
 
         ''' <summary>Closes the form, raising BeforeClose (which may cancel) and AfterClose.</summary>
         Public Sub Close()
