@@ -148,13 +148,6 @@ Partial Module UserCode
         Dim s As String
         Dim c2 As Integer
 
-        ' Pads the entry table with blank rows up to 每页行数 so the last row can carry the totals.
-        ' For example, 7 rows at 10 per page adds 3 rows, and the last one becomes 合计.
-        nt.AddNew(Vars("每页行数") - nt.Rows.Count)
-        r = nt.Rows(nt.Rows.Count - 1)
-        r.Item("科目名称") = "合计"
-        r.Item("数量") = nt.Compute("sum(数量)")
-        r.Item("金额") = nt.Compute("sum(金额)")
         '设置页边距
         pd.pagesetting.TopMargin = 35
         pd.pagesetting.BottomMargin = 160
@@ -176,6 +169,13 @@ Partial Module UserCode
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Exit Sub
         End If
+        ' Pads the entry table with blank rows up to 每页行数 so the last row can carry the totals.
+        ' For example, 7 rows at 10 per page adds 3 rows, and the last one becomes 合计.
+        nt.AddNew(Vars("每页行数") - nt.Rows.Count)
+        r = nt.Rows(nt.Rows.Count - 1)
+        r.Item("科目名称") = "合计"
+        r.Item("数量") = nt.Compute("sum(数量)")
+        r.Item("金额") = nt.Compute("sum(金额)")
         '循环生成明细表格
         For i = 0 To Math.Ceiling(nt.Rows.Count(True) / c2) - 1
             d = 0

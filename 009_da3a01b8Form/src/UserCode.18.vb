@@ -13,13 +13,6 @@ Partial Public Module UserCode
         Dim tab1 As New RenderTable
         Dim logoRenderText As New RenderText
         Dim rt4 As New RenderText
-        ' Pads the table with blank rows up to the rows-per-page count, so the last row becomes
-        ' the total row and the page is filled.
-        t.AddNew(Vars("每页行数") - t.Rows.Count)
-        Dim r As Row = t.Rows(t.Rows.Count - 1)
-        r("科目名称") = "合计"
-        r("数量") = t.Compute("sum(数量)")
-        r("金额") = t.Compute("sum(金额)")
         '设置上下边距
         doc.PageSetting.TopMargin = 35
         doc.PageSetting.BottomMargin = 160
@@ -41,6 +34,13 @@ Partial Public Module UserCode
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Return
         End If
+        ' Pads the table with blank rows up to the rows-per-page count, so the last row becomes
+        ' the total row and the page is filled.
+        t.AddNew(Vars("每页行数") - t.Rows.Count)
+        Dim r As Row = t.Rows(t.Rows.Count - 1)
+        r("科目名称") = "合计"
+        r("数量") = t.Compute("sum(数量)")
+        r("金额") = t.Compute("sum(金额)")
         '遍历所有行创建每页
         Dim r1 As Integer
         ' Page count is rows divided by rows per page, rounded up. For example, 25 rows at 10 per

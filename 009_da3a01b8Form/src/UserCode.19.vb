@@ -193,12 +193,6 @@ Partial Public Module UserCode
         Dim rt1 As New C1.C1Preview.RenderText    '建立打印内容
         Dim rt0 As New C1.C1Preview.RenderText    '建立打印内容
 
-        ' Pads the table up to 每页行数 rows; the last row then becomes the 合计 row.
-        t.AddNew(Vars("每页行数") - t.Rows.Count)
-        Dim r As Foxtable.Row = t.Rows(t.Rows.Count - 1)
-        r("科目名称") = "合计"
-        r("数量") = t.Compute("sum(数量)")
-        r("金额") = t.Compute("sum(金额)")
         '设置页边距
         p.pagesetting.TopMargin = 35
         p.pagesetting.BottomMargin = 160
@@ -221,6 +215,12 @@ Partial Public Module UserCode
             Exit Sub
 
         End If
+        ' Pads the table up to 每页行数 rows; the last row then becomes the 合计 row.
+        t.AddNew(Vars("每页行数") - t.Rows.Count)
+        Dim r As Foxtable.Row = t.Rows(t.Rows.Count - 1)
+        r("科目名称") = "合计"
+        r("数量") = t.Compute("sum(数量)")
+        r("金额") = t.Compute("sum(金额)")
 
         For n As Integer = 0 To Math.Ceiling(t.Rows.Count(True) / per) - 1
             Dim i As Integer = 0

@@ -12,11 +12,6 @@ Partial Public Module UserCode
         Dim rendertext1 As New C1.C1Preview.RenderText
         Dim rendertext As New C1.C1Preview.RenderText
 
-        录入表.addnew(GlobalProperties.Vars.Var("每页行数") - 录入表.Rows.Count)
-        Dim totalrow As Row = 录入表.Rows(录入表.Rows.Count - 1)
-        totalrow("科目名称") = "合计"
-        totalrow("数量") = 录入表.compute("sum(数量)")
-        totalrow("金额") = 录入表.compute("sum(金额)")
 
         doc.PageSetting.TopMargin = 35
         doc.PageSetting.BottomMargin = 160
@@ -36,6 +31,11 @@ Partial Public Module UserCode
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Exit Sub
         End If
+        录入表.addnew(GlobalProperties.Vars.Var("每页行数") - 录入表.Rows.Count)
+        Dim totalrow As Row = 录入表.Rows(录入表.Rows.Count - 1)
+        totalrow("科目名称") = "合计"
+        totalrow("数量") = 录入表.compute("sum(数量)")
+        totalrow("金额") = 录入表.compute("sum(金额)")
         For q As Integer = 0 To Math.Ceiling(录入表.Rows.Count(True) / PerRowCount) - 1
             childcol = 0
 

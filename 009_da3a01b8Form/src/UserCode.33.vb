@@ -156,13 +156,6 @@ Partial Public Module UserCode
         '页头部分定义
         Dim hd As New C1.C1Preview.RenderText()
         Dim hd2 As New C1.C1Preview.RenderText()
-        ' Pad the table to 每页行数 rows. The last row then becomes the totals row, and the sums run
-        ' while it is still blank.
-        ftable.AddNew(Vars!每页行数 - ftable.Rows.Count)
-        Dim curRow As Foxtable.Row = ftable.Rows(ftable.Rows.Count - 1)
-        curRow("科目名称") = "合计"
-        curRow("数量") = ftable.Compute("sum(数量)")
-        curRow("金额") = ftable.Compute("sum(金额)")
         doc.PageSetting.TopMargin = 35          '上边距
         doc.PageSetting.BottomMargin = 160   '下边距
         '设定横向打印
@@ -182,6 +175,13 @@ Partial Public Module UserCode
         If rowsPerPage = 0 Or sRow("行高") = 0 Then     '判断行数和行高是否为0
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
         Else
+            ' Pad the table to 每页行数 rows. The last row then becomes the totals row, and the sums run
+            ' while it is still blank.
+            ftable.AddNew(Vars!每页行数 - ftable.Rows.Count)
+            Dim curRow As Foxtable.Row = ftable.Rows(ftable.Rows.Count - 1)
+            curRow("科目名称") = "合计"
+            curRow("数量") = ftable.Compute("sum(数量)")
+            curRow("金额") = ftable.Compute("sum(金额)")
             ' Pages = ceiling(visible rows / rows per page). For example, 25 rows at 10 per page
             ' gives 3 pages.
             For k As Integer = 0 To Math.Ceiling(ftable.Rows.Count(True) / rowsPerPage) - 1

@@ -29,14 +29,6 @@ Partial Public Module UserCode
         cr = New RenderTable()
         cr_title_This = New RenderText()
         cr_title_Com = New RenderText
-        ' Adds rows until the grid holds 每页行数 rows, then turns the last one into the totals row.
-        t.AddNew(Vars("每页行数") - t.Rows.Count)
-        r = t.Rows(t.Rows.Count - 1)
-        r.Item("科目名称") = "合计"
-        ' The sums run while this row's own 数量 and 金额 are still empty, so it does not count
-        ' itself.
-        r.Item("数量") = t.Compute("sum(数量)")
-        r.Item("金额") = t.Compute("sum(金额)")
 
         doc.PageSetting.TopMargin = 35 '设置距纸上边距
         doc.PageSetting.BottomMargin = 160 '设置距纸下边距
@@ -54,6 +46,14 @@ Partial Public Module UserCode
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Return
         End If
+        ' Adds rows until the grid holds 每页行数 rows, then turns the last one into the totals row.
+        t.AddNew(Vars("每页行数") - t.Rows.Count)
+        r = t.Rows(t.Rows.Count - 1)
+        r.Item("科目名称") = "合计"
+        ' The sums run while this row's own 数量 and 金额 are still empty, so it does not count
+        ' itself.
+        r.Item("数量") = t.Compute("sum(数量)")
+        r.Item("金额") = t.Compute("sum(金额)")
 
         ' One pass per page. Example: 25 visible rows at 10 per page gives Ceiling(2.5) = 3, so w
         ' runs 0 to 2.

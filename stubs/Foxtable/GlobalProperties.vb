@@ -248,41 +248,33 @@ Namespace Foxtable
             Dim digits = "零壹贰叁肆伍陆柒捌玖"
             Dim units = {"", "拾", "佰", "仟"}
             Dim groups = {"", "万", "亿", "万亿"}
-            Dim amount = Math.Round(Math.Abs(CDbl(If(value, 0))), 2)
-            Dim fen = CLng(Math.Round(amount * 100)) Mod 100
-            Dim whole = CLng(Math.Floor(Math.Round(amount * 100) / 100))
-            Dim s = ""
-            If whole > 0 Then
-                Dim g = 0, zero = False
-                While whole > 0
-                    Dim part = whole Mod 10000, t = ""
-                    For i = 0 To 3
-                        Dim d = CInt((part \ CLng(10 ^ i)) Mod 10)
-                        If d = 0 Then
-                            If t <> "" AndAlso Not t.StartsWith("零") Then t = "零" & t
-                        Else
-                            t = digits(d) & units(i) & t
-                        End If
-                    Next
-                    If part > 0 Then
-                        If zero AndAlso s <> "" AndAlso Not s.StartsWith("零") Then s = "零" & s
-                        s = t & groups(g) & s
-                        zero = part < 1000
-                    Else
-                        zero = True
-                    End If
-                    whole \= 10000
-                    g += 1
-                End While
-                s &= "元"
+            Dim cents = CLng(Math.Round(Math.Abs(CDbl(If(value, 0))) * 100, MidpointRounding.AwayFromZero))
+            Dim whole = (cents \ 100).ToString(), fen = CInt(cents Mod 100)
+            Dim s = "", zero = False
+            ' Digits from the highest: a run of zeros inside the number is read as one 零, and a
+            ' group (万, 亿) is named when any of its four digits is not zero.
+            For i = 0 To whole.Length - 1
+                Dim d = AscW(whole(i)) - AscW("0"c), pos = whole.Length - 1 - i
+                If d = 0 Then
+                    zero = True
+                Else
+                    If zero AndAlso s <> "" Then s &= "零"
+                    zero = False
+                    s &= digits(d) & units(pos Mod 4)
+                End If
+                If pos Mod 4 = 0 AndAlso pos > 0 AndAlso whole.Substring(Math.Max(0, i - 3), Math.Min(4, i + 1)).Trim("0"c) <> "" Then s &= groups(pos \ 4)
+            Next
+            If s <> "" Then s &= "元"
+            If fen = 0 Then
+                s = If(s = "", "零元", s) & "整"
+            Else
+                If fen \ 10 > 0 Then
+                    s &= digits(fen \ 10) & "角"
+                ElseIf s <> "" Then
+                    s &= "零"
+                End If
+                If fen Mod 10 > 0 Then s &= digits(fen Mod 10) & "分"
             End If
-            If fen = 0 Then Return If(s = "", "零元整", s & "整")
-            If fen \ 10 > 0 Then
-                s &= digits(fen \ 10) & "角"
-            ElseIf s <> "" Then
-                s &= "零"
-            End If
-            If fen Mod 10 > 0 Then s &= digits(fen Mod 10) & "分"
             Return If(CDbl(If(value, 0)) < 0, "负", "") & s
         End Function
     End Class

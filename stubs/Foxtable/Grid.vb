@@ -85,6 +85,8 @@ Namespace Foxtable
 
         ''' <summary>Selects a block of cells as the user does with the mouse (row and Cols indexes).</summary>
         Public Sub SelectCells(top As Integer, left As Integer, bottom As Integer, right As Integer)
+            ' The current row moves first: moving it later would make its cell the whole selection.
+            If top < Table.Rows.Count Then Table.Position = top
             ClearSelection()
             For r = top To bottom
                 For c = left To right
@@ -94,7 +96,6 @@ Namespace Foxtable
             Next
             Table.TopRow = top : Table.BottomRow = bottom : Table.LeftCol = left : Table.RightCol = right
             Table.ColSel = left : Table.RowSel = top
-            If top < Table.Rows.Count Then Table.Position = top
             GlobalProperties.CurrentTable = Table
         End Sub
 

@@ -201,6 +201,7 @@ Namespace Foxtable
                 r = dt.AddNew()
                 If ParentTable IsNot Nothing AndAlso ParentTable.Current IsNot Nothing Then r(ParentKey) = ParentTable.Current(ParentKey)
             Next
+            If r Is Nothing Then Return Nothing
             Dim p = FindRow(r)
             If p >= 0 Then Position = p
             Return New Row(Me, r.Base)
