@@ -46,6 +46,7 @@ Public Class DocumentTests
         Dim f = Forms(form)
         Assert.True(f.Opened)
         Ctl(f, If(form = "工业单据", "录入年", "年")).Text = year
+        Ctl(f, If(form = "工业单据", "录入月", "月")).Text = ""
         Ctl(f, If(form = "工业单据", "录入月", "月")).Text = month
         Return f
     End Function
@@ -110,6 +111,25 @@ Public Class DocumentTests
                    Assert.Equal({"销售合同1"}, Nos("房产单据_Table1"))
                    Ctl(f, "下张").PerformClick()
                    Assert.Equal({"2号楼", "5号楼"}, lines.Rows.Cast(Of Row).Select(Function(r) CStr(r("房产名称"))).ToArray())
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub D2_HandoverSaveDropsLinesWithoutUnitAndKeepsTheNewLine()
+        Ui.Run(Sub()
+                   Typed("销售交房1", "销售交房", #11/5/2011#, "1号楼")
+                   Dim f = Open("销售交房", "房产交房", "2011", "11")
+                   Ctl(f, "首张").PerformClick()
+                   Ctl(f, "增加行").PerformClick()
+                   Ctl(f, "增加行").PerformClick()
+                   Dim lines = Tables("房产交房_Table1")
+                   lines.Rows(1)("房产名称") = "2号楼"
+                   Fill(lines.Rows(1), #11/5/2011#)
+                   Ctl(f, "保存").PerformClick()
+                   Assert.Equal("保存成功!", Ui.Messages.Last())
+                   Ctl(f, "首张").PerformClick()
+                   Assert.Equal({"销售交房1", "销售交房1"}, Nos("房产交房_Table1"))
+                   Assert.Equal("2号楼", lines.Rows(1)("房产名称"))
                End Sub)
     End Sub
 
@@ -215,6 +235,17 @@ Public Class DocumentTests
                    Assert.Equal("单位名称:甲公司", Ctl(info, "单位名称").Text)
                    Ctl(info, "选择单位").PerformClick()
                    Assert.Equal({"本月只有一张单据", "金额为空,单据信息失败!", "先输入日期!"}, Ui.Messages)
+                   f.Close()
+                   Typed("采购入库1", "采购入库", #11/5/2011#, "1号楼")
+                   Dim g = Open("采购入库", "工业单据", "2011", "11")
+                   Ctl(g, "首张").PerformClick()
+                   Ui.WhenOpen("更改_合同名称", Sub(c) Ctl(c, "合同名称").Text = "合同2")
+                   Ctl(g, "更改合同").PerformClick()
+                   Assert.Equal("合同2", Tables("工业单据_Table1").Rows(0)("合同名称"))
+                   Assert.Equal("人民币", Tables("工业单据_Table1").Rows(0)("币种"))
+                   Tables("主表").Current("审核") = "张三"
+                   Ctl(g, "更改合同").PerformClick()
+                   Assert.Equal("已审核,不能更改!", Ui.Messages.Last())
                End Sub)
     End Sub
 

@@ -156,12 +156,16 @@ Namespace Foxtable
 
         ''' <summary>Deletes the loaded rows that fit the filter, in the data source too.</summary>
         Public Sub DeleteFor(Optional filter As String = "")
-            For Each r In Base.Select(filter).ToList()
+            Dim gone = Base.Select(filter).ToList()
+            For Each r In gone
                 r("_Locked") = False
                 r.Delete()
             Next
             If Stored Then Database.Save(Me, True)
-            Base.AcceptChanges()
+            ' Only the deletions are done; the table's other unsaved changes wait for its Save.
+            For Each r In gone
+                If r.RowState = System.Data.DataRowState.Deleted Then r.AcceptChanges()
+            Next
         End Sub
 
         Public Sub ReplaceFor(col As String, value As Object, Optional filter As String = "")

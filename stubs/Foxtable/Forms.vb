@@ -263,6 +263,7 @@ Namespace Foxtable.WinForm
             c.Name = x.@name
             If x.@text IsNot Nothing Then c.Text = x.@text
             If x.@visible = "false" Then c.Visible = False
+            shown = x.@visible <> "false"
             If x.@enabled = "false" Then c.Enabled = False
         End Sub
 
@@ -291,13 +292,16 @@ Namespace Foxtable.WinForm
             End Set
         End Property
 
+        ' Whether the control shows on its form (the WinForms Visible is False while the form is hidden).
+        Private shown As Boolean
+
         Public Property Visible As Boolean
             Get
-                Return Def.@visible <> "false"
+                Return shown
             End Get
             Set(value As Boolean)
                 BaseControl.Visible = value
-                Def.SetAttributeValue("visible", If(value, Nothing, "false"))
+                shown = value
             End Set
         End Property
 
@@ -579,6 +583,9 @@ Namespace Foxtable.WinForm
         Friend Overrides Sub Setup(f As Form, x As XElement)
             Init(f, New SWF.ComboBox With {.Width = 140}, x)
             If x.@items IsNot Nothing Then ComboList = x.@items
+            Dim me1 = Me
+            AddHandler Box.TextChanged, Sub() me1.shownText = me1.Box.Text
+            AddHandler Box.SelectedIndexChanged, Sub() me1.Changed()
         End Sub
 
         Private ReadOnly Property Box As SWF.ComboBox
@@ -586,6 +593,24 @@ Namespace Foxtable.WinForm
                 Return CType(BaseControl, SWF.ComboBox)
             End Get
         End Property
+
+        Public Overrides Property Text As String
+            Get
+                Return Box.Text
+            End Get
+            Set(value As String)
+                Box.Text = value
+                Changed()
+            End Set
+        End Property
+
+        ' Mono's ComboBox does not report every change of its text (an item picked, or typed, anew
+        ' after other text): the change is reported here as the host's box reports it.
+        Private shownText As String = ""
+
+        Private Sub Changed()
+            If Box.Text <> shownText Then GetType(SWF.Control).GetMethod("OnTextChanged", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Box, {EventArgs.Empty})
+        End Sub
 
         ''' <summary>The list to pick from, as "a|b|c".</summary>
         Public Property ComboList As String
