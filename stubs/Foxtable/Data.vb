@@ -147,7 +147,11 @@ Namespace Foxtable
             End Try
             NextId = Math.Max(NextId, Database.NextId(Name))
             GlobalProperties.Tables.Refresh(Me)
+            RaiseEvent Loaded()
         End Sub
+
+        ''' <summary>The rows were loaded anew (lists over a column show them).</summary>
+        Friend Event Loaded()
 
         Public Sub Save()
             If Stored Then Database.Save(Me)

@@ -412,13 +412,19 @@ Namespace Foxtable.WinForm
         Friend Overridable Sub Setup(f As Form, x As XElement)
         End Sub
 
-        ' list="table.column": the items are the column's values in the table's loaded rows.
+        ' list="table.column": the items are the column's values in the table's loaded rows (anew when it loads).
         Friend Sub Fill(list As String)
             Dim p = list.Split("."c)
+            Dim dt = GlobalProperties.DataTables(p(0)), c = BaseControl
             Dim items = CType(BaseControl.GetType().GetProperty("Items").GetValue(BaseControl), IList)
-            For Each v In GlobalProperties.DataTables(p(0)).GetUniqueValues("", p(1))
-                items.Add(v)
-            Next
+            Dim show = Sub()
+                           items.Clear()
+                           For Each v In dt.GetUniqueValues("", p(1))
+                               items.Add(v)
+                           Next
+                       End Sub
+            show()
+            AddHandler dt.Loaded, Sub() If Not c.IsDisposed Then show()
         End Sub
 
         ''' <summary>Binds the control's value to a Vars entry or to a column of a table's current row.</summary>
@@ -887,10 +893,22 @@ Namespace Foxtable.WinForm
     Public Class TopicBox
         Inherits Control
         Friend Overrides Sub Setup(f As Form, x As XElement)
-            Init(f, New SWF.LinkLabel With {.Width = 500, .Height = 200, .AutoSize = False}, x)
+            Init(f, New TopicLabel With {.Width = 500, .Height = 200, .AutoSize = False}, x)
             Dim me1 = Me
             AddHandler BaseControl.TextChanged, Sub() me1.ShowLinks()
         End Sub
+
+        ' Mono's LinkLabel keeps the index of its focused link when the links change (a new topic), and
+        ' then fails on losing the focus, which stops the next window from showing.
+        Private Class TopicLabel
+            Inherits SWF.LinkLabel
+            Protected Overrides Sub OnLostFocus(e As EventArgs)
+                Try
+                    MyBase.OnLostFocus(e)
+                Catch ex As IndexOutOfRangeException
+                End Try
+            End Sub
+        End Class
 
         Private Sub ShowLinks()
             Dim l = CType(BaseControl, SWF.LinkLabel)
