@@ -273,10 +273,11 @@ Namespace Foxtable
         [Boolean]
     End Enum
 
-    ''' <summary>A table to create in the data source.</summary>
+    ''' <summary>A table to create in the data source, or one of its tables (a column added to it is added at once).</summary>
     Public Class ADOXTable
         Public ReadOnly Property Name As String
         Friend ReadOnly Columns As New List(Of Tuple(Of String, ADOXType))
+        Friend Appended As Boolean
 
         Friend Sub New(name As String)
             Me.Name = name
@@ -284,6 +285,7 @@ Namespace Foxtable
 
         Public Sub AddColumn(name As String, type As ADOXType, Optional length As Integer = 0)
             Columns.Add(Tuple.Create(name, type))
+            If Appended Then ADOXBuilder.AddColumns(Me)
         End Sub
     End Class
 
@@ -301,11 +303,18 @@ Namespace Foxtable
 
         ''' <summary>A table of the data source, to add columns to.</summary>
         Public Function Tables(name As String) As ADOXTable
-            Return New ADOXTable(name)
+            If Database.Query("PRAGMA table_info([" & name & "])").Rows.Count = 0 Then Throw New ArgumentException("数据源中没有表 " & name)
+            Return New ADOXTable(name) With {.Appended = True}
         End Function
 
         Public Sub AddTable(table As ADOXTable, Optional x As Object = Nothing, Optional y As Boolean = False)
             Database.Execute("CREATE TABLE IF NOT EXISTS [" & table.Name & "] ([_Identify] INTEGER PRIMARY KEY)")
+            AddColumns(table)
+            table.Appended = True
+        End Sub
+
+        ' Adds to the data source's table the columns it does not have yet.
+        Friend Shared Sub AddColumns(table As ADOXTable)
             Dim have = Database.Query("PRAGMA table_info([" & table.Name & "])").Rows.Cast(Of System.Data.DataRow)().Select(Function(r) CStr(r("name"))).ToList()
             For Each c In table.Columns
                 If Not have.Contains(c.Item1) Then Database.Execute("ALTER TABLE [" & table.Name & "] ADD COLUMN [" & c.Item1 & "] " & SqlType(c.Item2))
