@@ -160,7 +160,7 @@ Partial Public Module UserCode
     ' e.Form.Table.DataTable 当前表所关联的数据表
     '================================================================================
     Public Sub Click_2980e919(ByVal e As ControlEventArgs)
-        Dim r As Row = Vars.Var("编辑表").current
+        Dim r As Row = Tables(e.Form.Name & "_table1").current
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.No Then
             Return
@@ -229,7 +229,7 @@ Partial Public Module UserCode
     ' e.Form.Table.DataTable 当前表所关联的数据表
     '================================================================================
     Public Sub Click_2a96b193(ByVal e As ControlEventArgs)
-        Dim r As Row = Vars.Var("编辑表").current
+        Dim r As Row = Tables(e.Form.Name & "_table1").current
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.No Then
             Return
@@ -320,13 +320,13 @@ Partial Public Module UserCode
     Public Sub Click_2cc284ba(ByVal e As ControlEventArgs)
         Dim r As Row, c As Col
 
-        For Each r In Vars.Var("编辑表").Rows
-            For Each c In Vars.Var("编辑表").cols
+        For Each r In Tables(e.Form.Name & "_table1").Rows
+            For Each c In Tables(e.Form.Name & "_table1").cols
                 ' Comparing an Object with = Nothing in VB also matches an empty string or a
                 ' numeric 0, so those cells block the save too. This check ignores AllowEdit,
                 ' unlike the other checks.
                 If r(c.Name) = Nothing Then
-                    If Vars.Var("编辑表").cols(c.Name).visible = True Then
+                    If Tables(e.Form.Name & "_table1").cols(c.Name).visible = True Then
                         MessageBox.Show(c.Name + "为空,保存失败!")
                         Return
                     End If

@@ -16,8 +16,6 @@ Partial Public Module UserCode
         ' ro is the last row of the edit grid, which supplies 公司名称.
         ro = Vars("编辑表").Rows(Vars("编辑表").Rows.count - 1)
 
-        currowdb = Tables("用户管理").Rows(Tables("用户管理").Rows.Count - 1)
-
         tablename = Tables("" & e.Form.Name & "_table1")
         For Each currowdb In tablename.Rows
             For Each col In tablename.Cols
@@ -29,6 +27,7 @@ Partial Public Module UserCode
             Next
         Next
 
+        currowdb = Tables("用户管理").Rows(Tables("用户管理").Rows.Count - 1)
         ' Nothing is deleted or saved unless ro has a company name.
         If ro.Item("公司名称") <> Nothing Then
             currowdb.Item("公司名称") = ro.Item("公司名称")

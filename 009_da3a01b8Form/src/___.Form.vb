@@ -135,7 +135,7 @@ Partial Module UserCode
             clb.SetItemChecked(x, False)
             Row = Tables("用户管理").Rows(0)
             Row.Item(clb.Value) = False
-            MessageBox.Show(clb.Items(x).vlaue)
+            MessageBox.Show(clb.Items(x))
         Next
 
     End Sub
