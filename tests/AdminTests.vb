@@ -87,6 +87,19 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub H1_NewCompanyGetsItsAdministrator()
+        Ui.Run(Sub()
+                   Dim f = Forms("公司名称")
+                   f.Open()
+                   Ctl(f, "增加").PerformClick()
+                   Tables("公司名称_Table1").Rows(0)("公司名称") = " 丙 "
+                   Ctl(f, "保存").PerformClick()
+                   Assert.Equal("保存成功!", Ui.Messages.Last())
+                   Assert.Equal("丙", Stored("Select 公司名称 From 用户管理 Where 用户姓名 = '管理员'"))
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub H2_PasswordChangesOnlyWhenTheOldMatchesAndTheNewAgree()
         Ui.Run(Sub()
                    Seed("用户管理", "公司名称", "甲", "用户分组", "销售", "用户姓名", "张三", "用户密码", "111")
