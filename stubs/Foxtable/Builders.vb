@@ -122,10 +122,14 @@ Namespace Foxtable
                 result.Columns.Add(g, rows.Columns(g).DataType)
             Next
             Dim keyOf = Function(r As System.Data.DataRow) String.Join("_", v.Select(Function(c) CStr(If(r(c) Is DBNull.Value, "", r(c)))))
-            For Each r As System.Data.DataRow In rows.Rows
+            ' A column per total and vertical value, named <total>_<n> (n counts the values in
+            ' their order), captioned with the value (and the total, when there are several).
+            Dim sorted As New System.Data.DataView(rows) With {.Sort = String.Join(", ", v.Select(Function(c) "[" & c & "]"))}
+            Dim values = sorted.Cast(Of System.Data.DataRowView)().Select(Function(x) keyOf(x.Row)).Distinct().ToList()
+            Dim colOf = Function(r As System.Data.DataRow, t As String()) t(1) & "_" & (values.IndexOf(keyOf(r)) + 1)
+            For Each value In values
                 For Each t In Totals.Items
-                    Dim col = keyOf(r) & If(Totals.Items.Count > 1, "_" & t(1), "")
-                    If Not result.Columns.Contains(col) Then result.Columns.Add(col, GetType(Double))
+                    result.Columns.Add(t(1) & "_" & (values.IndexOf(value) + 1), GetType(Double)).Caption = value & If(Totals.Items.Count > 1, "_" & t(1), "")
                 Next
             Next
             For Each r As System.Data.DataRow In rows.Rows
@@ -138,17 +142,21 @@ Namespace Foxtable
                     result.Rows.Add(match)
                 End If
                 For Each t In Totals.Items
-                    Dim col = keyOf(r) & If(Totals.Items.Count > 1, "_" & t(1), "")
+                    Dim col = colOf(r, t)
                     match(col) = If(match(col) Is DBNull.Value, 0, CDbl(match(col))) + If(r(t(1)) Is DBNull.Value, 0, CDbl(r(t(1))))
                 Next
             Next
             Dim figures = result.Columns.Cast(Of System.Data.DataColumn)().Where(Function(c) Not h.Contains(c.ColumnName)).ToList()
             If HorizontalTotal Then
-                Dim total = result.Columns.Add("合计", GetType(Double))
-                For Each r As System.Data.DataRow In result.Rows
-                    r(total) = figures.Sum(Function(c) If(r(c) Is DBNull.Value, 0, CDbl(r(c))))
+                ' 合计 (合计_<total> for each of several totals): the row's figures of that total.
+                For Each t In Totals.Items
+                    Dim own = figures.Where(Function(c) c.ColumnName.StartsWith(t(1) & "_")).ToList()
+                    Dim total = result.Columns.Add("合计" & If(Totals.Items.Count > 1, "_" & t(1), ""), GetType(Double))
+                    For Each r As System.Data.DataRow In result.Rows
+                        r(total) = own.Sum(Function(c) If(r(c) Is DBNull.Value, 0, CDbl(r(c))))
+                    Next
+                    figures.Add(total)
                 Next
-                figures.Add(total)
             End If
             If VerticalTotal AndAlso result.Rows.Count > 0 Then
                 Dim sum = result.NewRow()

@@ -120,6 +120,8 @@ Namespace Foxtable
 
         Public Sub Load(all As Boolean)
             If Not Stored Then Return
+            ' Changes not yet saved are saved before the rows are read anew.
+            If Base.GetChanges() IsNot Nothing Then Save()
             Dim sql As String
             If Not String.IsNullOrEmpty(LoadFilter) Then
                 sql = "Select * From {" & Name & "} Where " & LoadFilter

@@ -148,6 +148,8 @@ Namespace Foxtable
                         For i = 0 To r.FieldCount - 1
                             Try
                                 values(i) = Read(r.GetValue(i))
+                                ' A REAL column comes as Single; its stored value is a Double.
+                                If TypeOf values(i) Is Single Then values(i) = r.GetDouble(i)
                             Catch ex As FormatException
                                 values(i) = r.GetString(i)
                             End Try

@@ -350,6 +350,9 @@ Namespace Foxtable.WinForm
         Public Sub PerformClick()
             If TypeOf BaseControl Is SWF.Button Then
                 CType(BaseControl, SWF.Button).PerformClick()
+            ElseIf TypeOf BaseControl Is SWF.RadioButton Then
+                ' A click checks a radio button before its Click is raised.
+                CType(BaseControl, SWF.RadioButton).PerformClick()
             Else
                 Form.Raise(Def.@Click, Me)
             End If

@@ -69,11 +69,18 @@ Namespace Foxtable
                     value = New DataTable(Name, CType(value, fxDataSource).Base)
                     GlobalProperties.DataTables.Put(CType(value, DataTable))
                 End If
+                If dt IsNot Nothing Then RemoveHandler dt.Base.RowChanged, AddressOf RowAdded
                 dt = CType(value, DataTable)
+                AddHandler dt.Base.RowChanged, AddressOf RowAdded
+                kept.Clear()
+                If ParentTable Is Nothing Then userFilter = ""
                 Dim filter = If(View Is Nothing, "", View.RowFilter), sort = If(View Is Nothing, "", View.Sort)
                 View = New System.Data.DataView(dt.Base)
                 If dt.Base.Columns.Contains(sort.Split(" "c)(0)) Then View.Sort = sort
+                ' The grid takes the new columns only when bound anew.
+                If Grid IsNot Nothing Then Grid.DataSource = Nothing
                 Binding.DataSource = View
+                If Grid IsNot Nothing Then Grid.DataSource = Binding
                 Refresh()
             End Set
         End Property
@@ -106,13 +113,17 @@ Namespace Foxtable
             End Get
         End Property
 
+        ' Rows added after the filter was set: they stay shown until the filter is set again.
+        Private ReadOnly kept As New HashSet(Of Long)
+
         Public Property Filter As String
             Get
-                Return If(ParentTable Is Nothing, View.RowFilter, userFilter)
+                Return userFilter
             End Get
             Set(value As String)
-                userFilter = value
-                If ParentTable Is Nothing Then View.RowFilter = value Else ShowChildren()
+                userFilter = If(value, "")
+                kept.Clear()
+                If ParentTable Is Nothing Then View.RowFilter = userFilter Else ShowChildren()
                 Subtotals.Clear()
             End Set
         End Property
@@ -136,6 +147,12 @@ Namespace Foxtable
             Dim f = "[" & ParentKey & "] = '" & If(p Is Nothing, "", CStr(p(ParentKey) & "").Replace("'", "''")) & "'"
             If userFilter <> "" Then f = "(" & f & ") And (" & userFilter & ")"
             If View.RowFilter <> f Then View.RowFilter = f
+        End Sub
+
+        Private Sub RowAdded(sender As Object, e As System.Data.DataRowChangeEventArgs)
+            If e.Action <> System.Data.DataRowAction.Add OrElse userFilter = "" OrElse ParentTable IsNot Nothing OrElse dt.Loading OrElse e.Row("_Identify") Is DBNull.Value Then Return
+            kept.Add(CLng(e.Row("_Identify")))
+            View.RowFilter = "(" & userFilter & ") Or [_Identify] In (" & String.Join(",", kept) & ")"
         End Sub
 
         Public Property Sort As String
@@ -278,12 +295,13 @@ Namespace Foxtable
                     Dim key = k
                     Dim rows = Enumerable.Range(0, View.Count).Select(Function(i) View(i).Row).Where(Function(r) key = "*" OrElse g.Key(r(g.GroupOn)) = key).ToList()
                     Dim values(dt.Base.Columns.Count - 1) As Object
-                    For Each total In g.TotalOn.Split(","c).Select(Function(s) s.Trim()).Where(Function(s) dt.Base.Columns.Contains(s))
+                    For Each total In g.TotalOn.Split(","c).Select(Function(s) s.Trim()).Where(Function(s) dt.Base.Columns.Contains(s) AndAlso New DataCol(dt.Base.Columns(s)).IsNumeric)
                         Dim nums = rows.Where(Function(r) r(total) IsNot DBNull.Value).Select(Function(r) Convert.ToDouble(r(total))).ToList()
                         values(dt.Base.Columns(total).Ordinal) = If(g.Aggregate = AggregateEnum.Average, If(nums.Count = 0, 0, nums.Average()), nums.Sum())
                     Next
                     If g.GroupOn <> "*" Then values(dt.Base.Columns(g.GroupOn).Ordinal) = String.Format(g.Caption, key)
-                    values(0) = If(values(0), String.Format(g.Caption, key))
+                    Dim first = dt.Base.Columns(If(Cols.FirstOrDefault(Function(c) c.Visible), Cols(0)).Name).Ordinal
+                    values(first) = If(values(first), String.Format(g.Caption, key))
                     Subtotals.Add(values)
                 Next
             Next
@@ -410,6 +428,10 @@ Namespace Foxtable
                 Return DataRow(ColName(col))
             End Get
             Set(value As Object)
+                If SubtotalValues IsNot Nothing Then
+                    SubtotalValues(Table.BaseColumn(ColName(col)).Ordinal) = value
+                    Return
+                End If
                 DataRow(ColName(col)) = value
             End Set
         End Property
@@ -477,7 +499,7 @@ Namespace Foxtable
 
         Public Property Caption As String
             Get
-                Return If(_caption, Name)
+                Return If(_caption, Table.BaseColumn(Name).Caption)
             End Get
             Set(value As String)
                 _caption = value
@@ -550,7 +572,8 @@ Namespace Foxtable
 
         ''' <summary>Moves the column to another place among the shown columns.</summary>
         Public Sub Move(index As Integer)
-            Table.BaseColumn(Name).SetOrdinal(Math.Min(index + (Table.BaseColumn(Name).Ordinal - Me.Index), Table.DataTable.Base.Columns.Count - 1))
+            ' It takes the place of the column now shown at that index.
+            Table.BaseColumn(Name).SetOrdinal(Table.BaseColumn(Table.Cols(Math.Min(index, Table.Cols.Count - 1)).Name).Ordinal)
             If Table.Grid IsNot Nothing Then Table.Grid.Build()
         End Sub
     End Class
