@@ -14,7 +14,7 @@ Partial Module UserCode
         Dim fl As Filler
         Dim dateFilter As String
         ' With no start or end date set, dateFilter stays Nothing and adds nothing to the filter,
-        ' so the whole filter1 range is used.
+        ' so the whole filter range is used.
         If Vars("起始日期") IsNot Nothing Then
             ' SourceType 1 needs #-delimited date literals and SourceType 2 needs quoted ones; any
             ' other type gets no date bounds.
@@ -26,8 +26,8 @@ Partial Module UserCode
         End If
         If Vars("截止日期") IsNot Nothing Then
             If dt.SourceType = 1 Then
-                ' Each part starts with " and", so it can be appended straight after filter1, e.g.
-                ' "<filter1> and <date col> >= ... And <date col> <= ...".
+                ' Each part starts with " and", so it can be appended straight after filter, e.g.
+                ' "<filter> and <date col> >= ... And <date col> <= ...".
                 dateFilter = dateFilter & " And " & Vars("统计日期") & " <= #" & Vars("截止日期") & "#"
             ElseIf dt.SourceType = 2 Then
                 dateFilter = dateFilter & " And " & Vars("统计日期") & " <= '" & Vars("截止日期") & "'"
@@ -57,9 +57,9 @@ Partial Module UserCode
                 cmd.ConnectionName = Vars("外部数据源")
             End If
         Next
-        ' filter1 limits the rows read here and is applied again by the Filler together with the
+        ' filter limits the rows read here and is applied again by the Filler together with the
         ' date bounds.
-        cmd.CommandText = "SELECT * From {数据库} where " & Vars("filter1") & ""
+        cmd.CommandText = "SELECT * From {数据库} where " & Vars("filter") & ""
         dt = cmd.ExecuteReader()
         ' The same list names both source and target columns, so 临时表 must have every one of them,
         ' including the column named in 统计日期.
@@ -70,7 +70,7 @@ Partial Module UserCode
         fl.DataTable = DataTables("临时表")
         fl.DataCols = Vars("filter2")
         fl.Distinct = False
-        fl.Filter = Vars("filter1") & dateFilter
+        fl.Filter = Vars("filter") & dateFilter
         fl.Fill()
         tb.Sort = Vars("统计日期")
         For Each ctl In e.Form.Controls

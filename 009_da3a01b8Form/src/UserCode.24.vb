@@ -28,7 +28,7 @@ Partial Public Module UserCode
             MessageBox.Show("起始日期或截止日期不能为空!")
             Exit Sub
         ElseIf GlobalProperties.Vars("测试截止日期") <= GlobalProperties.Vars("截止日期") Then
-            GlobalProperties.Vars("测试截止日期") = GlobalProperties.Vars("截止日期")
+            GlobalProperties.Vars("截止日期") = GlobalProperties.Vars("测试截止日期")
         End If
         If e.Form.Controls("录入日期").checked = False AndAlso e.Form.Controls("发生日期").checked = False Then
             MessageBox.Show("选择日期类别!")

@@ -147,7 +147,7 @@ Partial Public Module UserCode
 
         Dim filed As Object
 
-        filed = "合同编号,单位名称,项目名称,规格型号,业务员,规格型号"
+        filed = "合同编号,单位名称,项目名称,规格,业务员"
 
         '创建统计表
         Dim tbuilder As New DataTableBuilder("统计")
@@ -196,7 +196,7 @@ Partial Public Module UserCode
 
         For Each row As Row In t.Rows
 
-            r = DataTables("统计表1").Find("[合同编号] = '" & row("合同编号") & "' and 业务员='" & row("业务员") & "' and 项目名称='" & row("项目名称") & "' and 单位名称='" & row("单位名称") & "' and 规格型号='" & row("规格型号") & "'")
+            r = DataTables("统计表1").Find("[合同编号] = '" & row("合同编号") & "' and 业务员='" & row("业务员") & "' and 项目名称='" & row("项目名称") & "' and 单位名称='" & row("单位名称") & "' and 规格='" & row("规格") & "'")
 
             If r IsNot Nothing Then
                 row("销售_数量") = r("数量_1")
@@ -207,7 +207,7 @@ Partial Public Module UserCode
 
         For Each row As Row In t.Rows
 
-            r1 = DataTables("统计表2").Find("[合同编号] = '" & row("合同编号") & "' and 业务员='" & row("业务员") & "' and 项目名称='" & row("项目名称") & "' and 单位名称='" & row("单位名称") & "' and 规格型号='" & row("规格型号") & "'")
+            r1 = DataTables("统计表2").Find("[合同编号] = '" & row("合同编号") & "' and 业务员='" & row("业务员") & "' and 项目名称='" & row("项目名称") & "' and 单位名称='" & row("单位名称") & "' and 规格='" & row("规格") & "'")
 
             If r1 IsNot Nothing Then
                 row("开票_数量") = r1("数量_1")

@@ -36,7 +36,7 @@ Partial Public Module UserCode
             col.Visible = False
         Next
 
-        MessageBox.Show("SELECT * From {数据库} where " & Vars("filter1") & Filter & "")
+        MessageBox.Show("SELECT * From {数据库} where " & Vars("filter") & Filter & "")
         Table.Cols("金额").Visible = True
 
         Table.Cols(Vars("统计日期")).visible = True
@@ -56,7 +56,7 @@ Partial Public Module UserCode
             End If
         Next Conn
 
-        command.CommandText = "SELECT * From {数据库} where " & Vars("filter1") & Filter & ""
+        command.CommandText = "SELECT * From {数据库} where " & Vars("filter") & Filter & ""
 
         Dim datatable1 As Foxtable.DataTable = command.ExecuteReader()
         MessageBox.Show(1)
@@ -68,7 +68,7 @@ Partial Public Module UserCode
         filler.DataTable = DataTables("临时表")
         filler.DataCols = Vars("filter2")
         filler.Distinct = False
-        filler.Filter = Vars("filter1") & Filter
+        filler.Filter = Vars("filter") & Filter
         filler.Fill()
 
         Table.Sort = Vars("统计日期")

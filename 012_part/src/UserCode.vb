@@ -10,10 +10,10 @@ Public Module UserCode
         dr = CurrentTable.Current
         ' Quotes are doubled so values stay inside the literal; Vars("filter") must be non-empty,
         ' since " and" follows it.
-        Vars("父表dt").LoadFilter = "" & Vars("filter") & " and 单据编号='" & Replace(Convert.ToString(dr("单据编号")), "'", "''") & "' and 年月='" & Replace(Convert.ToString(dr("年月")), "'", "''") & "'"
+        Vars("父表dt").LoadFilter = "" & Vars("filter") & " and 单据编号='" & Replace(Convert.ToString(dr("单据编号")), "'", "''") & "' and 录入年月='" & Replace(Convert.ToString(dr("录入年月")), "'", "''") & "'"
         Vars("父表dt").load()
 
-        Vars("子表dt").LoadFilter = "" & Vars("filter") & " and 单据编号='" & Replace(Convert.ToString(dr("单据编号")), "'", "''") & "' and 年月='" & Replace(Convert.ToString(dr("年月")), "'", "''") & "'"
+        Vars("子表dt").LoadFilter = "" & Vars("filter") & " and 单据编号='" & Replace(Convert.ToString(dr("单据编号")), "'", "''") & "' and 录入年月='" & Replace(Convert.ToString(dr("录入年月")), "'", "''") & "'"
         Vars("子表dt").load()
         Forms("房产明细账_单据").open()
     End Sub
