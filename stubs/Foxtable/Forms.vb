@@ -124,6 +124,12 @@ Namespace Foxtable.WinForm
                         Case "DoubleClick" : AddHandler _base.DoubleClick, Sub() f.Raise(handler, f)
                         Case "MouseEnter" : AddHandler _base.MouseEnter, Sub() f.Raise(handler, f)
                     End Select
+                    ' The panel that lays out the controls covers the form: a click on its free area is a click on the form.
+                    Select Case kind
+                        Case "Click" : AddHandler panel.Click, Sub() f.Raise(handler, f)
+                        Case "DoubleClick" : AddHandler panel.DoubleClick, Sub() f.Raise(handler, f)
+                        Case "MouseEnter" : AddHandler panel.MouseEnter, Sub() f.Raise(handler, f)
+                    End Select
                 Next
                 If Def.@TimerTick IsNot Nothing Then
                     timer = New SWF.Timer With {.Interval = CInt(If(Def.@interval, "1000"))}
