@@ -32,8 +32,10 @@ Namespace Foxtable
             Last = Me
             Host.Trace("打印预览")
             Dim f As New SWF.Form With {.Text = "打印预览", .Width = 800, .Height = 600}
-            f.Controls.Add(New SWF.TextBox With {.Multiline = True, .ReadOnly = True, .Dock = SWF.DockStyle.Fill, .ScrollBars = SWF.ScrollBars.Both, .Text = Text.Replace(vbLf, vbCrLf), .Font = New System.Drawing.Font(System.Drawing.FontFamily.GenericMonospace, 10)})
+            Dim box As New SWF.TextBox With {.Multiline = True, .ReadOnly = True, .Dock = SWF.DockStyle.Fill, .ScrollBars = SWF.ScrollBars.Both, .Text = Text.Replace(vbLf, vbCrLf), .Font = New System.Drawing.Font(System.Drawing.FontFamily.GenericMonospace, 10)}
+            f.Controls.Add(box)
             f.Show()
+            box.Select(0, 0)
         End Sub
 
         Public Sub Print()
