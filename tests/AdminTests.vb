@@ -150,7 +150,12 @@ Public Class AdminTests
                    box.ClickLink("销售")
                    Assert.Equal("销售帮助", box.Text)
                    Ctl(f, "编辑").PerformClick()
-                   Tables("帮助编辑_Table1").DataGrid.EditCell(0, "帮助内容", "新的帮助")
+                   ' Typed into the grid's cell as the user does.
+                   Dim g As SWF.DataGridView = Tables("帮助编辑_Table1").DataGrid
+                   g.CurrentCell = g.Rows(0).Cells(g.Columns.Cast(Of SWF.DataGridViewColumn).First(Function(c) c.DataPropertyName = "帮助内容").Index)
+                   g.BeginEdit(True)
+                   g.EditingControl.Text = "新的帮助"
+                   g.EndEdit()
                    Ctl(Forms("帮助编辑"), "保存").PerformClick()
                    Assert.Equal("新的帮助", Stored("Select 帮助内容 From 帮助 Where 帮助名称 = '销售'"))
                End Sub)

@@ -919,6 +919,12 @@ Namespace Foxtable.WinForm
             End Sub
         End Class
 
+        ' It shows its field's topic and writes nothing back (the row would stay in edit).
+        Friend Overrides Sub Bind()
+            Dim p = (Def.@field & ".").Split("."c)
+            If p(1) <> "" Then BaseControl.DataBindings.Add("Text", GlobalProperties.Tables(p(0)).Binding, p(1), True, SWF.DataSourceUpdateMode.Never)
+        End Sub
+
         Private Sub ShowLinks()
             Dim l = CType(BaseControl, SWF.LinkLabel)
             l.Links.Clear()

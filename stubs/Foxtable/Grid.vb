@@ -125,6 +125,8 @@ Namespace Foxtable
 
         Protected Overrides Sub OnCellEndEdit(e As SWF.DataGridViewCellEventArgs)
             MyBase.OnCellEndEdit(e)
+            ' The host's grid puts a finished cell edit into the row at once (DataColChanged runs, a save sees it).
+            Table.Binding.EndEdit()
             Dim row = RowAt(e.RowIndex), col = ColAt(e.ColumnIndex)
             If row IsNot Nothing AndAlso col IsNot Nothing AndAlso Not Object.Equals(editOld, row.DataRow.Base(col.Name)) Then
                 Host.Edited(row.DataRow.Base, col.Name, editOld, row.DataRow.Base(col.Name))
