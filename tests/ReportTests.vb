@@ -100,14 +100,15 @@ Public Class ReportTests
                    Dim f = Forms("房产开发报表")
                    f.Open()
                    Click(f, "发票统计")
-                   f.Controls("起始日期").Value = #1/1/2011#
-                   f.Controls("截止日期").Value = #12/31/2011#
+                   Dim s = Report("房产销售报表")
+                   Click(s, "年")
+                   Click(s, "收款进度")
                    Click(f, "发票统计")
                    Click(f, "发生日期")
                    f.Controls("地块名称").Text = "A"
                    Click(f, "发票进度")
-                   Assert.Equal({"请设置起始日期和截止日期!", "选择日期类别!", "选择进度!"}, Ui.Messages)
-                   Assert.Equal(0, Grid(f).Rows.Count)
+                   Assert.Equal({"请设置起始日期和截止日期!", "选择日期类别!", "选择日期类别!", "选择进度!"}, Ui.Messages)
+                   Assert.Equal(0, Grid(f).Rows.Count + Grid(s).Rows.Count)
                    Click(f, "jd季度")
                    Click(f, "发票进度")
                    Assert.Equal("20111", Grid(f).Cols("金额_1").Caption)

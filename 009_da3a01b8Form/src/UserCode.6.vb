@@ -22,9 +22,6 @@ Partial Module UserCode
             If x = "n" Then
                 MessageBox.Show("选择进度!")
             Else
-                ' The column-group name is built from the first two characters of 统计日期 followed by
-                ' the checked option's name. A column with that combined name must exist in 数据库.
-                GlobalProperties.Vars.Var("进度") = GlobalProperties.Vars.Var("统计日期").SubString(0, 2) & GlobalProperties.Vars.Var("进度")
                 If e.Form.Controls("录入日期").checked = False AndAlso e.Form.Controls("发生日期").checked = False Then
                     MessageBox.Show("选择日期类别!")
                     Exit Sub
@@ -32,6 +29,9 @@ Partial Module UserCode
                     MessageBox.Show("选择地块名称!")
                     Exit Sub
                 End If
+                ' The column-group name is built from the first two characters of 统计日期 followed by
+                ' the checked option's name. A column with that combined name must exist in 数据库.
+                GlobalProperties.Vars.Var("进度") = GlobalProperties.Vars.Var("统计日期").SubString(0, 2) & GlobalProperties.Vars.Var("进度")
                 Dim filter As String
                 filter = Nothing
                 ' Clamps the end date to 测试截止日期, so no report runs past that limit.
@@ -198,7 +198,6 @@ Partial Module UserCode
                 MessageBox.Show("选择进度!")
                 Exit Sub
             Else
-                GlobalProperties.Vars.Var("进度") = GlobalProperties.Vars.Var("统计日期").SubString(0, 2) & GlobalProperties.Vars.Var("进度")
                 If e.Form.Controls("录入日期").checked = False AndAlso e.Form.Controls("发生日期").checked = False Then
                     MessageBox.Show("选择日期类别!")
                     Exit Sub
@@ -206,6 +205,7 @@ Partial Module UserCode
                     MessageBox.Show("选择地块名称!")
                     Exit Sub
                 End If
+                GlobalProperties.Vars.Var("进度") = GlobalProperties.Vars.Var("统计日期").SubString(0, 2) & GlobalProperties.Vars.Var("进度")
                 Dim filter As String
                 filter = Nothing
                 If GlobalProperties.Vars.Var("起始日期") Is Nothing = False Then
