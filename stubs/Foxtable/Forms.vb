@@ -510,8 +510,9 @@ Namespace Foxtable.WinForm
         Inherits Control
         Friend Panel As SWF.FlowLayoutPanel
         Friend Overrides Sub Setup(f As Form, x As XElement)
-            Dim g = New SWF.GroupBox With {.AutoSize = True}
-            Panel = New SWF.FlowLayoutPanel With {.Dock = SWF.DockStyle.Fill, .AutoSize = True}
+            ' The box is as large as the controls it holds.
+            Dim g = New SWF.GroupBox With {.AutoSize = True, .AutoSizeMode = SWF.AutoSizeMode.GrowAndShrink}
+            Panel = New SWF.FlowLayoutPanel With {.Location = New System.Drawing.Point(3, 16), .AutoSize = True, .AutoSizeMode = SWF.AutoSizeMode.GrowAndShrink}
             g.Controls.Add(Panel)
             Init(f, g, x)
         End Sub

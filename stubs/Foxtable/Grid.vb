@@ -241,6 +241,32 @@ Namespace Foxtable
             End If
         End Sub
 
+        ' The subtotal and total rows Subtotal made are drawn below the data rows.
+        Protected Overrides Sub OnPaint(e As SWF.PaintEventArgs)
+            MyBase.OnPaint(e)
+            If Table.Subtotals.Count = 0 Then Return
+            Dim y = ColumnHeadersHeight
+            If Rows.Count > 0 Then
+                Dim last = GetRowDisplayRectangle(Rows.Count - 1, False)
+                If last.Height = 0 Then Return
+                y = last.Bottom
+            End If
+            Using bold As New System.Drawing.Font(Font, System.Drawing.FontStyle.Bold)
+                For i = 0 To Table.Subtotals.Count - 1
+                    Dim row = Table.Rows(Table.Rows.Count + i, True)
+                    For Each c As SWF.DataGridViewColumn In Columns
+                        Dim rect = GetColumnDisplayRectangle(c.Index, False)
+                        If Not c.Visible OrElse rect.Width = 0 OrElse Not Table.Cols.Contains(c.DataPropertyName) Then Continue For
+                        Dim cell As New System.Drawing.Rectangle(rect.X, y, rect.Width - 1, RowTemplate.Height - 1)
+                        e.Graphics.FillRectangle(System.Drawing.Brushes.LightYellow, cell)
+                        e.Graphics.DrawRectangle(System.Drawing.Pens.Gray, cell)
+                        SWF.TextRenderer.DrawText(e.Graphics, CStr(row(c.DataPropertyName) & ""), bold, cell, ForeColor, SWF.TextFormatFlags.VerticalCenter)
+                    Next
+                    y += RowTemplate.Height
+                Next
+            End Using
+        End Sub
+
         Protected Overrides Sub OnDataError(displayErrorDialogIfNoHandler As Boolean, e As SWF.DataGridViewDataErrorEventArgs)
             e.ThrowException = False
         End Sub

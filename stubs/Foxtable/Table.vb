@@ -87,9 +87,18 @@ Namespace Foxtable
 
         ''' <summary>Takes in columns the DataTable gained, and shows the rows anew.</summary>
         Friend Sub Refresh()
+            Dim gained = False
             For Each c As System.Data.DataColumn In dt.Base.Columns
-                If Not c.ColumnName.StartsWith("_") AndAlso Not info.ContainsKey(c.ColumnName) Then info(c.ColumnName) = New Col(Me, c.ColumnName)
+                If Not c.ColumnName.StartsWith("_") AndAlso Not info.ContainsKey(c.ColumnName) Then
+                    info(c.ColumnName) = New Col(Me, c.ColumnName)
+                    gained = True
+                End If
             Next
+            ' The grid shows a column added to its table only when bound anew.
+            If gained AndAlso Grid IsNot Nothing AndAlso Grid.DataSource IsNot Nothing Then
+                Grid.DataSource = Nothing
+                Grid.DataSource = Binding
+            End If
             For Each k In info.Keys.ToList()
                 If Not dt.Base.Columns.Contains(k) Then info.Remove(k)
             Next
@@ -574,7 +583,8 @@ Namespace Foxtable
         Public Sub Move(index As Integer)
             ' It takes the place of the column now shown at that index.
             Table.BaseColumn(Name).SetOrdinal(Table.BaseColumn(Table.Cols(Math.Min(index, Table.Cols.Count - 1)).Name).Ordinal)
-            If Table.Grid IsNot Nothing Then Table.Grid.Build()
+            ' The grid reads the columns in their new order only when bound anew.
+            If Table.Grid IsNot Nothing Then Table.Grid.DataSource = Nothing : Table.Grid.DataSource = Table.Binding
         End Sub
     End Class
 
