@@ -31,6 +31,13 @@ Public NotInheritable Class Ui
         Dim t As New Thread(Sub()
                                 Dim timer As New SWF.Timer With {.Interval = 30}
                                 AddHandler timer.Tick, AddressOf Tick
+                                ' Message boxes get a timer of their own: a timer does not tick again while
+                                ' its handler runs, and a form's action may show a message box.
+                                Dim boxTimer As New SWF.Timer With {.Interval = 30, .Tag = "boxes"}
+                                AddHandler boxTimer.Tick, AddressOf Tick
+                                boxTimer.Start()
+                                ' A handler that throws inside a window's event fails the test.
+                                AddHandler SWF.Application.ThreadException, Sub(s, e) If tickFailure Is Nothing Then tickFailure = e.Exception
                                 timer.Start()
                                 Try
                                     Messages.Clear()
@@ -45,6 +52,7 @@ Public NotInheritable Class Ui
                                     failure = ex
                                 Finally
                                     timer.Stop()
+                                    boxTimer.Stop()
                                     Foxtable.WinForm.FormCollection.CloseAll()
                                 End Try
                             End Sub)
@@ -58,26 +66,30 @@ Public NotInheritable Class Ui
 
     Private Shared Sub Tick(sender As Object, e As EventArgs)
         Try
-            AnswerOpenWindows()
+            AnswerOpenWindows(CType(sender, SWF.Timer).Tag IsNot Nothing)
         Catch ex As Exception
             If tickFailure Is Nothing Then tickFailure = ex
         End Try
     End Sub
 
-    Private Shared Sub AnswerOpenWindows()
+    Private Shared Sub AnswerOpenWindows(boxes As Boolean)
         For Each f In SWF.Application.OpenForms.Cast(Of SWF.Form)().ToList()
             Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
             If text IsNot Nothing Then
+                If Not boxes Then Continue For
                 Messages.Add(CStr(text.GetValue(f)))
                 f.DialogResult = If(answers.Count > 0, answers.Dequeue(), SWF.DialogResult.OK)
-            ElseIf f.Modal AndAlso f.Visible Then
+            ElseIf Not boxes AndAlso f.Modal AndAlso f.Visible Then
                 Dim form = GlobalProperties.Forms(f.Name)
                 Dim act As Action(Of Foxtable.WinForm.Form) = Nothing
-                If onForm.TryGetValue(f.Name, act) Then
-                    onForm.Remove(f.Name)
-                    act(form)
-                End If
-                If form.Opened Then form.Close()
+                Try
+                    If onForm.TryGetValue(f.Name, act) Then
+                        onForm.Remove(f.Name)
+                        act(form)
+                    End If
+                Finally
+                    If form.Opened Then form.Close()
+                End Try
             End If
         Next
     End Sub

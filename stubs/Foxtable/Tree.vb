@@ -93,6 +93,18 @@ Namespace Foxtable.WinForm
             Dim e = Form.Raise(Def.@AfterEditNode, Me, New Dictionary(Of String, Object) From {{"Node", node}, {"NewText", text}})
         End Sub
 
+        ''' <summary>A click on a node, as the user's mouse does (it selects the node first).</summary>
+        Public Sub ClickNode(node As TreeNode)
+            Tree.SelectedNode = node.Base
+            Form.Raise(Def.@NodeMouseClick, Me, NodeArgs(node.Base))
+        End Sub
+
+        ''' <summary>A double-click on a node (it selects the node first).</summary>
+        Public Sub DoubleClickNode(node As TreeNode)
+            Tree.SelectedNode = node.Base
+            Form.Raise(Def.@NodeMouseDoubleClick, Me, NodeArgs(node.Base))
+        End Sub
+
         Private Function NodeArgs(n As SWF.TreeNode) As Dictionary(Of String, Object)
             Return New Dictionary(Of String, Object) From {{"Node", New TreeNode(n)}}
         End Function
