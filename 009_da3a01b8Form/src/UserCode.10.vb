@@ -27,8 +27,8 @@ Partial Public Module UserCode
                 sql.ConnectionName = CStr(Vars("外部数据源"))
             End If
         Next
-        sql.CommandText = "DELETE FROM {数据库} WHERE " & Vars("filter") & " and " & fields & "='" & Replace(Current.Item(fields) & "", "'", "''") & "'"
-        t = sql.ExecuteNonQuery()
+        sql.CommandText = "SELECT COUNT(*) FROM {数据库} WHERE " & Vars("filter") & " and " & fields & "='" & Replace(Current.Item(fields) & "", "'", "''") & "'"
+        t = sql.ExecuteScalar()
         If t <> 0 Then
             MessageBox.Show("已使用,不能删除!")
             Exit Sub

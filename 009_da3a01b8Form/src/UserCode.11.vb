@@ -259,7 +259,7 @@ Partial Module UserCode
     Public Sub BeforeClose_3fc9393f(ByVal e As Foxtable.FormEventArgs)
         ' count(col) counts only non-null values, so it is lower than the row count whenever a row
         ' is blank in that column.
-        If Vars("编辑表").Compute("count(" & e.Form.Name & ")") <> Vars("编辑表").Rows.count Then
+        If Tables(e.Form.Name & "_table1").Compute("count(" & e.Form.Name & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(e.Form.Name & "有空")
             e.Cancel = True
         End If
@@ -271,7 +271,7 @@ Partial Module UserCode
 
     Public Sub Click_3fc9393f(ByVal e As Foxtable.ControlEventArgs)
 
-        Dim tb As Table = Vars("编辑表")
+        Dim tb As Table = Tables(e.Form.Name & "_table1")
         For Each r As Row In tb.Rows
             For Each column As Col In tb.Cols
                 If Not column.IsNumeric Then

@@ -150,7 +150,7 @@ Partial Public Module UserCode
     '说明：单击按钮时引发
     'Form：触发此事件的窗体
     Public Sub Click_4dd6a5be(ByVal e As Foxtable.ControlEventArgs)
-        Dim editrow As Row = Vars("编辑表").current
+        Dim editrow As Row = Tables(e.Form.Name & "_table1").current
         editrow.Delete()
 
     End Sub

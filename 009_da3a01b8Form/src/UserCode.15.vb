@@ -4,7 +4,7 @@ Partial Module UserCode
 
     Public Sub BeforeClose_5def70d0(ByVal e As Foxtable.FormEventArgs)
         '当关闭窗体前，检测编辑表有没空的科目名称行，取消关闭窗体动作
-        If Vars("编辑表").Compute("count(" & e.Form.Name & ")") <> Vars("编辑表").Rows.count Then
+        If Tables(e.Form.Name & "_table1").Compute("count(" & e.Form.Name & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(e.Form.Name & "有空")
             e.Cancel = True
         End If

@@ -308,12 +308,12 @@ Partial Public Module UserCode
 
 
     Sub Click_8566054b(ByVal e As Foxtable.ControlEventArgs)
-        Dim row As Row = Vars("编辑表").current
+        Dim row As Row = Tables(e.Form.Name & "_table1").current
 
         ' The prompt shows the current row's value in the column named after the form.
         Dim result As DialogResult = MessageBox.Show("再次确认是否删除" & e.Form.Name & "--" & row.Item(e.Form.Name) & "!", "提示", MessageBoxButtons.YesNo)
         If result = Windows.Forms.DialogResult.Yes Then
-            Vars("编辑表").current.Delete()
+            Tables(e.Form.Name & "_table1").current.Delete()
             Return
         End If
 

@@ -55,7 +55,7 @@ Partial Public Module UserCode
     Public Sub BeforeClose_a089cc8a(ByVal e As Foxtable.FormEventArgs)
         ' count(column) skips nulls, so a result lower than the row count means at least one row
         ' has this column empty.
-        If Vars.Var("编辑表").Compute("count(" & Vars.Var("窗口名称") & ")") <> Vars.Var("编辑表").Rows.count Then
+        If Tables(e.Form.Name & "_table1").Compute("count(" & Vars.Var("窗口名称") & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(Vars.Var("窗口名称") & "有空")
             e.Cancel = True
         End If

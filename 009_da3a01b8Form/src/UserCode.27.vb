@@ -260,11 +260,11 @@ Partial Public Module UserCode
     End Sub
 
     Sub Click_aafa50d3(ByVal e As Foxtable.ControlEventArgs)
-        Dim row As Row = GlobalProperties.Vars.Var("编辑表").current
+        Dim row As Row = Tables(e.Form.Name & "_table1").current
 
         Dim result As DialogResult = MessageBox.Show("再次确认是否删除" + e.Form.Name & "--" & row.Item(e.Form.Name) & "!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.Yes Then
-            GlobalProperties.Vars.Var("编辑表").current.Delete
+            Tables(e.Form.Name & "_table1").current.Delete
         End If
 
     End Sub

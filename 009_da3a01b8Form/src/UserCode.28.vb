@@ -23,8 +23,8 @@ Partial Public Module UserCode
             MessageBox.Show("" + e.Form.Name + "重复,不能增加!")
             Return
         End If
-        Dim dr As Row = Vars("编辑表").AddNew
-        Tables("单位名称").Position = CInt(Vars("编辑表").Rows.count)
+        Dim dr As Row = Tables(e.Form.Name & "_table1").AddNew
+        Tables("单位名称").Position = CInt(Tables(e.Form.Name & "_table1").Rows.count)
     End Sub
 
     Public Sub AfterLoad_b8179be2(e As Foxtable.FormEventArgs)

@@ -96,7 +96,7 @@ Partial Public Module UserCode
         End If
 
         Dim r As Foxtable.Row
-        r = Vars("编辑表").AddNew(num)
+        r = Tables(e.Form.Name & "_table1").AddNew(num)
 
 
     End Sub

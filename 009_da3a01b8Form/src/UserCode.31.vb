@@ -222,7 +222,7 @@ Partial Public Module UserCode
         ' 临时表 is emptied before the fill so rows from an earlier query do not remain.
         Foxtable.GlobalProperties.DataTables("临时表").DeleteFor("")
         Foxtable.GlobalProperties.Vars.Var("查询表") = tb1
-        Foxtable.GlobalProperties.Vars.Var("录入窗口") = e.Form.Name
+        Foxtable.GlobalProperties.Vars.Var("查询窗口") = e.Form.Name
         ' This drops the first three characters of the form name, so "abc单位名称" gives "单位名称". A
         ' name shorter than three characters throws.
         Foxtable.GlobalProperties.Vars.Var("编辑名称") = e.Form.Name.Remove(0, 3)

@@ -74,7 +74,7 @@ Partial Public Module UserCode
     Public Sub BeforeClose_e3382f1b(ByVal e As Foxtable.FormEventArgs)
         ' count() over a column skips nulls, so a total below the row count means at least one
         ' entry is blank.
-        If Vars("编辑表").Compute("count(" & Vars("窗口名称") & ")") <> Vars("编辑表").Rows.count Then
+        If Tables(e.Form.Name & "_table1").Compute("count(" & Vars("窗口名称") & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(Vars("窗口名称") & "有空")
             e.Cancel = True
         End If

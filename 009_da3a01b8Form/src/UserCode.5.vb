@@ -218,11 +218,11 @@ Partial Public Module UserCode
     Public Sub Click_180438d0(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row
 
-        r = Vars("编辑表").current
+        r = Tables(e.Form.Name & "_table1").current
         Dim stq As System.Windows.Forms.DialogResult
         stq = MessageBox.Show("再次确认是否删除" & e.Form.Name & "--" & r.Item(e.Form.Name) & "!", "提示", MessageBoxButtons.YesNo)
         If stq = DialogResult.Yes Then
-            Vars("编辑表").current.Delete()
+            Tables(e.Form.Name & "_table1").current.Delete()
         End If
 
     End Sub

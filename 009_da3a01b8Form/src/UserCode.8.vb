@@ -548,7 +548,7 @@ Partial Public Module UserCode
     ' e.Form.Table.DataTable 当前表所关联的数据表
     '================================================================================
     Public Sub Click_3316a803(ByVal e As ControlEventArgs)
-        Dim r As Row = Vars.Var("编辑表").current
+        Dim r As Row = Tables(e.Form.Name & "_table1").current
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.No Then
             Return

@@ -261,8 +261,8 @@ Partial Public Module UserCode
 
     '开发日常/开发付款预测/编辑窗口/保存
     Public Sub Click_34dee4fe(ByVal e As Foxtable.ControlEventArgs)
-        For Each r As Row In Vars("编辑表").Rows
-            For Each c As Col In Vars("编辑表").cols
+        For Each r As Row In Tables(e.Form.Name & "_table1").Rows
+            For Each c As Col In Tables(e.Form.Name & "_table1").cols
                 If r(c.Name) = Nothing Then
                     MessageBox.Show("" & c.Name & "为空,保存失败!")
                     Exit Sub

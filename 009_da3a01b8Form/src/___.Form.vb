@@ -219,7 +219,7 @@ Partial Module UserCode
     Public Sub BeforeClose_82609c03(ByVal e As FormEventArgs)
         ' Count skips nulls, so a count below the row count means some row is empty in the column
         ' named like the form.
-        If Vars("编辑表").Compute("count(" & e.Form.Name & ")") <> Vars("编辑表").Rows.count Then
+        If Tables(e.Form.Name & "_table1").Compute("count(" & e.Form.Name & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(e.Form.Name & "有空")
             e.Cancel = True
         End If
@@ -230,7 +230,7 @@ Partial Module UserCode
     End Sub
 
     Public Sub Click_82609c03(ByVal e As ControlEventArgs)
-        Dim table As Table = Vars("编辑表")
+        Dim table As Table = Tables(e.Form.Name & "_table1")
         Dim row As Row
         Dim col As Col
         For Each row In table.Rows

@@ -30,8 +30,7 @@ Public Module UserCode
             MessageBox.Show("未签定合同,不能开票!")
             Exit Sub
         End If
-        ' The customer is mapped through Vars("窗口名称").Item, not copied directly.
-        Vars("录入表").Current("客户") = Vars("窗口名称").Item(dt.Current("客户"))
+        Vars("录入表").Current("客户") = dt.Current("客户")
         Vars("录入表").Current("数量") = dt.Current("数量")
         Vars("录入表").Current("计量单位") = dt.Current("计量单位")
         ' Reached only when no check exited, so a warning leaves the lookup open.
