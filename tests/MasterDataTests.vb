@@ -1,0 +1,235 @@
+' Jobs G1-G3, B10 and B12: the master-data pickers, tree forms and list-edit forms, opened where
+' the program opens them (ribbon, field buttons, cell buttons), answered as a user answers them.
+Imports SWF = System.Windows.Forms
+
+Public Class MasterDataTests
+
+    Private Shared Function Grid(f As Foxtable.WinForm.Form) As Foxtable.Table
+        Return CType(f.Controls("Table1"), Foxtable.WinForm.TableControl).Table
+    End Function
+
+    Private Shared Function Tree(f As Foxtable.WinForm.Form) As Foxtable.WinForm.TreeView
+        Return CType(f.Controls("TreeView1"), Foxtable.WinForm.TreeView)
+    End Function
+
+    Private Shared Sub Click(f As Foxtable.WinForm.Form, button As String)
+        CType(f.Controls(button), Foxtable.WinForm.Control).PerformClick()
+    End Sub
+
+    Private Shared Sub Ribbon(item As String)
+        RibbonMenu.Ribbon.Click(RibbonMenu.Ribbon.Find(item))
+    End Sub
+
+    ''' <summary>Rows of a master table, given as column/value pairs, saved.</summary>
+    Private Shared Sub Seed(table As String, ParamArray rows As String()())
+        For Each values In rows
+            Dim r = DataTables(table).AddNew()
+            For i = 0 To values.Length - 1 Step 2
+                r(values(i)) = values(i + 1)
+            Next
+        Next
+        DataTables(table).Save()
+    End Sub
+
+    <Fact>
+    Public Sub G1_FieldButtonPicksIntoVarsAndTrimsThePath()
+        Ui.Run(Sub()
+                   Seed("科目名称", {"科目名称", "收入\房产\"}, {"科目名称", "成本\"})
+                   Ribbon("房产付款报表")
+                   Dim report = Forms("房产开发报表")
+                   Ui.WhenOpen("变量_窗口名称", Sub(p)
+                                                  Dim t = Grid(p)
+                                                  Assert.Equal(2, t.Rows.Count)
+                                                  t.DataGrid.DoubleClickCell(0, t.Cols("科目名称"))
+                                                  Assert.False(p.Opened)
+                                              End Sub)
+                   Click(report, "选择科目")
+                   Assert.Equal("收入\房产", Vars("科目名称"))
+                   Assert.Equal("收入\房产", report.Controls("科目名称").Text)
+                   Assert.Equal(0, DataTables("临时表").DataRows.Count)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub B10_PickListsWriteTheEntryRowAndClose()
+        Ui.Run(Sub()
+                   Seed("单位名称", {"单位名称0", "甲公司"}, {"单位名称0", "乙公司"})
+                   Seed("手册名称", {"手册名称", "手册一"})
+                   Seed("房产名称", {"地块名称", "东区", "房产名称0", "1号楼", "客户", "张三", "数量", "90", "计量单位", "平方米"})
+                   Seed("数据库", {"单据类型", "销售合同", "合同名称", "合同A", "单位名称", "甲公司", "合同编号", "HT01"})
+                   Ribbon("销售合同")
+                   Dim doc = Forms("房产单据")
+                   Dim t = Grid(doc)
+                   t.AddNew()
+                   Ui.WhenOpen("主表_单位名称", Sub(p) Grid(p).DataGrid.DoubleClickCell(1, Grid(p).Cols("单位名称")))
+                   t.DataGrid.ClickCellButton(0, t.Cols("单位名称"))
+                   Assert.Equal("乙公司", t.Current("单位名称"))
+                   ' The main window's 手册名称 button: the picker names itself 查询窗口 as its sisters do.
+                   Ui.WhenOpen("主表_手册名称", Sub(p)
+                                                  Grid(p).DataGrid.DoubleClickCell(0, Grid(p).Cols("手册名称"))
+                                                  Assert.False(p.Opened)
+                                              End Sub)
+                   Tables("主表").AddNew()
+                   Tables("主表").DataGrid.ClickCellButton(0, Tables("主表").Cols("手册名称"))
+                   Assert.Equal("手册一", t.Current("手册名称"))
+                   Ui.WhenOpen("变量_合同名称", Sub(p) Grid(p).DataGrid.DoubleClickCell(0, Grid(p).Cols("合同名称")))
+                   Click(doc, "选合同")
+                   Assert.Equal({"合同A", "甲公司", "HT01"}, {Vars("合同名称"), Vars("单位名称"), Vars("合同编号")})
+                   Ui.WhenOpen("变量_房产名称", Sub(p)
+                                                  Grid(p).DataGrid.DoubleClickCell(0, Grid(p).Cols("房产名称"))
+                                                  Assert.False(p.Opened)
+                                              End Sub)
+                   Click(doc, "选房产")
+                   Assert.Equal({"张三", "平方米"}, {t.Current("客户"), t.Current("计量单位")})
+                   Assert.Equal(90.0, t.Current("数量"))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub B10_SoldPropertyIsRefusedAndThePickerStays()
+        Ui.Run(Sub()
+                   Seed("房产名称", {"地块名称", "东区", "房产名称0", "1号楼", "单据类型", "销售合同", "客户", "张三"})
+                   Ribbon("销售合同")
+                   Dim t = Grid(Forms("房产单据"))
+                   t.AddNew()
+                   Ui.WhenOpen("变量_房产名称", Sub(p)
+                                                  Grid(p).DataGrid.DoubleClickCell(0, Grid(p).Cols("房产名称"))
+                                                  Assert.True(p.Opened)
+                                              End Sub)
+                   Click(Forms("房产单据"), "选房产")
+                   Assert.Equal({"已销售,不能再次销售!"}, Ui.Messages)
+                   Assert.Equal("", t.Current("客户"))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub G2_TreeFormAddsRenamesAndDeletesNodes()
+        Ui.Run(Sub()
+                   Ribbon("地块名称")
+                   Dim f = Forms("地块名称")
+                   Dim tv = Tree(f)
+                   Dim rows = Tables("地块名称")
+                   Click(f, "增加")
+                   tv.EditNode(tv.SelectedNode, "东区")
+                   Click(f, "增加下级")
+                   tv.EditNode(tv.SelectedNode, "一期")
+                   Assert.Equal({"东区", "东区\一期"}, tv.AllNodes.Select(Function(n) n.FullPath))
+                   Assert.Equal("东区\一期", rows.Current("地块名称"))
+                   Click(f, "重命名")
+                   tv.EditNode(tv.SelectedNode, "二期")
+                   Assert.Equal("东区\二期", rows.Current("地块名称"))
+                   Assert.Equal("二期", rows.Current("标题"))
+                   Ui.Answer(SWF.DialogResult.Yes)
+                   Click(f, "删除")
+                   Assert.Equal({"东区"}, DataTables("地块名称").DataRows.Select(Function(r) CStr(r("地块名称"))))
+                   Assert.Equal(1, tv.AllNodes.Count)
+                   ' A tree picker: the double-clicked path lands in the calling 单位名称 row.
+                   Seed("地区名称", {"地区名称0", "华东", "地区名称1", "上海", "标题", "上海"})
+                   Seed("单位名称", {"单位名称0", "甲公司"})
+                   Dim u = Forms("单位名称")
+                   u.Open()
+                   Ui.WhenOpen("变量_地区名称", Sub(p) Tree(p).DoubleClickNode(Tree(p).AllNodes.Last()))
+                   Click(u, "选地区")
+                   Assert.Equal("华东\上海", Grid(u).Current("地区名称"))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub G2_UsedNamesStayAndRenamesMustBeUnique()
+        Ui.Run(Sub()
+                   Seed("地块名称", {"地块名称0", "东区", "标题", "东区", "公司名称", "总公司"},
+                        {"地块名称0", "西区", "标题", "西区", "公司名称", "总公司"},
+                        {"地块名称0", "西区", "地块名称1", "一期", "标题", "一期", "公司名称", "总公司"})
+                   Seed("地区名称", {"地区名称0", "华北", "标题", "华北", "公司名称", "总公司"})
+                   Seed("数据库", {"地块名称", "东区", "地区名称", "华北"})
+                   Ribbon("地块名称")
+                   Dim f = Forms("地块名称")
+                   Dim tv = Tree(f)
+                   Dim node = Function(path As String) tv.AllNodes.First(Function(n) n.FullPath = path)
+                   tv.ClickNode(node("东区"))
+                   Click(f, "删除")
+                   tv.ClickNode(node("西区"))
+                   Click(f, "重命名")
+                   tv.ClickNode(node("东区"))
+                   tv.EditNode(node("东区"), "西区")
+                   Assert.Equal({"已使用,不能删除!", "有下级名称,不能重命名!", "名称不能重复!"}, Ui.Messages)
+                   Assert.Equal(3, DataTables("地块名称").DataRows.Count)
+                   ' 地区名称's 删除 counts the uses: the document line naming the node stays.
+                   Dim area = Forms("地区名称")
+                   area.Open()
+                   Tree(area).ClickNode(Tree(area).AllNodes.First())
+                   Click(area, "删除")
+                   Assert.Equal("已使用,不能删除!", Ui.Messages.Last())
+                   DataTables("数据库").LoadFilter = "[地区名称] = '华北'"
+                   DataTables("数据库").Load()
+                   Assert.Equal(1, DataTables("数据库").DataRows.Count)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub G3_ListWindowsAddCleanSaveAndCheckOnClose()
+        Ui.Run(Sub()
+                   Seed("单位名称", {"单位名称0", "甲公司"})
+                   Ribbon("单位名称")
+                   Dim w = Forms("窗口名称")
+                   Dim t = Grid(w)
+                   Assert.Equal(1, t.Rows.Count)
+                   Click(w, "增加")
+                   t.DataGrid.EditCell(1, "单位名称0", "乙 公司")
+                   Click(w, "保存")
+                   DataTables("单位名称").LoadFilter = "[单位名称] Is Not Null"
+                   DataTables("单位名称").Load()
+                   Assert.Equal({"甲公司", "乙公司"}, DataTables("单位名称").DataRows.Select(Function(r) CStr(r("单位名称"))))
+                   Click(w, "编辑")
+                   Dim u = Forms("单位名称")
+                   Click(u, "增加")
+                   Assert.Equal(3, Grid(u).Rows.Count)
+                   u.Close()
+                   Assert.True(u.Opened)
+                   Assert.Equal("单位名称有空", Ui.Messages.Last())
+                   u.Close()
+                   Assert.False(u.Opened)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub G3_DuplicatesAndUsedValuesAreRefused()
+        Ui.Run(Sub()
+                   Seed("单位性质", {"单位性质", "企业"})
+                   Seed("单位名称", {"单位名称0", "甲公司", "单位性质", "企业"})
+                   Ribbon("单位性质")
+                   Dim f = Forms("单位性质")
+                   Dim t = Grid(f)
+                   Assert.True(t.Rows(0).Locked)
+                   Click(f, "增加")
+                   t.DataGrid.EditCell(1, "单位性质", "企业")
+                   Click(f, "增加")
+                   Assert.Equal(2, t.Rows.Count)
+                   t.Position = 0
+                   Ui.Answer(SWF.DialogResult.Yes)
+                   Click(f, "删除")
+                   Assert.Equal({"单位性质重复,不能增加!", "确认是否删除!", "该单位性质已使用,不能删除!"}, Ui.Messages)
+                   Assert.Equal(2, t.Rows.Count)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub B12_EditGridAutosizesAndWarnsOnALockedRow()
+        Ui.Run(Sub()
+                   Seed("公司名称", {"公司名称", "总公司"}, {"公司名称", "分公司"})
+                   Seed("数据库", {"公司名称", "总公司"})
+                   Ribbon("公司名称")
+                   Dim t = Grid(Forms("公司名称"))
+                   Dim col = t.DataGrid.Columns("公司名称")
+                   col.Width = 5
+                   t.Position = 1
+                   Assert.True(col.Width > 5)
+                   t.DataGrid.PressKey(SWF.Keys.A)
+                   Assert.Empty(Ui.Messages)
+                   t.Position = 0
+                   t.DataGrid.PressKey(SWF.Keys.A)
+                   Assert.Equal({"总公司已使用,不能修改!"}, Ui.Messages)
+               End Sub)
+    End Sub
+
+End Class
