@@ -60,6 +60,7 @@ Public Class MasterDataTests
                    Ribbon("销售合同")
                    Dim doc = Forms("房产单据")
                    Dim t = Grid(doc)
+                   Tables("主表").AddNew()("单据编号") = "X1"
                    t.AddNew()
                    Ui.WhenOpen("主表_单位名称", Sub(p) Grid(p).DataGrid.DoubleClickCell(1, Grid(p).Cols("单位名称")))
                    t.DataGrid.ClickCellButton(0, t.Cols("单位名称"))
@@ -69,7 +70,6 @@ Public Class MasterDataTests
                                                   Grid(p).DataGrid.DoubleClickCell(0, Grid(p).Cols("手册名称"))
                                                   Assert.False(p.Opened)
                                               End Sub)
-                   Tables("主表").AddNew()
                    Tables("主表").DataGrid.ClickCellButton(0, Tables("主表").Cols("手册名称"))
                    Assert.Equal("手册一", t.Current("手册名称"))
                    Ui.WhenOpen("变量_合同名称", Sub(p) Grid(p).DataGrid.DoubleClickCell(0, Grid(p).Cols("合同名称")))
@@ -91,6 +91,7 @@ Public Class MasterDataTests
                    Seed("房产名称", {"地块名称", "东区", "房产名称0", "1号楼", "单据类型", "销售合同", "客户", "张三"})
                    Ribbon("销售合同")
                    Dim t = Grid(Forms("房产单据"))
+                   Tables("主表").AddNew()("单据编号") = "X1"
                    t.AddNew()
                    Ui.WhenOpen("变量_房产名称", Sub(p)
                                                   Grid(p).DataGrid.DoubleClickCell(0, Grid(p).Cols("房产名称"))
