@@ -175,6 +175,12 @@ Namespace Foxtable
                 e.SuppressKeyPress = True
                 Return
             End If
+            ' Insert adds a row (Mono's grid cannot add one on its last line); a parent's lines have their own button.
+            If e.KeyCode = SWF.Keys.Insert AndAlso Table.ParentTable Is Nothing AndAlso Table.AllowEdit AndAlso Table.DataTable.AllowEdit Then
+                Table.AddNew()
+                e.Handled = True
+                Return
+            End If
             MyBase.OnKeyDown(e)
         End Sub
 
