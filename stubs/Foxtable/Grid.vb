@@ -200,7 +200,26 @@ Namespace Foxtable
 
         Protected Overrides Sub OnCellDoubleClick(e As SWF.DataGridViewCellEventArgs)
             MyBase.OnCellDoubleClick(e)
-            If e.RowIndex >= 0 Then DoubleClickCell(e.RowIndex, ColAt(e.ColumnIndex))
+            If e.RowIndex >= 0 AndAlso Not pressedTwice Then DoubleClickCell(e.RowIndex, ColAt(e.ColumnIndex))
+        End Sub
+
+        ' Mono starts editing a cell pressed a second time and reports no double-click: a second
+        ' press of the same cell within the double-click time is one.
+        Private lastPress As Date, lastRow As Integer = -1, lastCol As Integer = -1, pressedTwice As Boolean
+
+        Protected Overrides Sub OnCellMouseDown(e As SWF.DataGridViewCellMouseEventArgs)
+            MyBase.OnCellMouseDown(e)
+            pressedTwice = e.Button = SWF.MouseButtons.Left AndAlso e.RowIndex >= 0 AndAlso e.RowIndex = lastRow AndAlso e.ColumnIndex = lastCol AndAlso
+                (Date.Now - lastPress).TotalMilliseconds <= SWF.SystemInformation.DoubleClickTime
+            lastPress = If(pressedTwice, Date.MinValue, Date.Now) : lastRow = e.RowIndex : lastCol = e.ColumnIndex
+            If pressedTwice Then
+                ' After the grid has done with the press (the handler may close the form or empty the rows).
+                Dim row = e.RowIndex, col = ColAt(e.ColumnIndex)
+                BeginInvoke(Sub()
+                                If IsCurrentCellInEditMode Then CancelEdit() : EndEdit()
+                                DoubleClickCell(row, col)
+                            End Sub)
+            End If
         End Sub
 
         ''' <summary>A double-click on a cell.</summary>
