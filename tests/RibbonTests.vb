@@ -197,9 +197,9 @@ Public Class RibbonTests
     <Fact>
     Public Sub C7_MenusEnabledByUserAndByLimits()
         Ui.Run(Sub()
-                   Dim limits = DataTables("限制").AddNew()
+                   Dim limits = DataTables("限制").DataRows(0)
+                   Assert.Equal("是", limits("房产"))
                    limits("房产") = "否"
-                   limits("工业") = "是"
                    Dim house = Ribbon.Find("房产菜单"), industry = Ribbon.Find("工业菜单"), dev = Ribbon.Find("开发菜单")
                    Ribbon.MouseEnter(house)
                    Ribbon.MouseEnter(industry)

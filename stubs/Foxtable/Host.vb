@@ -83,9 +83,24 @@ Namespace Foxtable
                 GlobalProperties.Connections.Items.Add(New Connection With {.Name = x.@name, .ConnectionString = TablesXml.@datasource})
             Next
 
-            ' The start creates the data source from project/ where it is absent.
+            ' The start creates the data source from project/ where it is absent, with the settings rows it defines.
             Dim defined = Database.SourceFile(TablesXml.@datasource)
-            If Not IO.File.Exists(defined) Then Database.Create(defined, GlobalProperties.DataTables)
+            If Not IO.File.Exists(defined) Then
+                Database.Create(defined, GlobalProperties.DataTables)
+                For Each x In TablesXml.Elements("table").Where(Function(t) t.Elements("row").Any())
+                    Dim t = GlobalProperties.DataTables(x.@name)
+                    t.Loading = True
+                    For Each r In x.Elements("row")
+                        Dim n = t.Base.NewRow()
+                        For Each a In r.Attributes()
+                            n(a.Name.LocalName) = a.Value
+                        Next
+                        t.Base.Rows.Add(n)
+                    Next
+                    t.Loading = False
+                    t.Save()
+                Next
+            End If
             Dim connect As New BeforeConnectOuterDataSourceEventArgs
             Raise(startPart, "BeforeConnectOuterDataSource", connect)
             Dim file = Database.SourceFile(If(connect.ConnectionString, TablesXml.@datasource))
