@@ -670,11 +670,15 @@ Namespace Foxtable.WinForm
     Public Class ListBox
         Inherits Control
         Friend Overrides Sub Setup(f As Form, x As XElement)
-            Init(f, New SWF.ListBox With {.Width = 160, .Height = 160}, x)
+            Init(f, NewBox(), x)
             If x.@items IsNot Nothing Then Items.AddRange(x.@items.Split("|"c))
         End Sub
 
-        Private ReadOnly Property Box As SWF.ListBox
+        Friend Overridable Function NewBox() As SWF.ListBox
+            Return New SWF.ListBox With {.Width = 160, .Height = 160}
+        End Function
+
+        Protected ReadOnly Property Box As SWF.ListBox
             Get
                 Return CType(BaseControl, SWF.ListBox)
             End Get
@@ -722,63 +726,36 @@ Namespace Foxtable.WinForm
     End Class
 
     Public Class CheckedListBox
-        Inherits Control
-        Friend Overrides Sub Setup(f As Form, x As XElement)
-            Init(f, New SWF.CheckedListBox With {.Width = 180, .Height = 200, .CheckOnClick = True}, x)
-            If x.@items IsNot Nothing Then Items.AddRange(x.@items.Split("|"c))
-        End Sub
+        Inherits ListBox
 
-        Private ReadOnly Property Box As SWF.CheckedListBox
+        Friend Overrides Function NewBox() As SWF.ListBox
+            Return New SWF.CheckedListBox With {.Width = 180, .Height = 200, .CheckOnClick = True}
+        End Function
+
+        Private ReadOnly Property Checks As SWF.CheckedListBox
             Get
                 Return CType(BaseControl, SWF.CheckedListBox)
             End Get
         End Property
 
-        Public ReadOnly Property Items As SWF.CheckedListBox.ObjectCollection
-            Get
-                Return Box.Items
-            End Get
-        End Property
-
-        Public Property SelectedIndex As Integer
-            Get
-                Return Box.SelectedIndex
-            End Get
-            Set(value As Integer)
-                Box.SelectedIndex = value
-            End Set
-        End Property
-
-        Public ReadOnly Property SelectedValue As Object
-            Get
-                Return Box.SelectedItem
-            End Get
-        End Property
-
-        Public Overrides Property Value As Object
-            Get
-                Return Box.SelectedItem
-            End Get
-            Set(value As Object)
-                Box.SelectedItem = value
-            End Set
-        End Property
-
         Public Sub SetItemChecked(index As Integer, value As Boolean)
-            Box.SetItemChecked(index, value)
+            Checks.SetItemChecked(index, value)
         End Sub
 
         Public Function GetItemChecked(index As Integer) As Boolean
-            Return Box.GetItemChecked(index)
+            Return Checks.GetItemChecked(index)
         End Function
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
-            If name <> "ItemCheck" Then MyBase.BindEvent(name, handler)
+            If name <> "ItemCheck" Then
+                MyBase.BindEvent(name, handler)
+                Return
+            End If
             Dim me1 = Me
-            AddHandler Box.ItemCheck, Sub(s, a)
-                                          me1.Box.SelectedIndex = a.Index
-                                          me1.Form.Raise(handler, me1, New Dictionary(Of String, Object) From {{"Checked", a.NewValue = SWF.CheckState.Checked}, {"Index", a.Index}})
-                                      End Sub
+            AddHandler Checks.ItemCheck, Sub(s, a)
+                                             me1.Box.SelectedIndex = a.Index
+                                             me1.Form.Raise(handler, me1, New Dictionary(Of String, Object) From {{"Checked", a.NewValue = SWF.CheckState.Checked}, {"Index", a.Index}})
+                                         End Sub
         End Sub
     End Class
 
