@@ -386,7 +386,7 @@ Namespace Foxtable.WinForm
             End Select
             c.Setup(f, x)
             If x.@list IsNot Nothing Then c.Fill(x.@list)
-            If Not TypeOf c Is Button AndAlso Not TypeOf c Is Label AndAlso Not TypeOf c Is GroupBox AndAlso Not TypeOf c Is CheckBox AndAlso Not TypeOf c Is RadioButton Then
+            If Not TypeOf c Is Button AndAlso Not TypeOf c Is Label AndAlso Not TypeOf c Is TableControl AndAlso Not TypeOf c Is GroupBox AndAlso Not TypeOf c Is CheckBox AndAlso Not TypeOf c Is RadioButton Then
                 parent.Add(New SWF.Label With {.Text = If(x.@label, x.@name), .AutoSize = True, .Margin = New SWF.Padding(6, 8, 0, 0)})
             End If
             parent.Add(c.BaseControl)

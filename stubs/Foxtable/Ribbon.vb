@@ -134,6 +134,10 @@ Namespace Foxtable.RibbonMenu
                 AddHandler m.MouseEnter, Sub() MouseEnter(ri)
                 AddHandler m.DropDownOpening, Sub() MouseEnter(ri)
                 For Each c In x.Elements()
+                    If c.Name.LocalName = "section" Then
+                        m.DropDownItems.Add(New SWF.ToolStripLabel("[" & c.@text & "]"))
+                        Continue For
+                    End If
                     Dim sub1 = ItemOf(c)
                     Dim mi As New SWF.ToolStripMenuItem(c.@text)
                     sub1.Item = mi
