@@ -866,6 +866,7 @@ Namespace Foxtable.WinForm
             Next
             If x.@parent IsNot Nothing Then _table.LinkTo(GlobalProperties.Tables(x.@parent.Split("."c)(0)), x.@parent.Split("."c)(1))
             Dim grid As New TableGrid(_table) With {.Width = 780, .Height = 300}
+            AddHandler grid.Disposed, Sub() _table.Unlink()
             Init(f, grid, x)
         End Sub
 

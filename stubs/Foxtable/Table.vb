@@ -49,8 +49,26 @@ Namespace Foxtable
             Me.Parts = If(parts, source.Parts)
             DataSource = source
             ' Binding the grid to its source is no move of the current row: the grid events start after.
-            AddHandler Binding.PositionChanged, Sub() Host.Raise(Me.Parts, "PositionChanged", New TableEventArgs With {.Table = Me})
-            AddHandler Binding.CurrentChanged, Sub() Host.Raise(Me.Parts, "CurrentChanged", New TableEventArgs With {.Table = Me})
+            moved = Sub() Host.Raise(Me.Parts, "PositionChanged", New TableEventArgs With {.Table = Me})
+            currentMoved = Sub() Host.Raise(Me.Parts, "CurrentChanged", New TableEventArgs With {.Table = Me})
+            AddHandler Binding.PositionChanged, moved
+            AddHandler Binding.CurrentChanged, currentMoved
+        End Sub
+
+        ' The handlers this table attaches, to take them off when its form's grid is gone.
+        Private moved, currentMoved, parentMoved As EventHandler
+        Private parentChanged As System.ComponentModel.ListChangedEventHandler
+
+        ''' <summary>Takes off the handlers a form's table attached (its grid was disposed with the form).</summary>
+        Friend Sub Unlink()
+            RemoveHandler Binding.PositionChanged, moved
+            RemoveHandler Binding.CurrentChanged, currentMoved
+            RemoveHandler dt.Base.RowChanged, AddressOf RowAdded
+            If ParentTable IsNot Nothing Then
+                RemoveHandler ParentTable.Binding.CurrentChanged, parentMoved
+                RemoveHandler ParentTable.Binding.ListChanged, parentChanged
+            End If
+            Binding.DataSource = Nothing
         End Sub
 
         Public ReadOnly Property DataTable As DataTable
@@ -146,8 +164,10 @@ Namespace Foxtable
         Friend Sub LinkTo(parent As Table, key As String)
             ParentTable = parent
             ParentKey = key
-            AddHandler parent.Binding.CurrentChanged, Sub() ShowChildren()
-            AddHandler parent.Binding.ListChanged, Sub() ShowChildren()
+            parentMoved = Sub() ShowChildren()
+            parentChanged = Sub() ShowChildren()
+            AddHandler parent.Binding.CurrentChanged, parentMoved
+            AddHandler parent.Binding.ListChanged, parentChanged
             ShowChildren()
         End Sub
 
