@@ -433,7 +433,9 @@ Namespace Foxtable.WinForm
                            Next
                        End Sub
             show()
-            AddHandler dt.Loaded, Sub() If Not c.IsDisposed Then show()
+            Dim reload As DataTable.LoadedEventHandler = Sub() If Not c.IsDisposed Then show()
+            AddHandler dt.Loaded, reload
+            AddHandler c.Disposed, Sub() RemoveHandler dt.Loaded, reload
         End Sub
 
         ''' <summary>Binds the control's value to a Vars entry or to a column of a table's current row.</summary>
@@ -442,9 +444,11 @@ Namespace Foxtable.WinForm
             If v IsNot Nothing Then
                 Dim me1 = Me
                 If GlobalProperties.Vars(v) IsNot Nothing Then ShowVar(GlobalProperties.Vars(v))
-                AddHandler GlobalProperties.Vars.Changed, Sub(n)
-                                                              If String.Equals(n, v, StringComparison.OrdinalIgnoreCase) AndAlso Not me1.BaseControl.IsDisposed AndAlso Not me1.writing Then me1.ShowVar(GlobalProperties.Vars(v))
-                                                          End Sub
+                Dim changed As VarCollection.ChangedEventHandler = Sub(n)
+                                                                       If String.Equals(n, v, StringComparison.OrdinalIgnoreCase) AndAlso Not me1.BaseControl.IsDisposed AndAlso Not me1.writing Then me1.ShowVar(GlobalProperties.Vars(v))
+                                                                   End Sub
+                AddHandler GlobalProperties.Vars.Changed, changed
+                AddHandler BaseControl.Disposed, Sub() RemoveHandler GlobalProperties.Vars.Changed, changed
                 AddHandler BaseControl.Validated, Sub() me1.WriteVar()
                 ValueChangedHook(Sub() me1.WriteVar())
             End If
