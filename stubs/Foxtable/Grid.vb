@@ -251,9 +251,8 @@ Namespace Foxtable
             MyBase.OnCellFormatting(e)
             Dim col = ColAt(e.ColumnIndex)
             If e.RowIndex < 0 OrElse col Is Nothing OrElse Not Host.Serves(Table.Parts, "DrawCell") Then Return
-            Dim style = CellStyle(e.RowIndex, col)
-            Dim x = Host.TablesXml.Elements("style").FirstOrDefault(Function(s) s.@name = style)
-            If x IsNot Nothing Then e.CellStyle.ForeColor = System.Drawing.Color.FromName(x.@color)
+            Dim style = CellStyle(e.RowIndex, col), color As System.Drawing.Color
+            If style IsNot Nothing AndAlso Host.Styles.TryGetValue(style, color) Then e.CellStyle.ForeColor = color
         End Sub
 
         Protected Overrides Sub OnCellPainting(e As SWF.DataGridViewCellPaintingEventArgs)

@@ -20,6 +20,8 @@ Namespace Foxtable
         Public Shared ReadOnly Property Log As New List(Of String)
         Public Shared Event Traced(line As String)
         Friend Shared TablesXml, FormsXml, RibbonXml As XElement
+        ''' <summary>The colours of the cell styles tables.xml names (a part's DrawCell gives a cell one).</summary>
+        Friend Shared ReadOnly Styles As New Dictionary(Of String, System.Drawing.Color)
         Private Shared ReadOnly types As New Dictionary(Of String, Type)(StringComparer.OrdinalIgnoreCase)
         Private Shared ReadOnly undone As New List(Of Object())
         Private Shared ReadOnly edits As New List(Of Object())
@@ -69,6 +71,10 @@ Namespace Foxtable
             TablesXml = XElement.Load(IO.Path.Combine(projectFolder, "tables.xml"))
             FormsXml = XElement.Load(IO.Path.Combine(projectFolder, "forms.xml"))
             RibbonXml = XElement.Load(IO.Path.Combine(projectFolder, "ribbon.xml"))
+            Styles.Clear()
+            For Each x In TablesXml.Elements("style")
+                If Not Styles.ContainsKey(x.@name) Then Styles(x.@name) = System.Drawing.Color.FromName(x.@color)
+            Next
             Dim startPart = {CStr(TablesXml.@events)}
 
             For Each x In TablesXml.Elements("table")
@@ -145,15 +151,24 @@ Namespace Foxtable
             Return parts.Any(Function(p) Find(p, procedure) IsNot Nothing)
         End Function
 
+        ' The procedures found (Nothing where the part has none), by part and name: the parts do not change.
+        Private Shared ReadOnly methods As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase)
+
         Private Shared Function Find(part As String, procedure As String) As MethodInfo
-            Return UserCode(part).GetMethod(procedure, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.IgnoreCase)
+            Dim m As MethodInfo = Nothing
+            If Not methods.TryGetValue(part & "." & procedure, m) Then
+                m = UserCode(part).GetMethod(procedure, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.IgnoreCase)
+                methods(part & "." & procedure) = m
+            End If
+            Return m
         End Function
 
         ''' <summary>Calls the procedure of each part that has it, passing the event's e.</summary>
         Public Shared Sub Raise(parts As IEnumerable(Of String), procedure As String, e As Object)
             If TypeOf e Is TableEventArgs AndAlso CType(e, TableEventArgs).Table IsNot Nothing Then GlobalProperties.CurrentTable = CType(e, TableEventArgs).Table
             For Each p In parts
-                If Find(p, procedure) IsNot Nothing Then CallPart(p, procedure, If(e Is Nothing, New Object() {}, New Object() {e}))
+                Dim m = Find(p, procedure)
+                If m IsNot Nothing Then Invoke(m, If(e Is Nothing, New Object() {}, New Object() {e}))
             Next
         End Sub
 
@@ -168,6 +183,11 @@ Namespace Foxtable
         Public Shared Function CallPart(part As String, procedure As String, ParamArray args As Object()) As Object
             Dim m = Find(part, procedure)
             If m Is Nothing Then Throw New MissingMethodException(part, procedure)
+            Return Invoke(m, args)
+        End Function
+
+        ' Runs a part's procedure; an error in it reaches the caller as the procedure threw it.
+        Private Shared Function Invoke(m As MethodInfo, args As Object()) As Object
             Try
                 Return m.Invoke(Nothing, args)
             Catch ex As TargetInvocationException
