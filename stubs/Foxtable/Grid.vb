@@ -45,8 +45,8 @@ Namespace Foxtable
 
         Private Function ColAt(index As Integer) As Col
             If index < 0 Then Return Nothing
-            Dim name = Columns(index).DataPropertyName
-            Return If(Table.Cols.Contains(name), Table.Cols(name), Nothing)
+            Dim cols = Table.Cols, i = cols.IndexOf(Columns(index).DataPropertyName)
+            Return If(i >= 0, cols(i), Nothing)
         End Function
 
         Private Function RowAt(index As Integer) As Row
@@ -75,12 +75,14 @@ Namespace Foxtable
 
         Protected Overrides Sub OnSelectionChanged(e As EventArgs)
             MyBase.OnSelectionChanged(e)
-            Dim cells = SelectedCells.Cast(Of SWF.DataGridViewCell)().Where(Function(c) ColAt(c.ColumnIndex) IsNot Nothing).ToList()
+            ' Each selected cell's row and its column's index in Cols (cells of columns not in Cols left out).
+            Dim cols = Table.Cols
+            Dim cells = SelectedCells.Cast(Of SWF.DataGridViewCell)().Select(Function(c) New With {c.RowIndex, .Col = cols.IndexOf(Columns(c.ColumnIndex).DataPropertyName)}).Where(Function(c) c.Col >= 0).ToList()
             If cells.Count = 0 Then Return
             Table.TopRow = cells.Min(Function(c) c.RowIndex)
             Table.BottomRow = cells.Max(Function(c) c.RowIndex)
-            Table.LeftCol = cells.Min(Function(c) ColAt(c.ColumnIndex).Index)
-            Table.RightCol = cells.Max(Function(c) ColAt(c.ColumnIndex).Index)
+            Table.LeftCol = cells.Min(Function(c) c.Col)
+            Table.RightCol = cells.Max(Function(c) c.Col)
         End Sub
 
         ''' <summary>Selects a block of cells as the user does with the mouse (row and Cols indexes).</summary>
@@ -88,9 +90,10 @@ Namespace Foxtable
             ' The current row moves first: moving it later would make its cell the whole selection.
             If top < Table.Rows.Count Then Table.Position = top
             ClearSelection()
+            Dim cols = Table.Cols
             For r = top To bottom
                 For c = left To right
-                    Dim gc = Columns.Cast(Of SWF.DataGridViewColumn)().FirstOrDefault(Function(x) x.DataPropertyName = Table.Cols(c).Name)
+                    Dim gc = Columns.Cast(Of SWF.DataGridViewColumn)().FirstOrDefault(Function(x) x.DataPropertyName = cols(c).Name)
                     If gc IsNot Nothing AndAlso r < Rows.Count Then Rows(r).Cells(gc.Index).Selected = True
                 Next
             Next
@@ -275,12 +278,13 @@ Namespace Foxtable
                 If last.Height = 0 Then Return
                 y = last.Bottom
             End If
+            Dim cols = Table.Cols
             Using bold As New System.Drawing.Font(Font, System.Drawing.FontStyle.Bold)
                 For i = 0 To Table.Subtotals.Count - 1
                     Dim row = Table.Rows(Table.Rows.Count + i, True)
                     For Each c As SWF.DataGridViewColumn In Columns
                         Dim rect = GetColumnDisplayRectangle(c.Index, False)
-                        If Not c.Visible OrElse rect.Width = 0 OrElse Not Table.Cols.Contains(c.DataPropertyName) Then Continue For
+                        If Not c.Visible OrElse rect.Width = 0 OrElse Not cols.Contains(c.DataPropertyName) Then Continue For
                         Dim cell As New System.Drawing.Rectangle(rect.X, y, rect.Width - 1, RowTemplate.Height - 1)
                         e.Graphics.FillRectangle(System.Drawing.Brushes.LightYellow, cell)
                         e.Graphics.DrawRectangle(System.Drawing.Pens.Gray, cell)
