@@ -165,11 +165,19 @@ Namespace Foxtable
 
         ''' <summary>Calls the procedure of each part that has it, passing the event's e.</summary>
         Public Shared Sub Raise(parts As IEnumerable(Of String), procedure As String, e As Object)
-            If TypeOf e Is TableEventArgs AndAlso CType(e, TableEventArgs).Table IsNot Nothing Then GlobalProperties.CurrentTable = CType(e, TableEventArgs).Table
-            For Each p In parts
-                Dim m = Find(p, procedure)
-                If m IsNot Nothing Then Invoke(m, If(e Is Nothing, New Object() {}, New Object() {e}))
-            Next
+            ' A table's event sees its table as the current one while it runs; after it, the current table
+            ' is the one before again (unless the handlers moved it, e.g. to a grid they focused).
+            Dim table = If(TypeOf e Is TableEventArgs, CType(e, TableEventArgs).Table, Nothing)
+            Dim before = GlobalProperties.CurrentTable
+            If table IsNot Nothing Then GlobalProperties.CurrentTable = table
+            Try
+                For Each p In parts
+                    Dim m = Find(p, procedure)
+                    If m IsNot Nothing Then Invoke(m, If(e Is Nothing, New Object() {}, New Object() {e}))
+                Next
+            Finally
+                If table IsNot Nothing AndAlso GlobalProperties.CurrentTable Is table Then GlobalProperties.CurrentTable = before
+            End Try
         End Sub
 
         ''' <summary>A new e of the type the handler takes.</summary>
