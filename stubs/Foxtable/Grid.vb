@@ -31,7 +31,7 @@ Namespace Foxtable
                 c.Visible = i >= 0 AndAlso cols(i).Visible
                 If i >= 0 Then
                     c.HeaderText = cols(i).Caption
-                    c.ReadOnly = Not cols(i).AllowEdit OrElse Not Table.AllowEdit OrElse Not Table.DataTable.AllowEdit
+                    c.ReadOnly = Not Table.CanEdit(cols(i))
                     c.Frozen = i < Table.FrozenCols
                 End If
             Next
@@ -104,7 +104,7 @@ Namespace Foxtable
 
         Protected Overrides Sub OnCellBeginEdit(e As SWF.DataGridViewCellCancelEventArgs)
             Dim row = RowAt(e.RowIndex), col = ColAt(e.ColumnIndex)
-            If row Is Nothing OrElse col Is Nothing OrElse row.Locked OrElse BeginEdit(row, col) Then
+            If row Is Nothing OrElse col Is Nothing OrElse row.Locked OrElse Not Table.CanEdit(col) OrElse BeginEdit(row, col) Then
                 e.Cancel = True
             Else
                 editOld = row.DataRow.Base(col.Name)
@@ -140,7 +140,7 @@ Namespace Foxtable
         Public Sub EditCell(row As Integer, col As String, value As Object)
             Dim r = Table.Rows(row), c = Table.Cols(col)
             Table.Position = row
-            If r.Locked OrElse Not c.AllowEdit OrElse Not Table.AllowEdit OrElse BeginEdit(r, c) Then Return
+            If r.Locked OrElse Not Table.CanEdit(c) OrElse BeginEdit(r, c) Then Return
             Dim old = r.DataRow.Base(col)
             r(col) = value
             If Not Object.Equals(old, r.DataRow.Base(col)) Then Host.Edited(r.DataRow.Base, col, old, r.DataRow.Base(col))
@@ -179,7 +179,7 @@ Namespace Foxtable
                 Return
             End If
             ' Insert adds a row (Mono's grid cannot add one on its last line); a parent's lines have their own button.
-            If e.KeyCode = SWF.Keys.Insert AndAlso Table.ParentTable Is Nothing AndAlso Table.AllowEdit AndAlso Table.DataTable.AllowEdit Then
+            If e.KeyCode = SWF.Keys.Insert AndAlso Table.ParentTable Is Nothing AndAlso Table.CanEdit() Then
                 Table.AddNew()
                 e.Handled = True
                 Return

@@ -30,6 +30,12 @@ Namespace Foxtable
         End Property
 
         Public Property AllowEdit As Boolean = True
+
+        ''' <summary>True where the user may edit: the column (if given), this table and its DataTable allow it.</summary>
+        Friend Function CanEdit(Optional c As Col = Nothing) As Boolean
+            Return (c Is Nothing OrElse c.AllowEdit) AndAlso AllowEdit AndAlso dt.AllowEdit
+        End Function
+
         Public Property GroupAboveData As Boolean = True
         Public Property TreeVisible As Boolean = True
         Public Property SpillNode As Boolean
