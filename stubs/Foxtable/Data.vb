@@ -414,7 +414,7 @@ Namespace Foxtable
 
         Default Public ReadOnly Property Item(name As Object) As DataCol
             Get
-                If TypeOf name Is Integer Then Return New DataCol(Visible()(CInt(name)))
+                If TypeOf name Is Integer Then Return New DataCol(Visible().ElementAt(CInt(name)))
                 Dim c = owner.Base.Columns(CStr(name))
                 If c Is Nothing Then Throw New ArgumentException("列 " & CStr(name) & " 不存在")
                 Return New DataCol(c)
