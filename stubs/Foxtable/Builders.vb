@@ -80,6 +80,16 @@ Namespace Foxtable
 
         ''' <summary>Puts a built table into DataTables (and its grid's Table) under its name.</summary>
         Function Publish(name As String, t As System.Data.DataTable) As DataTable
+            Dim dt = Register(name, t)
+            Dim shown = GlobalProperties.Tables.Items.Values.Where(Function(x) x.DataTable IsNot Nothing AndAlso x.DataTable.Name = name).ToList()
+            For Each x In shown
+                x.DataSource = dt
+            Next
+            Return dt
+        End Function
+
+        ''' <summary>A built table as a DataTable under its name, its rows numbered (_Identify), put into DataTables.</summary>
+        Function Register(name As String, t As System.Data.DataTable) As DataTable
             Dim dt As New DataTable(name, t)
             For Each r As System.Data.DataRow In t.Rows
                 r("_Identify") = dt.NextId
@@ -87,10 +97,6 @@ Namespace Foxtable
             Next
             t.AcceptChanges()
             GlobalProperties.DataTables.Put(dt)
-            Dim shown = GlobalProperties.Tables.Items.Values.Where(Function(x) x.DataTable IsNot Nothing AndAlso x.DataTable.Name = name).ToList()
-            For Each x In shown
-                x.DataSource = dt
-            Next
             Return dt
         End Function
     End Module

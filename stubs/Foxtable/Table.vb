@@ -89,10 +89,7 @@ Namespace Foxtable
                 Return dt
             End Get
             Set(value As Object)
-                If TypeOf value Is fxDataSource Then
-                    value = New DataTable(Name, CType(value, fxDataSource).Base)
-                    GlobalProperties.DataTables.Put(CType(value, DataTable))
-                End If
+                If TypeOf value Is fxDataSource Then value = BuilderSql.Register(Name, CType(value, fxDataSource).Base)
                 If dt IsNot Nothing Then RemoveHandler dt.Base.RowChanged, AddressOf RowAdded
                 dt = CType(value, DataTable)
                 AddHandler dt.Base.RowChanged, AddressOf RowAdded
