@@ -71,6 +71,7 @@ Namespace Foxtable
             TablesXml = XElement.Load(IO.Path.Combine(projectFolder, "tables.xml"))
             FormsXml = XElement.Load(IO.Path.Combine(projectFolder, "forms.xml"))
             RibbonXml = XElement.Load(IO.Path.Combine(projectFolder, "ribbon.xml"))
+            RibbonMenu.Ribbon.Items.Clear()
             Styles.Clear()
             For Each x In TablesXml.Elements("style")
                 If Not Styles.ContainsKey(x.@name) Then Styles(x.@name) = System.Drawing.Color.FromName(x.@color)

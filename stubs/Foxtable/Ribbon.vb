@@ -77,7 +77,8 @@ Namespace Foxtable.RibbonMenu
             End Get
         End Property
 
-        Private Shared ReadOnly items As New Dictionary(Of XElement, RibbonItem)
+        ' The items of ribbon.xml's elements (emptied when Host.Open reads ribbon.xml anew).
+        Friend Shared ReadOnly Items As New Dictionary(Of XElement, RibbonItem)
 
         ''' <summary>The button or menu with this Name.</summary>
         Public Shared Function Find(name As String) As RibbonItem
@@ -88,9 +89,9 @@ Namespace Foxtable.RibbonMenu
 
         Private Shared Function ItemOf(x As XElement) As RibbonItem
             Dim i As RibbonItem = Nothing
-            If Not items.TryGetValue(x, i) OrElse i.Def IsNot x Then
+            If Not Items.TryGetValue(x, i) Then
                 i = If(x.Name.LocalName = "menu", CType(New RibbonMenuButton With {.Def = x}, RibbonItem), New RibbonButton With {.Def = x})
-                items(x) = i
+                Items(x) = i
             End If
             Return i
         End Function
