@@ -37,23 +37,33 @@ Public NotInheritable Class Ui
                                 AddHandler boxTimer.Tick, AddressOf Tick
                                 boxTimer.Start()
                                 ' A handler that throws inside a window's event fails the test.
-                                AddHandler SWF.Application.ThreadException, Sub(s, e) If tickFailure Is Nothing Then tickFailure = e.Exception
+                                Dim thrown As Threading.ThreadExceptionEventHandler = Sub(s, e) If tickFailure Is Nothing Then tickFailure = e.Exception
+                                AddHandler SWF.Application.ThreadException, thrown
                                 timer.Start()
+                                Dim drive = IO.Path.Combine(IO.Path.GetTempPath(), "fxtest-" & Guid.NewGuid().ToString("N"))
                                 Try
                                     Messages.Clear()
                                     answers.Clear()
                                     onForm.Clear()
-                                    Dim drive = IO.Path.Combine(IO.Path.GetTempPath(), "fxtest-" & Guid.NewGuid().ToString("N"))
+                                    tickFailure = Nothing
                                     Host.Open(Host.FindProject(AppDomain.CurrentDomain.BaseDirectory), user, drive)
                                     tickFailure = Nothing
                                     body()
                                     If tickFailure IsNot Nothing Then failure = tickFailure
                                 Catch ex As Exception
-                                    failure = ex
+                                    ' A window event that failed first is the cause of what failed after.
+                                    failure = If(tickFailure, ex)
                                 Finally
                                     timer.Stop()
                                     boxTimer.Stop()
                                     Foxtable.WinForm.FormCollection.CloseAll()
+                                    RemoveHandler timer.Tick, AddressOf Tick
+                                    RemoveHandler boxTimer.Tick, AddressOf Tick
+                                    RemoveHandler SWF.Application.ThreadException, thrown
+                                    Try
+                                        IO.Directory.Delete(drive, True)
+                                    Catch ex As Exception
+                                    End Try
                                 End Try
                             End Sub)
         t.SetApartmentState(ApartmentState.STA)
