@@ -89,7 +89,8 @@ Public NotInheritable Class Ui
                 If Not boxes Then Continue For
                 Messages.Add(CStr(text.GetValue(f)))
                 f.DialogResult = If(answers.Count > 0, answers.Dequeue(), SWF.DialogResult.OK)
-            ElseIf Not boxes AndAlso f.Modal AndAlso f.Visible Then
+            ElseIf Not boxes AndAlso f.Modal AndAlso f.Visible AndAlso GlobalProperties.Forms.Contains(f.Name) Then
+                ' A project form (not another modal window, such as an input box).
                 Dim form = GlobalProperties.Forms(f.Name)
                 Dim act As Action(Of Foxtable.WinForm.Form) = Nothing
                 Try
