@@ -557,9 +557,11 @@ Namespace Foxtable.WinForm
         End Property
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
-            If name <> "CheckedChanged" Then MyBase.BindEvent(name, handler)
             Dim me1 = Me
-            AddHandler CType(BaseControl, SWF.CheckBox).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
+            Select Case name
+                Case "CheckedChanged" : AddHandler CType(BaseControl, SWF.CheckBox).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
+                Case Else : MyBase.BindEvent(name, handler)
+            End Select
         End Sub
     End Class
 
@@ -592,9 +594,11 @@ Namespace Foxtable.WinForm
         End Sub
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
-            If name <> "CheckedChanged" Then MyBase.BindEvent(name, handler)
             Dim me1 = Me
-            AddHandler CType(BaseControl, SWF.RadioButton).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
+            Select Case name
+                Case "CheckedChanged" : AddHandler CType(BaseControl, SWF.RadioButton).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
+                Case Else : MyBase.BindEvent(name, handler)
+            End Select
         End Sub
     End Class
 
@@ -665,9 +669,11 @@ Namespace Foxtable.WinForm
         End Property
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
-            If name <> "SelectedIndexChanged" Then MyBase.BindEvent(name, handler)
             Dim me1 = Me
-            AddHandler Box.SelectedIndexChanged, Sub() me1.Form.Raise(handler, me1)
+            Select Case name
+                Case "SelectedIndexChanged" : AddHandler Box.SelectedIndexChanged, Sub() me1.Form.Raise(handler, me1)
+                Case Else : MyBase.BindEvent(name, handler)
+            End Select
         End Sub
     End Class
 
@@ -723,9 +729,11 @@ Namespace Foxtable.WinForm
         End Sub
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
-            If name <> "SelectedIndexChanged" Then MyBase.BindEvent(name, handler)
             Dim me1 = Me
-            AddHandler Box.SelectedIndexChanged, Sub() me1.Form.Raise(handler, me1)
+            Select Case name
+                Case "SelectedIndexChanged" : AddHandler Box.SelectedIndexChanged, Sub() me1.Form.Raise(handler, me1)
+                Case Else : MyBase.BindEvent(name, handler)
+            End Select
         End Sub
     End Class
 
@@ -798,9 +806,11 @@ Namespace Foxtable.WinForm
         End Property
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
-            If name <> "DateSelected" Then MyBase.BindEvent(name, handler)
             Dim me1 = Me
-            AddHandler CType(BaseControl, SWF.MonthCalendar).DateSelected, Sub() me1.Form.Raise(handler, me1)
+            Select Case name
+                Case "DateSelected" : AddHandler CType(BaseControl, SWF.MonthCalendar).DateSelected, Sub() me1.Form.Raise(handler, me1)
+                Case Else : MyBase.BindEvent(name, handler)
+            End Select
         End Sub
     End Class
 
@@ -922,9 +932,11 @@ Namespace Foxtable.WinForm
         End Sub
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
-            If name <> "TopicLinkClick" Then MyBase.BindEvent(name, handler)
             Dim me1 = Me
-            AddHandler CType(BaseControl, SWF.LinkLabel).LinkClicked, Sub(s, a) me1.ClickLink(CStr(a.Link.LinkData))
+            Select Case name
+                Case "TopicLinkClick" : AddHandler CType(BaseControl, SWF.LinkLabel).LinkClicked, Sub(s, a) me1.ClickLink(CStr(a.Link.LinkData))
+                Case Else : MyBase.BindEvent(name, handler)
+            End Select
         End Sub
     End Class
 
