@@ -522,20 +522,11 @@ Namespace Foxtable.WinForm
         End Sub
     End Class
 
-    Public Class CheckBox
+    ''' <summary>A check box or a radio button: its value is Checked, and it raises CheckedChanged.</summary>
+    Public MustInherit Class CheckControl
         Inherits Control
-        Friend Overrides Sub Setup(f As Form, x As XElement)
-            Init(f, New SWF.CheckBox With {.AutoSize = True, .Checked = x.@checked = "true"}, x)
-        End Sub
 
-        Public Property Checked As Boolean
-            Get
-                Return CType(BaseControl, SWF.CheckBox).Checked
-            End Get
-            Set(value As Boolean)
-                CType(BaseControl, SWF.CheckBox).Checked = value
-            End Set
-        End Property
+        Public MustOverride Property Checked As Boolean
 
         Public Overrides Property Value As Object
             Get
@@ -545,10 +536,6 @@ Namespace Foxtable.WinForm
                 Checked = CBool(If(value, False))
             End Set
         End Property
-
-        Friend Overrides Sub ValueChangedHook(a As Action)
-            AddHandler CType(BaseControl, SWF.CheckBox).CheckedChanged, Sub() a()
-        End Sub
 
         Friend Overrides ReadOnly Property BoundProperty As String
             Get
@@ -559,19 +546,39 @@ Namespace Foxtable.WinForm
         Friend Overrides Sub BindEvent(name As String, handler As String)
             Dim me1 = Me
             Select Case name
-                Case "CheckedChanged" : AddHandler CType(BaseControl, SWF.CheckBox).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
+                Case "CheckedChanged" : ValueChangedHook(Sub() me1.Form.Raise(handler, me1))
                 Case Else : MyBase.BindEvent(name, handler)
             End Select
         End Sub
     End Class
 
+    Public Class CheckBox
+        Inherits CheckControl
+        Friend Overrides Sub Setup(f As Form, x As XElement)
+            Init(f, New SWF.CheckBox With {.AutoSize = True, .Checked = x.@checked = "true"}, x)
+        End Sub
+
+        Public Overrides Property Checked As Boolean
+            Get
+                Return CType(BaseControl, SWF.CheckBox).Checked
+            End Get
+            Set(value As Boolean)
+                CType(BaseControl, SWF.CheckBox).Checked = value
+            End Set
+        End Property
+
+        Friend Overrides Sub ValueChangedHook(a As Action)
+            AddHandler CType(BaseControl, SWF.CheckBox).CheckedChanged, Sub() a()
+        End Sub
+    End Class
+
     Public Class RadioButton
-        Inherits Control
+        Inherits CheckControl
         Friend Overrides Sub Setup(f As Form, x As XElement)
             Init(f, New SWF.RadioButton With {.AutoSize = True, .Checked = x.@checked = "true"}, x)
         End Sub
 
-        Public Property Checked As Boolean
+        Public Overrides Property Checked As Boolean
             Get
                 Return CType(BaseControl, SWF.RadioButton).Checked
             End Get
@@ -580,25 +587,8 @@ Namespace Foxtable.WinForm
             End Set
         End Property
 
-        Public Overrides Property Value As Object
-            Get
-                Return Checked
-            End Get
-            Set(value As Object)
-                Checked = CBool(If(value, False))
-            End Set
-        End Property
-
         Friend Overrides Sub ValueChangedHook(a As Action)
             AddHandler CType(BaseControl, SWF.RadioButton).CheckedChanged, Sub() a()
-        End Sub
-
-        Friend Overrides Sub BindEvent(name As String, handler As String)
-            Dim me1 = Me
-            Select Case name
-                Case "CheckedChanged" : AddHandler CType(BaseControl, SWF.RadioButton).CheckedChanged, Sub() me1.Form.Raise(handler, me1)
-                Case Else : MyBase.BindEvent(name, handler)
-            End Select
         End Sub
     End Class
 
