@@ -68,7 +68,6 @@ Public Class GridToolTests
                    Assert.True(t.Cols("汇率").Visible, "汇率")
                    CType(f.Controls("外币结算"), WF.CheckBox).Checked = False
                    Assert.False(t.Cols("币种").Visible Or t.Cols("汇率").Visible Or t.Cols("原币金额").Visible)
-                   CType(f.Controls("辅助核算"), WF.CheckBox).Checked = True
                    Click(f, "辅助核算")
                    Assert.True(t.Cols("辅助单位").Visible And t.Cols("辅助数量").Visible)
                End Sub)

@@ -359,6 +359,10 @@ Namespace Foxtable.WinForm
             ElseIf TypeOf BaseControl Is SWF.RadioButton Then
                 ' A click checks a radio button before its Click is raised.
                 CType(BaseControl, SWF.RadioButton).PerformClick()
+            ElseIf TypeOf Me Is CheckBox Then
+                ' A click toggles a check box before its Click is raised.
+                CType(Me, CheckBox).Checked = Not CType(Me, CheckBox).Checked
+                Form.Raise(Def.@Click, Me)
             Else
                 Form.Raise(Def.@Click, Me)
             End If
