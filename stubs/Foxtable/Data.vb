@@ -36,12 +36,6 @@ Namespace Foxtable
             AddHandler Me.Base.RowChanged, Sub(s, a) Flush(a.Row)
         End Sub
 
-        Public ReadOnly Property BaseTable As System.Data.DataTable
-            Get
-                Return Base
-            End Get
-        End Property
-
         ''' <summary>The grid of this table in the main window.</summary>
         Public ReadOnly Property Table As Table
             Get
@@ -253,12 +247,6 @@ Namespace Foxtable
             Base = row
         End Sub
 
-        Public ReadOnly Property BaseRow As System.Data.DataRow
-            Get
-                Return Base
-            End Get
-        End Property
-
         Private Function Column(col As Object) As System.Data.DataColumn
             If TypeOf col Is DataCol Then Return Base.Table.Columns(CType(col, DataCol).Name)
             If TypeOf col Is Integer Then Return Base.Table.Columns(CInt(col))
@@ -384,12 +372,6 @@ Namespace Foxtable
         Public ReadOnly Property IsBoolean As Boolean
             Get
                 Return Base.DataType Is GetType(Boolean)
-            End Get
-        End Property
-
-        Public ReadOnly Property IsString As Boolean
-            Get
-                Return Base.DataType Is GetType(String)
             End Get
         End Property
 

@@ -329,15 +329,6 @@ Namespace Foxtable.WinForm
             End Set
         End Property
 
-        Public Property ForeColor As System.Drawing.Color
-            Get
-                Return BaseControl.ForeColor
-            End Get
-            Set(value As System.Drawing.Color)
-                BaseControl.ForeColor = value
-            End Set
-        End Property
-
         Public ReadOnly Property Children As List(Of Control)
             Get
                 Return ChildList
@@ -346,10 +337,6 @@ Namespace Foxtable.WinForm
 
         Public Sub [Select]()
             BaseControl.Select()
-        End Sub
-
-        Public Sub Focus()
-            BaseControl.Focus()
         End Sub
 
         ''' <summary>Clicks the control as the user does.</summary>
@@ -747,10 +734,6 @@ Namespace Foxtable.WinForm
         Public Sub SetItemChecked(index As Integer, value As Boolean)
             Checks.SetItemChecked(index, value)
         End Sub
-
-        Public Function GetItemChecked(index As Integer) As Boolean
-            Return Checks.GetItemChecked(index)
-        End Function
 
         Friend Overrides Sub BindEvent(name As String, handler As String)
             If name <> "ItemCheck" Then

@@ -69,7 +69,6 @@ Namespace Foxtable
             If CurrentCell IsNot Nothing Then
                 Dim c = ColAt(CurrentCell.ColumnIndex)
                 If c IsNot Nothing Then Table.ColSel = c.Index
-                Table.RowSel = CurrentCell.RowIndex
             End If
         End Sub
 
@@ -98,7 +97,7 @@ Namespace Foxtable
                 Next
             Next
             Table.TopRow = top : Table.BottomRow = bottom : Table.LeftCol = left : Table.RightCol = right
-            Table.ColSel = left : Table.RowSel = top
+            Table.ColSel = left
             GlobalProperties.CurrentTable = Table
         End Sub
 

@@ -20,7 +20,6 @@ Namespace Foxtable
         Friend Grid As TableGrid
         Friend FrozenCols As Integer
         Friend Subtotals As New List(Of Object())
-        Friend SubtotalCaptions As New List(Of String)
 
         ' The grid that shows the table (made when first asked for).
         Public ReadOnly Property DataGrid As TableGrid
@@ -43,7 +42,6 @@ Namespace Foxtable
         Public ReadOnly Property HeaderRows As Integer = 1
 
         ''' <summary>The selected cell block (row and column indexes in Rows and Cols).</summary>
-        Public Property RowSel As Integer
         Public Property ColSel As Integer
         Public Property TopRow As Integer
         Public Property BottomRow As Integer
@@ -438,13 +436,6 @@ Namespace Foxtable
             End Get
         End Property
 
-        ''' <summary>True for a subtotal or total row that Subtotal added.</summary>
-        Public ReadOnly Property IsGroup As Boolean
-            Get
-                Return SubtotalValues IsNot Nothing
-            End Get
-        End Property
-
         Private Function ColName(col As Object) As String
             If TypeOf col Is Integer OrElse TypeOf col Is Short OrElse TypeOf col Is Long Then Return Table.Cols(CInt(col)).Name
             If TypeOf col Is Col Then Return CType(col, Col).Name
@@ -587,12 +578,6 @@ Namespace Foxtable
         Public ReadOnly Property IsBoolean As Boolean
             Get
                 Return DataCol.IsBoolean
-            End Get
-        End Property
-
-        Public ReadOnly Property IsString As Boolean
-            Get
-                Return DataCol.IsString
             End Get
         End Property
 

@@ -90,7 +90,7 @@ Namespace Foxtable.WinForm
 
         ''' <summary>Ends a node edit with a new text, as the user does (raising AfterEditNode).</summary>
         Public Sub EditNode(node As TreeNode, text As String)
-            Dim e = Form.Raise(Def.@AfterEditNode, Me, New Dictionary(Of String, Object) From {{"Node", node}, {"NewText", text}})
+            Form.Raise(Def.@AfterEditNode, Me, New Dictionary(Of String, Object) From {{"Node", node}, {"NewText", text}})
         End Sub
 
         ''' <summary>A click on a node, as the user's mouse does (it selects the node first).</summary>
@@ -171,12 +171,6 @@ Namespace Foxtable.WinForm
             End Get
         End Property
 
-        Public ReadOnly Property Parent As TreeNode
-            Get
-                Return If(Base.Parent Is Nothing, Nothing, New TreeNode(Base.Parent))
-            End Get
-        End Property
-
         Public ReadOnly Property Nodes As TreeNodeCollection
             Get
                 Return New TreeNodeCollection(Base.Nodes)
@@ -185,10 +179,6 @@ Namespace Foxtable.WinForm
 
         Public Sub Expand()
             Base.Expand()
-        End Sub
-
-        Public Sub Collapse()
-            Base.Collapse()
         End Sub
 
         Public Sub CollapseAll()
