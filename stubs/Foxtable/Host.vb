@@ -91,8 +91,9 @@ Namespace Foxtable
             Next
 
             ' The start creates the data source from project/ where it is absent, with the settings rows it defines.
-            Dim defined = Database.SourceFile(TablesXml.@datasource)
+            Dim defined = Database.SourceFile(TablesXml.@datasource), created As String = Nothing
             If Not IO.File.Exists(defined) Then
+                created = defined
                 Database.Create(defined, GlobalProperties.DataTables)
                 For Each x In TablesXml.Elements("table").Where(Function(t) t.Elements("row").Any())
                     Dim t = GlobalProperties.DataTables(x.@name)
@@ -112,7 +113,10 @@ Namespace Foxtable
             Raise(startPart, "BeforeConnectOuterDataSource", connect)
             Dim file = Database.SourceFile(If(connect.ConnectionString, TablesXml.@datasource))
             Database.File = Nothing
-            If Database.CanOpen(file) Then Database.Create(file, GlobalProperties.DataTables)
+            If Database.CanOpen(file) Then
+                ' The file just created has its tables and columns already.
+                If file = created Then Database.File = file Else Database.Create(file, GlobalProperties.DataTables)
+            End If
 
             For Each t In GlobalProperties.DataTables
                 Dim e As New BeforeLoadOuterTableEventArgs With {.DataTableName = t.Name}
