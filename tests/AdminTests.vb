@@ -5,35 +5,14 @@ Imports SWF = System.Windows.Forms
 
 Public Class AdminTests
 
-    ' Saves a row into a table of the data source: columns and values in turn.
-    Private Shared Sub Seed(table As String, ParamArray cells As Object())
-        Dim r = DataTables(table).AddNew()
-        For i = 0 To cells.Length - 1 Step 2
-            r(cells(i)) = cells(i + 1)
-        Next
-        DataTables(table).Save()
-    End Sub
-
-    Private Shared Function Ctl(f As Form, name As String) As Control
-        Return CType(f.Controls(name), Control)
-    End Function
-
-    Private Shared Sub Click(ribbonItem As String)
-        RibbonMenu.Ribbon.Click(RibbonMenu.Ribbon.Find(ribbonItem))
-    End Sub
-
-    Private Shared Function Stored(sql As String) As Object
-        Return Database.Scalar(sql)
-    End Function
-
     <Fact>
     Public Sub H1_CompanyGroupAndUserLoadTheUsersAndTicksAreSaved()
         Ui.Run(Sub()
-                   Seed("公司名称", "公司名称", "甲", "事业部", True, "行业", "房产")
-                   Seed("公司名称", "公司名称", "乙", "行业", "工业")
-                   Seed("用户管理", "公司名称", "甲", "用户分组", "销售", "用户姓名", "张三")
-                   Seed("用户管理", "公司名称", "甲", "用户分组", "财务", "用户姓名", "李四")
-                   Seed("用户管理", "公司名称", "乙", "用户分组", "销售", "用户姓名", "王五")
+                   Seed("公司名称", {"公司名称", "甲", "事业部", True, "行业", "房产"})
+                   Seed("公司名称", {"公司名称", "乙", "行业", "工业"})
+                   Seed("用户管理", {"公司名称", "甲", "用户分组", "销售", "用户姓名", "张三"})
+                   Seed("用户管理", {"公司名称", "甲", "用户分组", "财务", "用户姓名", "李四"})
+                   Seed("用户管理", {"公司名称", "乙", "用户分组", "销售", "用户姓名", "王五"})
                    Dim login = Forms("登录")
                    login.Open()
                    Ctl(login, "公司名称").Text = "甲"
@@ -56,17 +35,17 @@ Public Class AdminTests
                    Ctl(f, "全选").PerformClick()
                    f.Close()
                    Assert.Equal({"房产", "工业"}, Ui.Messages)
-                   Assert.Equal(1L, Stored("Select Count(*) From 用户管理 Where 用户姓名 = '张三' And 房产 = 1 And 工业 = 1"))
+                   Assert.Equal(1L, Database.Scalar("Select Count(*) From 用户管理 Where 用户姓名 = '张三' And 房产 = 1 And 工业 = 1"))
                End Sub)
     End Sub
 
     <Fact>
     Public Sub H1_GroupsRefuseALockedDeleteAndAnEmptySave()
         Ui.Run(Sub()
-                   Seed("用户分组", "公司名称", "甲", "用户分组", "销售")
+                   Seed("用户分组", {"公司名称", "甲", "用户分组", "销售"})
                    DataTables("用户分组").DataRows(0).Locked = True
                    DataTables("用户分组").Save()
-                   Seed("用户分组", "公司名称", "甲", "用户分组", "财务")
+                   Seed("用户分组", {"公司名称", "甲", "用户分组", "财务"})
                    Dim f = Forms("用户分组")
                    f.Open()
                    Dim t = Tables("用户分组_Table1")
@@ -75,7 +54,7 @@ Public Class AdminTests
                    t.AddNew()("公司名称") = "甲"
                    Ctl(f, "保存").PerformClick()
                    Assert.Equal({"确认是否删除!", "该用户分组已使用,不能删除!", "用户分组为空,保存失败!"}, Ui.Messages)
-                   Assert.Equal(0L, Stored("Select Count(*) From 用户分组 Where 用户分组 Is Null"))
+                   Assert.Equal(0L, Database.Scalar("Select Count(*) From 用户分组 Where 用户分组 Is Null"))
                    t.Position = 1
                    Ui.Answer(SWF.DialogResult.Yes)
                    Ctl(f, "删除分组").PerformClick()
@@ -95,14 +74,14 @@ Public Class AdminTests
                    Tables("公司名称_Table1").Rows(0)("公司名称") = " 丙 "
                    Ctl(f, "保存").PerformClick()
                    Assert.Equal("保存成功!", Ui.Messages.Last())
-                   Assert.Equal("丙", Stored("Select 公司名称 From 用户管理 Where 用户姓名 = '管理员'"))
+                   Assert.Equal("丙", Database.Scalar("Select 公司名称 From 用户管理 Where 用户姓名 = '管理员'"))
                End Sub)
     End Sub
 
     <Fact>
     Public Sub H2_PasswordChangesOnlyWhenTheOldMatchesAndTheNewAgree()
         Ui.Run(Sub()
-                   Seed("用户管理", "公司名称", "甲", "用户分组", "销售", "用户姓名", "张三", "用户密码", "111")
+                   Seed("用户管理", {"公司名称", "甲", "用户分组", "销售", "用户姓名", "张三", "用户密码", "111"})
                    Click("修改密码")
                    Dim f = Forms("修改密码")
                    Ctl(f, "公司名称").Text = "甲"
@@ -115,20 +94,20 @@ Public Class AdminTests
                    Ctl(f, "新密码2").Text = "333"
                    Ctl(f, "确定").PerformClick()
                    Assert.Equal({"旧密码不正确,请重新输入", "新密码不一致,请重新输入密码!"}, Ui.Messages)
-                   Assert.Equal("111", Stored("Select 用户密码 From 用户管理"))
+                   Assert.Equal("111", Database.Scalar("Select 用户密码 From 用户管理"))
                    Ctl(f, "新密码2").Text = "222"
                    Ctl(f, "确定").PerformClick()
-                   Assert.Equal("222", Stored("Select 用户密码 From 用户管理"))
+                   Assert.Equal("222", Database.Scalar("Select 用户密码 From 用户管理"))
                End Sub)
     End Sub
 
     <Fact>
     Public Sub H3_PickingAUserShowsItsLogRows()
         Ui.Run(Sub()
-                   Seed("用户管理", "公司名称", "甲", "用户姓名", "张三")
-                   Seed("日志", "在线用户", "张三", "公司名称", "甲", "日志状态", "登录")
-                   Seed("日志", "在线用户", "张三", "公司名称", "乙", "日志状态", "登录")
-                   Seed("日志", "在线用户", "", "公司名称", "甲", "日志状态", "张三退出")
+                   Seed("用户管理", {"公司名称", "甲", "用户姓名", "张三"})
+                   Seed("日志", {"在线用户", "张三", "公司名称", "甲", "日志状态", "登录"})
+                   Seed("日志", {"在线用户", "张三", "公司名称", "乙", "日志状态", "登录"})
+                   Seed("日志", {"在线用户", "", "公司名称", "甲", "日志状态", "张三退出"})
                    Click("登录用户")
                    Dim f = Forms("登录用户")
                    Assert.Equal("张三退出", Tables("登录用户_Table1").Rows(0)("日志状态"))
@@ -141,8 +120,8 @@ Public Class AdminTests
     <Fact>
     Public Sub H4_HelpLinkLoadsTheTopicAndTheEditorSaves()
         Ui.Run(Sub()
-                   Seed("帮助", "帮助名称", "首页", "帮助内容", "见 [[销售]]")
-                   Seed("帮助", "帮助名称", "销售", "帮助内容", "销售帮助")
+                   Seed("帮助", {"帮助名称", "首页", "帮助内容", "见 [[销售]]"})
+                   Seed("帮助", {"帮助名称", "销售", "帮助内容", "销售帮助"})
                    Dim f = Forms("帮助")
                    f.Open()
                    Dim box = CType(f.Controls("TopicBox1"), TopicBox)
@@ -157,15 +136,15 @@ Public Class AdminTests
                    g.EditingControl.Text = "新的帮助"
                    g.EndEdit()
                    Ctl(Forms("帮助编辑"), "保存").PerformClick()
-                   Assert.Equal("新的帮助", Stored("Select 帮助内容 From 帮助 Where 帮助名称 = '销售'"))
+                   Assert.Equal("新的帮助", Database.Scalar("Select 帮助内容 From 帮助 Where 帮助名称 = '销售'"))
                End Sub)
     End Sub
 
     <Fact>
     Public Sub H5_FindLoadsTheMatchingDocumentLines()
         Ui.Run(Sub()
-                   Seed("数据库", "单据编号", "1", "单据类型", "开发合同", "单位名称", "甲公司")
-                   Seed("数据库", "单据编号", "2", "单据类型", "开发合同", "单位名称", "乙公司")
+                   Seed("数据库", {"单据编号", "1", "单据类型", "开发合同", "单位名称", "甲公司"})
+                   Seed("数据库", {"单据编号", "2", "单据类型", "开发合同", "单位名称", "乙公司"})
                    Forms("单据查找").Open()
                    Ctl(Forms("单据查找"), "重新查找").PerformClick()
                    Dim f = Forms("查找")
@@ -193,7 +172,7 @@ Public Class AdminTests
                    DataTables("表结构").DeleteFor("表名称 <> '注册'")
                    DataTables("表结构").ReplaceFor("表名称", "新表")
                    Ctl(f, "创建数据表").PerformClick()
-                   Assert.Equal(3L, Stored("Select Count(*) From pragma_table_info('新表') Where name <> '_Identify'"))
+                   Assert.Equal(3L, Database.Scalar("Select Count(*) From pragma_table_info('新表') Where name <> '_Identify'"))
                End Sub)
     End Sub
 
@@ -208,7 +187,7 @@ Public Class AdminTests
                    Assert.Equal("", r("机器码"))
                    r("计算机名称") = "PC1"
                    f.Close()
-                   Assert.Equal("PC1", Stored("Select 计算机名称 From 注册"))
+                   Assert.Equal("PC1", Database.Scalar("Select 计算机名称 From 注册"))
                End Sub)
     End Sub
 

@@ -42,17 +42,13 @@ Public Class DocumentTests
     Private Shared Function Open(ribbonItem As String, form As String, year As String, month As String) As Foxtable.WinForm.Form
         DataTables("主表").LoadFilter = "[_Identify] Is Null"
         DataTables("主表").Load()
-        RibbonMenu.Ribbon.Click(RibbonMenu.Ribbon.Find(ribbonItem))
+        Click(ribbonItem)
         Dim f = Forms(form)
         Assert.True(f.Opened)
         Ctl(f, If(form = "工业单据", "录入年", "年")).Text = year
         Ctl(f, If(form = "工业单据", "录入月", "月")).Text = ""
         Ctl(f, If(form = "工业单据", "录入月", "月")).Text = month
         Return f
-    End Function
-
-    Private Shared Function Ctl(f As Foxtable.WinForm.Form, name As String) As Foxtable.WinForm.Control
-        Return CType(f.Controls(name), Foxtable.WinForm.Control)
     End Function
 
     Private Shared Function Nos(t As String) As String()
@@ -72,7 +68,7 @@ Public Class DocumentTests
                    Assert.Equal({"销售合同3"}, Nos("主表"))
                    f.Close()
                    Typed("收款1", "收款", #11/5/2011#, "1号楼")
-                   RibbonMenu.Ribbon.Click(RibbonMenu.Ribbon.Find("资金收款"))
+                   Click("资金收款")
                    Dim m = Forms("资金")
                    Ctl(m, "月").Text = "11"
                    Assert.Equal({"收款1"}, Nos("主表"))

@@ -6,13 +6,9 @@ Imports WF = Foxtable.WinForm
 
 Public Class GridToolTests
 
-    Private Shared Sub Click(f As WF.Form, name As String)
-        CType(f.Controls(name), WF.Control).PerformClick()
-    End Sub
-
     ''' <summary>Opens 工业单据 from the ribbon (销售出库) with a header and its lines typed in the grid.</summary>
     Private Shared Function OpenSlip(ParamArray lines As Object()()) As WF.Form
-        RibbonMenu.Ribbon.Click(RibbonMenu.Ribbon.Find("销售出库"))
+        Click("销售出库")
         Dim f = Forms("工业单据")
         Dim h = Tables("主表").AddNew()
         h("单据编号") = "X001"

@@ -4,38 +4,15 @@ Imports SWF = System.Windows.Forms
 
 Public Class MasterDataTests
 
-    Private Shared Function Grid(f As Foxtable.WinForm.Form) As Foxtable.Table
-        Return CType(f.Controls("Table1"), Foxtable.WinForm.TableControl).Table
-    End Function
-
     Private Shared Function Tree(f As Foxtable.WinForm.Form) As Foxtable.WinForm.TreeView
         Return CType(f.Controls("TreeView1"), Foxtable.WinForm.TreeView)
     End Function
-
-    Private Shared Sub Click(f As Foxtable.WinForm.Form, button As String)
-        CType(f.Controls(button), Foxtable.WinForm.Control).PerformClick()
-    End Sub
-
-    Private Shared Sub Ribbon(item As String)
-        RibbonMenu.Ribbon.Click(RibbonMenu.Ribbon.Find(item))
-    End Sub
-
-    ''' <summary>Rows of a master table, given as column/value pairs, saved.</summary>
-    Private Shared Sub Seed(table As String, ParamArray rows As String()())
-        For Each values In rows
-            Dim r = DataTables(table).AddNew()
-            For i = 0 To values.Length - 1 Step 2
-                r(values(i)) = values(i + 1)
-            Next
-        Next
-        DataTables(table).Save()
-    End Sub
 
     <Fact>
     Public Sub G1_FieldButtonPicksIntoVarsAndTrimsThePath()
         Ui.Run(Sub()
                    Seed("科目名称", {"科目名称", "收入\房产\"}, {"科目名称", "成本\"})
-                   Ribbon("房产付款报表")
+                   Click("房产付款报表")
                    Dim report = Forms("房产开发报表")
                    Ui.WhenOpen("变量_窗口名称", Sub(p)
                                                   Dim t = Grid(p)
@@ -57,7 +34,7 @@ Public Class MasterDataTests
                    Seed("手册名称", {"手册名称", "手册一"})
                    Seed("房产名称", {"地块名称", "东区", "房产名称0", "1号楼", "客户", "张三", "数量", "90", "计量单位", "平方米"})
                    Seed("数据库", {"单据类型", "销售合同", "合同名称", "合同A", "单位名称", "甲公司", "合同编号", "HT01"})
-                   Ribbon("销售合同")
+                   Click("销售合同")
                    Dim doc = Forms("房产单据")
                    Dim t = Grid(doc)
                    Tables("主表").AddNew()("单据编号") = "X1"
@@ -89,7 +66,7 @@ Public Class MasterDataTests
     Public Sub B10_SoldPropertyIsRefusedAndThePickerStays()
         Ui.Run(Sub()
                    Seed("房产名称", {"地块名称", "东区", "房产名称0", "1号楼", "单据类型", "销售合同", "客户", "张三"})
-                   Ribbon("销售合同")
+                   Click("销售合同")
                    Dim t = Grid(Forms("房产单据"))
                    Tables("主表").AddNew()("单据编号") = "X1"
                    t.AddNew()
@@ -106,7 +83,7 @@ Public Class MasterDataTests
     <Fact>
     Public Sub G2_TreeFormAddsRenamesAndDeletesNodes()
         Ui.Run(Sub()
-                   Ribbon("地块名称")
+                   Click("地块名称")
                    Dim f = Forms("地块名称")
                    Dim tv = Tree(f)
                    Dim rows = Tables("地块名称")
@@ -143,7 +120,7 @@ Public Class MasterDataTests
                         {"地块名称0", "西区", "地块名称1", "一期", "标题", "一期", "公司名称", "总公司"})
                    Seed("地区名称", {"地区名称0", "华北", "标题", "华北", "公司名称", "总公司"})
                    Seed("数据库", {"地块名称", "东区", "地区名称", "华北"})
-                   Ribbon("地块名称")
+                   Click("地块名称")
                    Dim f = Forms("地块名称")
                    Dim tv = Tree(f)
                    Dim node = Function(path As String) tv.AllNodes.First(Function(n) n.FullPath = path)
@@ -171,7 +148,7 @@ Public Class MasterDataTests
     Public Sub G3_ListWindowsAddCleanSaveAndCheckOnClose()
         Ui.Run(Sub()
                    Seed("单位名称", {"单位名称0", "甲公司"})
-                   Ribbon("单位名称")
+                   Click("单位名称")
                    Dim w = Forms("窗口名称")
                    Dim t = Grid(w)
                    Assert.Equal(1, t.Rows.Count)
@@ -198,7 +175,7 @@ Public Class MasterDataTests
         Ui.Run(Sub()
                    Seed("单位性质", {"单位性质", "企业"})
                    Seed("单位名称", {"单位名称0", "甲公司", "单位性质", "企业"})
-                   Ribbon("单位性质")
+                   Click("单位性质")
                    Dim f = Forms("单位性质")
                    Dim t = Grid(f)
                    Assert.True(t.Rows(0).Locked)
@@ -219,7 +196,7 @@ Public Class MasterDataTests
         Ui.Run(Sub()
                    Seed("公司名称", {"公司名称", "总公司"}, {"公司名称", "分公司"})
                    Seed("数据库", {"公司名称", "总公司"})
-                   Ribbon("公司名称")
+                   Click("公司名称")
                    Dim t = Grid(Forms("公司名称"))
                    Dim col = t.DataGrid.Columns("公司名称")
                    col.Width = 5

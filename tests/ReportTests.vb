@@ -25,14 +25,6 @@ Public Class ReportTests
         r("单据编号") = no
     End Sub
 
-    Private Shared Function Grid(f As Form) As Table
-        Return CType(f.Controls("Table1"), TableControl).Table
-    End Function
-
-    Private Shared Sub Click(f As Form, name As String)
-        CType(f.Controls(name), Control).PerformClick()
-    End Sub
-
     Private Shared Function Last(t As Table) As Row
         Return t.Rows(t.Rows.Count(True) - 1, True)
     End Function

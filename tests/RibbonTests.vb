@@ -4,10 +4,6 @@ Imports Foxtable.RibbonMenu
 
 Public Class RibbonTests
 
-    Private Shared Sub Click(name As String)
-        Ribbon.Click(Ribbon.Find(name))
-    End Sub
-
     Private Shared Function Opened(form As String) As Boolean
         Return Host.Log.Contains("打开窗口 " & form) AndAlso Forms(form).Opened
     End Function

@@ -72,6 +72,38 @@ Public NotInheritable Class Ui
         If failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
     End Sub
 
+    ' The steps the test files share (the test project imports Ui, so they call these by name).
+
+    ''' <summary>Clicks a control of a form as the user does.</summary>
+    Public Shared Sub Click(f As Foxtable.WinForm.Form, name As String)
+        Ctl(f, name).PerformClick()
+    End Sub
+
+    ''' <summary>Clicks a ribbon button or menu entry (found by its Name in ribbon.xml).</summary>
+    Public Shared Sub Click(ribbonItem As String)
+        RibbonMenu.Ribbon.Click(RibbonMenu.Ribbon.Find(ribbonItem))
+    End Sub
+
+    Public Shared Function Ctl(f As Foxtable.WinForm.Form, name As String) As Foxtable.WinForm.Control
+        Return CType(f.Controls(name), Foxtable.WinForm.Control)
+    End Function
+
+    ''' <summary>The Table of a form's grid Table1.</summary>
+    Public Shared Function Grid(f As Foxtable.WinForm.Form) As Foxtable.Table
+        Return CType(f.Controls("Table1"), Foxtable.WinForm.TableControl).Table
+    End Function
+
+    ''' <summary>Rows of a table, each given as column/value pairs, saved to the data source.</summary>
+    Public Shared Sub Seed(table As String, ParamArray rows As Object()())
+        For Each values In rows
+            Dim r = DataTables(table).AddNew()
+            For i = 0 To values.Length - 1 Step 2
+                r(values(i)) = values(i + 1)
+            Next
+        Next
+        DataTables(table).Save()
+    End Sub
+
     Private Shared tickFailure As Exception
 
     Private Shared Sub Tick(sender As Object, e As EventArgs)
