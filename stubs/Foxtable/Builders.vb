@@ -322,26 +322,23 @@ Namespace Foxtable
         End Function
 
         Public Sub AddTable(table As ADOXTable, Optional x As Object = Nothing, Optional y As Boolean = False)
-            Database.Execute("CREATE TABLE IF NOT EXISTS [" & table.Name & "] ([_Identify] INTEGER PRIMARY KEY)")
             AddColumns(table)
             table.Appended = True
         End Sub
 
-        ' Adds to the data source's table the columns it does not have yet.
+        ' Creates the data source's table where it is absent, and adds the columns it does not have yet.
         Friend Shared Sub AddColumns(table As ADOXTable)
-            Dim have = Database.Query("PRAGMA table_info([" & table.Name & "])").Rows.Cast(Of System.Data.DataRow)().Select(Function(r) CStr(r("name"))).ToList()
-            For Each c In table.Columns
-                If Not have.Contains(c.Item1) Then Database.Execute("ALTER TABLE [" & table.Name & "] ADD COLUMN [" & c.Item1 & "] " & SqlType(c.Item2))
-            Next
+            Database.Ensure(table.Name, table.Columns.Select(Function(c) Tuple.Create(c.Item1, ColumnType(c.Item2))))
         End Sub
 
-        Private Shared Function SqlType(t As ADOXType) As String
+        ' The type of a column of the project's tables that is stored as the ADOX type is.
+        Private Shared Function ColumnType(t As ADOXType) As Type
             Select Case t
-                Case ADOXType.DateTime : Return "DATETIME"
-                Case ADOXType.Boolean : Return "BOOLEAN"
-                Case ADOXType.Double, ADOXType.Single, ADOXType.Decimal : Return "REAL"
-                Case ADOXType.Integer, ADOXType.Integer16, ADOXType.Long, ADOXType.Byte : Return "INTEGER"
-                Case Else : Return "TEXT"
+                Case ADOXType.DateTime : Return GetType(Date)
+                Case ADOXType.Boolean : Return GetType(Boolean)
+                Case ADOXType.Double, ADOXType.Single, ADOXType.Decimal : Return GetType(Double)
+                Case ADOXType.Integer, ADOXType.Integer16, ADOXType.Long, ADOXType.Byte : Return GetType(Integer)
+                Case Else : Return GetType(String)
             End Select
         End Function
     End Class

@@ -58,31 +58,36 @@ Namespace Foxtable
         Public Shared Sub Create(path As String, tables As IEnumerable(Of DataTable))
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
             File = path
+            For Each t In tables
+                Ensure(t.Name, t.Base.Columns.Cast(Of System.Data.DataColumn)().Select(Function(c) Tuple.Create(c.ColumnName, c.DataType)))
+            Next
+        End Sub
+
+        ''' <summary>Creates the table where the data source lacks it, and adds the columns (name, type) it does not have yet.</summary>
+        Friend Shared Sub Ensure(table As String, cols As IEnumerable(Of Tuple(Of String, Type)))
             Using cn = Open()
-                For Each t In tables
-                    Dim have As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-                    Using cmd = cn.CreateCommand()
-                        cmd.CommandText = "PRAGMA table_info([" & t.Name & "])"
-                        Using r = cmd.ExecuteReader()
-                            While r.Read()
-                                have.Add(CStr(r("name")))
-                            End While
-                        End Using
+                Dim have As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                Using cmd = cn.CreateCommand()
+                    cmd.CommandText = "PRAGMA table_info([" & table & "])"
+                    Using r = cmd.ExecuteReader()
+                        While r.Read()
+                            have.Add(CStr(r("name")))
+                        End While
                     End Using
-                    For Each c As System.Data.DataColumn In t.Base.Columns
-                        Using cmd = cn.CreateCommand()
-                            If have.Count = 0 Then
-                                cmd.CommandText = "CREATE TABLE [" & t.Name & "] ([_Identify] INTEGER PRIMARY KEY)"
-                                cmd.ExecuteNonQuery()
-                                have.Add("_Identify")
-                            End If
-                            If Not have.Contains(c.ColumnName) Then
-                                cmd.CommandText = "ALTER TABLE [" & t.Name & "] ADD COLUMN [" & c.ColumnName & "] " & SqlType(c.DataType)
-                                cmd.ExecuteNonQuery()
-                            End If
-                        End Using
+                End Using
+                Using cmd = cn.CreateCommand()
+                    If have.Count = 0 Then
+                        cmd.CommandText = "CREATE TABLE [" & table & "] ([_Identify] INTEGER PRIMARY KEY)"
+                        cmd.ExecuteNonQuery()
+                        have.Add("_Identify")
+                    End If
+                    For Each c In cols
+                        If Not have.Contains(c.Item1) Then
+                            cmd.CommandText = "ALTER TABLE [" & table & "] ADD COLUMN [" & c.Item1 & "] " & SqlType(c.Item2)
+                            cmd.ExecuteNonQuery()
+                        End If
                     Next
-                Next
+                End Using
             End Using
         End Sub
 
