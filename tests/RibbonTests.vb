@@ -95,6 +95,12 @@ Public Class RibbonTests
                    Assert.Contains("增加列", Host.Log)
                    Click("表结构")
                    Assert.True(Opened("表结构"))
+                   ' The form designer lists the project's forms and opens the chosen one.
+                   Click("窗口设计")
+                   Dim designer = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Single(Function(w) w.Text = "窗口设计")
+                   designer.Controls.OfType(Of System.Windows.Forms.ListBox)().Single().SelectedItem = "币种"
+                   designer.Controls.OfType(Of System.Windows.Forms.Button)().Single().PerformClick()
+                   Assert.True(Opened("币种"))
                    Assert.Empty(Ui.Messages)
                End Sub)
     End Sub
@@ -110,11 +116,12 @@ Public Class RibbonTests
                    Click("公司名称")
                    Click("清空所有数据")
                    Click("隐藏所有表")
-                   Assert.Equal({"你无权使用!", "你不是开发者,无权使用!", "你不是开发,不能增加公司名称!", "你无权使用!", "你无权使用!"}, Ui.Messages)
+                   Click("窗口设计")
+                   Assert.Equal({"你无权使用!", "你不是开发者,无权使用!", "你不是开发,不能增加公司名称!", "你无权使用!", "你无权使用!", "你无权使用!"}, Ui.Messages)
                    Click("表结构")
                    Click("导出到Excel")
                    Click("更新项目")
-                   Assert.Equal(5, Ui.Messages.Count)
+                   Assert.Equal(6, Ui.Messages.Count)
                    Assert.Equal({"项目更新"}, Host.Log.Skip(before))
                    Assert.Equal(1, DataTables("事业部").DataRows.Count)
                    Assert.True(Tables("事业部").Visible)

@@ -2,6 +2,7 @@
 ' (Tables, DataTables, Vars, Forms, Connections, CurrentTable, User, …), and its small services.
 Imports System.Collections.Generic
 Imports System.Linq
+Imports SWF = System.Windows.Forms
 
 Namespace Foxtable
 
@@ -145,8 +146,19 @@ Namespace Foxtable
                 Host.Trace("项目属性")
             End Sub
 
+            ''' <summary>The form designer is not rebuilt: a plain list of the project's forms; the chosen one is opened as the code opens forms.</summary>
             Public Shared Sub FormDesigner()
                 Host.Trace("窗口设计")
+                Dim f As New SWF.Form With {.Text = "窗口设计", .Width = 300, .Height = 500}
+                Dim list As New SWF.ListBox With {.Dock = SWF.DockStyle.Fill}
+                list.Items.AddRange(Host.FormsXml.Elements("form").Select(Function(x) CObj(x.@name)).ToArray())
+                Dim open As New SWF.Button With {.Text = "打开", .Dock = SWF.DockStyle.Bottom}
+                Dim opener As EventHandler = Sub() If list.SelectedItem IsNot Nothing Then Forms(CStr(list.SelectedItem)).Open()
+                AddHandler open.Click, opener
+                AddHandler list.DoubleClick, opener
+                f.Controls.Add(list)
+                f.Controls.Add(open)
+                f.Show()
             End Sub
 
             Public Shared Sub Redirect()
