@@ -107,7 +107,7 @@ Partial Public Module UserCode
               r("单据类型")="应交税费预测"
               r("业务性质")="开发成本预测"
            next
-           DataTables("数据库").LoadFilter = "公司名称 is null"
+           DataTables("数据库").LoadFilter = "[_Identify] is null"
            DataTables("数据库").Load
         Next
         DataTables("数据库").ResumeRedraw
