@@ -107,6 +107,14 @@ Public Class DocumentTests
                    Assert.Equal({"销售合同1"}, Nos("房产单据_Table1"))
                    Ctl(f, "下张").PerformClick()
                    Assert.Equal({"2号楼", "5号楼"}, lines.Rows.Cast(Of Row).Select(Function(r) CStr(r("房产名称"))).ToArray())
+                   ' 日期 more than 增减天数 (45) days back is refused when the box is left; today's is not.
+                   Ctl(f, "单据信息").PerformClick()
+                   Dim info = Forms("房产合同信息")
+                   Ctl(info, "日期").Value = Date.Today.AddDays(-46)
+                   Assert.False(info.BaseForm.ValidateChildren())
+                   Assert.Equal("只能输入最近45天的数据,修改日期!", Ui.Messages.Last())
+                   Ctl(info, "日期").Value = Date.Today
+                   Assert.True(info.BaseForm.ValidateChildren())
                End Sub)
     End Sub
 
@@ -192,21 +200,23 @@ Public Class DocumentTests
                    Assert.True(p.Opened)
                    Ctl(p, "生成定价单").PerformClick()
                    Assert.Equal("录入日期不能为空!", Ui.Messages.Single())
-                   Ctl(p, "日期").Text = "2011-11-20"
+                   ' Days of this month: 日期 takes only the last 增减天数 days.
+                   Dim d = New Date(Today.Year, Today.Month, 1), no = "销售定价" & d.ToString("yyyyMM")
+                   Ctl(p, "日期").Value = d
                    Ctl(p, "地块名称").Text = "L1"
                    Ctl(p, "生成定价单").PerformClick()
                    Assert.False(p.Opened)
                    DataTables("数据库").LoadFilter = "单据类型 = '销售定价'"
                    DataTables("数据库").Load()
                    Assert.Equal({"2号楼", "3号楼"}, Tables("数据库").Rows.Cast(Of Row).Select(Function(r) CStr(r("房产名称"))).OrderBy(Function(s) s).ToArray())
-                   Assert.Equal("销售定价20111100001", Tables("数据库").Rows(0)("单据编号"))
+                   Assert.Equal(no & "00001", Tables("数据库").Rows(0)("单据编号"))
                    Ctl(f, "单据信息").PerformClick()
                    Assert.Equal("发生日期为空,单据信息失败!", Ui.Messages.Last())
                    Ctl(f, "月").Text = "12"
                    Ctl(f, "单据信息").PerformClick()
-                   Ctl(p, "日期").Text = "2011-11-21"
+                   Ctl(p, "日期").Value = d.AddDays(1)
                    Ctl(p, "生成定价单").PerformClick()
-                   Assert.Equal("销售定价20111100002", Tables("数据库").Rows(0)("单据编号"))
+                   Assert.Equal(no & "00002", Tables("数据库").Rows(0)("单据编号"))
                    DataTables("数据库").LoadFilter = "单据类型 <> '销售定价'"
                    DataTables("数据库").Load()
                    Assert.Equal(4, Tables("数据库").Rows.Count)

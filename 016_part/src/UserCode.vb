@@ -126,7 +126,7 @@ Public Module UserCode
         GlobalProperties.Vars.Add("日期", GetType(Date))
         GlobalProperties.Vars.Add("发生日期", GetType(Date))
         GlobalProperties.Vars.Add("录入日期", GetType(Date))
-        GlobalProperties.Vars.Add("当前日期", GetType(Date))
+        GlobalProperties.Vars.Add("当前日期", GetType(Date), Date.Today)
         GlobalProperties.Vars.Add("起始日期", GetType(Date))
         GlobalProperties.Vars.Add("截止日期", GetType(Date))
         ' VB date literals are read as month/day/year regardless of the system locale.
