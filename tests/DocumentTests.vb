@@ -217,6 +217,14 @@ Public Class DocumentTests
                    Ctl(p, "日期").Value = d.AddDays(1)
                    Ctl(p, "生成定价单").PerformClick()
                    Assert.Equal(no & "00002", Tables("数据库").Rows(0)("单据编号"))
+                   ' The same plot and day again: asked, and Yes replaces that day's voucher.
+                   Ctl(f, "月").Text = "11"
+                   Ctl(f, "单据信息").PerformClick()
+                   Ui.Answer(SWF.DialogResult.Yes)
+                   Ctl(p, "生成定价单").PerformClick()
+                   Assert.Equal("确认是否删除!", Ui.Messages.Last())
+                   Assert.Equal(2L, Database.Scalar("Select Count(*) From 主表 Where 单据类型 = '销售定价'"))
+                   Assert.Equal(4L, Database.Scalar("Select Count(*) From 数据库 Where 单据类型 = '销售定价'"))
                    DataTables("数据库").LoadFilter = "单据类型 <> '销售定价'"
                    DataTables("数据库").Load()
                    Assert.Equal(4, Tables("数据库").Rows.Count)

@@ -90,6 +90,7 @@ Partial Public Module UserCode
         dr = DataTables("主表").AddNew
         dr("行业") = "房产"
         dr("录入日期") = Vars.Var("日期")
+        dr("地块名称") = Vars.Var("地块名称")
         dr("单据类型") = "销售定价"
         DataTables("主表").Save()
 
@@ -116,6 +117,7 @@ Partial Public Module UserCode
             dr2("业务类型") = "销售"
             dr2("业务性质") = "定价"
             dr2("单据编号") = dr("单据编号")
+            dr2("录入日期") = dr("录入日期")
             dr2("发生日期") = Nothing
         Next
         DataTables("主表").Save()
