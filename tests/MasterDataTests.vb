@@ -207,6 +207,17 @@ Public Class MasterDataTests
                    t.Position = 0
                    t.DataGrid.PressKey(SWF.Keys.A)
                    Assert.Equal({"总公司已使用,不能修改!"}, Ui.Messages)
+                   ' The other lists on this grid: each names its own row (list, table using it, column).
+                   For Each x In {({"单位性质", "单位名称", "单位性质"}), ({"计量单位", "存货名称", "单位"}), ({"部门名称", "业务员", "部门名称"}), ({"事业部", "主表", "事业部"}), ({"存货类别", "存货名称", "存货类别"})}
+                       Seed(x(0), {x(0), "甲"})
+                       Seed(x(1), {x(2), "甲"})
+                       Dim g = Forms(x(0))
+                       g.Open()
+                       Grid(g).Position = 0
+                       Grid(g).DataGrid.PressKey(SWF.Keys.A)
+                       Assert.Equal("甲已使用,不能修改!", Ui.Messages.Last())
+                       g.Close()
+                   Next
                End Sub)
     End Sub
 

@@ -300,6 +300,7 @@ Partial Module UserCode
     Public Sub AfterLoad_66d48e3c(ByVal e As Foxtable.FormEventArgs)
         '编辑表
         Vars("编辑表") = GlobalProperties.Tables(e.Form.Name & "_table1")
+        Vars("编辑名称") = e.Form.Name
         '将所有服装分类添加到弹出编辑下拉多选列表中
         GlobalProperties.DataTables("存货类别").LoadFilter = Vars("filter")
         GlobalProperties.DataTables("存货类别").Load(True)

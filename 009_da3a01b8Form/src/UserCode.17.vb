@@ -208,6 +208,7 @@ Partial Module UserCode
 	Sub AfterLoad_6d4bccd2(ByVal e As Foxtable.FormEventArgs)
 		' The table is kept in Vars so the column-resize button can reach it.
 		Vars("编辑表") = Tables(e.Form.Name & "_table1") '此处的表格控件名大小写要和设置窗体设计时的一致
+		Vars("编辑名称") = e.Form.Name
 		DataTables("用户分组").LoadFilter = Vars("filter")
 		DataTables("用户分组").Load(True)
 		DataTables("事业部").LoadFilter = Vars("filter")

@@ -8,6 +8,7 @@ Partial Public Module UserCode
     Public Sub AfterLoad_c12cbb15(ByVal e As Foxtable.FormEventArgs)
         '窗体加载完成后触发。
         Vars.Var("编辑表") = Tables(e.Form.Name & "_table1")
+        Vars.Var("编辑名称") = e.Form.Name
         DataTables("事业部").LoadFilter = "[_Identify] is not null"
         DataTables("事业部").Load
     if vars.var("事业部选项") = true then

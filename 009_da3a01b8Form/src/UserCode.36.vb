@@ -148,6 +148,7 @@ Partial Public Module UserCode
 
     Public Sub AfterLoad_fccd7517(ByVal e As Foxtable.FormEventArgs)
         Vars("编辑表") = Tables(e.Form.Name & "_table1")
+        Vars("编辑名称") = e.Form.Name
         DataTables("单位性质").LoadFilter = Vars("filter")
         DataTables("单位性质").Load()
         If Vars("事业部选项") = True Then

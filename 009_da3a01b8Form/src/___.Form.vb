@@ -246,6 +246,7 @@ Partial Module UserCode
 
     Public Sub AfterLoad_82af5d36(ByVal e As FormEventArgs)
         Vars("编辑表") = Tables("" & e.Form.Name & "_table1")
+        Vars("编辑名称") = e.Form.Name
 
         DataTables("计量单位").LoadFilter = Vars("filter")
         DataTables("计量单位").Load(True)
