@@ -8,6 +8,7 @@ Partial Public Module UserCode
     Public Sub AfterLoad_c12cbb15(ByVal e As Foxtable.FormEventArgs)
         '窗体加载完成后触发。
         Vars.Var("编辑表") = Tables(e.Form.Name & "_table1")
+        Vars.Var("编辑名称") = e.Form.Name
         DataTables("事业部").LoadFilter = "[_Identify] is not null"
         DataTables("事业部").Load
     if vars.var("事业部选项") = true then
@@ -107,7 +108,7 @@ Partial Public Module UserCode
               r("单据类型")="应交税费预测"
               r("业务性质")="开发成本预测"
            next
-           DataTables("数据库").LoadFilter = "公司名称 is null"
+           DataTables("数据库").LoadFilter = "[_Identify] is null"
            DataTables("数据库").Load
         Next
         DataTables("数据库").ResumeRedraw
