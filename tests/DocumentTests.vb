@@ -66,6 +66,10 @@ Public Class DocumentTests
                    Assert.Equal({"销售合同1", "销售合同2"}, Nos("主表"))
                    Ctl(f, "月").Text = "10"
                    Assert.Equal({"销售合同3"}, Nos("主表"))
+                   Ctl(f, "月").Text = "11"
+                   f.Close()
+                   Click("销售预定")
+                   Assert.Equal({"销售预定1"}, Nos("主表"))
                    f.Close()
                    Typed("收款1", "收款", #11/5/2011#, "1号楼")
                    Click("资金收款")

@@ -103,6 +103,10 @@ Namespace Foxtable.WinForm
                 Dim f = Me
                 AddHandler _base.Load, Sub()
                                            Try
+                                               ' A box that shows its Vars value as the form loads raises its TextChanged, as when the user picks the value.
+                                               For Each c In f.list.Where(Function(x) x.Def.@var IsNot Nothing AndAlso GlobalProperties.Vars(x.Def.@var) IsNot Nothing)
+                                                   f.Raise(c.Def.@TextChanged, c)
+                                               Next
                                                f.Raise(Def.@AfterLoad, New Object())
                                            Catch ex As Exception
                                                f.loadError = ex
