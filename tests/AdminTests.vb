@@ -148,8 +148,14 @@ Public Class AdminTests
                    Forms("单据查找").Open()
                    Ctl(Forms("单据查找"), "重新查找").PerformClick()
                    Dim f = Forms("查找")
-                   Dim g = Tables("查找_Table1").DataGrid
-                   Tables("查找_Table1").AddNew()
+                   Dim q = Tables("查找_Table1")
+                   Dim g = q.DataGrid
+                   q.AddNew()
+                   Assert.True(g.BeginEdit(q.Rows(0), q.Cols("逻辑")))
+                   g.EditCell(0, "查询项目", "发生日期")
+                   Ui.WhenOpen("万年历", Sub(c) c.DropDownBox.Value = #6/10/2011#)
+                   Assert.True(g.BeginEdit(q.Rows(0), q.Cols("查询内容")))
+                   Assert.Equal(#6/10/2011#, CDate(q.Rows(0)("查询内容")))
                    g.EditCell(0, "查询项目", "单位名称")
                    g.EditCell(0, "比较", "=")
                    g.EditCell(0, "查询内容", "甲公司")

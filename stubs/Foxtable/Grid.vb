@@ -116,8 +116,11 @@ Namespace Foxtable
             GlobalProperties.CurrentTable = Table
             If row.Index >= 0 AndAlso Table.Position <> row.Index Then Table.Position = row.Index
             If Raise("PrepareEdit", New RowColEventArgs With {.Row = row, .Col = col}) Then Return True
-            If col.DropForm <> "" Then
-                Dim f = GlobalProperties.Forms(col.DropForm)
+            ' A form's grid on a table opens the drop-down form set on that table's column, as its tab does.
+            Dim drop = col.DropForm
+            If drop = "" AndAlso GlobalProperties.Tables.Contains(Table.DataTable.Name) Then drop = GlobalProperties.Tables(Table.DataTable.Name).Cols(col.Name).DropForm
+            If drop <> "" Then
+                Dim f = GlobalProperties.Forms(drop)
                 f.DropDownBox = New WinForm.DropDownBox With {.Form = f, .Row = row, .Col = col.Name}
                 f.Open()
                 Return True
