@@ -47,6 +47,20 @@ Public Class TableEventTests
                    Dim copy = t.AddNew()
                    copy("合同名称0") = "甲"
                    Assert.Equal(2, t.Rows.Count)
+                   ' A duplicate typed in the grid (its cell editor, or EditCell): the row goes, the grid goes on.
+                   Dim g = t.DataGrid
+                   Using f As New SWF.Form
+                       f.Controls.Add(g)
+                       f.Show()
+                       t.AddNew()
+                       g.CurrentCell = g.Rows(2).Cells("合同名称0")
+                       CType(g, SWF.DataGridView).BeginEdit(True)
+                       g.EditingControl.Text = "乙"
+                       g.EndEdit()
+                       t.AddNew()
+                       g.EditCell(2, "合同名称0", "甲")
+                   End Using
+                   Assert.Equal(2, t.Rows.Count)
                    Assert.Equal(1, t.Compute("count(合同名称)", "合同名称 = '甲\\'"))
                End Sub)
     End Sub

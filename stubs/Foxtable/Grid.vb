@@ -107,6 +107,8 @@ Namespace Foxtable
                 e.Cancel = True
             Else
                 editOld = row.DataRow.Base(col.Name)
+                ' The editor's value waits in the row until OnCellEndEdit: a handler that deletes the row then does it after Mono's grid is done with the cell.
+                Table.View(e.RowIndex).BeginEdit()
             End If
             MyBase.OnCellBeginEdit(e)
         End Sub
@@ -127,10 +129,11 @@ Namespace Foxtable
 
         Protected Overrides Sub OnCellEndEdit(e As SWF.DataGridViewCellEventArgs)
             MyBase.OnCellEndEdit(e)
+            Dim row = RowAt(e.RowIndex), col = ColAt(e.ColumnIndex)
             ' The host's grid puts a finished cell edit into the row at once (DataColChanged runs, a save sees it).
             Table.Binding.EndEdit()
-            Dim row = RowAt(e.RowIndex), col = ColAt(e.ColumnIndex)
-            If row IsNot Nothing AndAlso col IsNot Nothing AndAlso Not Object.Equals(editOld, row.DataRow.Base(col.Name)) Then
+            ' A handler may have deleted the row (a duplicate name): its edit went with it.
+            If row IsNot Nothing AndAlso col IsNot Nothing AndAlso row.Base.RowState <> System.Data.DataRowState.Detached AndAlso row.Base.RowState <> System.Data.DataRowState.Deleted AndAlso Not Object.Equals(editOld, row.DataRow.Base(col.Name)) Then
                 Host.Edited(row.DataRow.Base, col.Name, editOld, row.DataRow.Base(col.Name))
             End If
         End Sub
@@ -142,6 +145,8 @@ Namespace Foxtable
             If r.Locked OrElse Not Table.CanEdit(c) OrElse BeginEdit(r, c) Then Return
             Dim old = r.DataRow.Base(col)
             r(col) = value
+            ' A handler may have deleted the row (a duplicate name): its edit went with it.
+            If r.Base.RowState = System.Data.DataRowState.Detached OrElse r.Base.RowState = System.Data.DataRowState.Deleted Then Return
             If Not Object.Equals(old, r.DataRow.Base(col)) Then Host.Edited(r.DataRow.Base, col, old, r.DataRow.Base(col))
         End Sub
 
