@@ -177,15 +177,16 @@ Namespace Foxtable
         End Function
 
         Protected Overrides Sub OnKeyDown(e As SWF.KeyEventArgs)
+            ' Insert adds a row, standing in for the host grid's new-row line (Mono's grid cannot add one on its last
+            ' line), so no KeyDown handler sees it; a parent's line takes its key (none without a parent row).
+            If e.KeyCode = SWF.Keys.Insert AndAlso (Table.ParentTable Is Nothing OrElse Table.ParentTable.Current IsNot Nothing) AndAlso Table.CanEdit() Then
+                Table.AddNew()
+                e.Handled = True
+                Return
+            End If
             If PressKey(e.KeyCode) Then
                 e.Handled = True
                 e.SuppressKeyPress = True
-                Return
-            End If
-            ' Insert adds a row (Mono's grid cannot add one on its last line); a parent's lines have their own button.
-            If e.KeyCode = SWF.Keys.Insert AndAlso Table.ParentTable Is Nothing AndAlso Table.CanEdit() Then
-                Table.AddNew()
-                e.Handled = True
                 Return
             End If
             MyBase.OnKeyDown(e)
