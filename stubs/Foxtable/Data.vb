@@ -97,10 +97,10 @@ Namespace Foxtable
             Return v
         End Function
 
-        ''' <summary>A value as the code writes it, made to fit the column's type.</summary>
+        ''' <summary>A value as the code writes it, made to fit the column's type (an empty text is Null).</summary>
         Friend Shared Function ToStored(v As Object, c As System.Data.DataColumn) As Object
             If v Is Nothing OrElse v Is DBNull.Value Then Return DBNull.Value
-            If c.DataType Is GetType(String) Then Return CStr(v)
+            If c.DataType Is GetType(String) Then Return If(CStr(v) = "", DBNull.Value, CObj(CStr(v)))
             If TypeOf v Is String AndAlso CStr(v).Trim() = "" Then Return DBNull.Value
             If c.DataType.IsInstanceOfType(v) Then Return v
             If c.DataType Is GetType(Date) Then Return CDate(v)
