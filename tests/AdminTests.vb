@@ -107,9 +107,7 @@ Public Class AdminTests
                    Seed("用户管理", {"公司名称", "甲", "用户姓名", "张三"})
                    Seed("日志", {"在线用户", "张三", "公司名称", "甲", "日志状态", "登录"})
                    Seed("日志", {"在线用户", "张三", "公司名称", "乙", "日志状态", "登录"})
-                   Seed("日志", {"公司名称", "甲", "日志状态", "张三退出"})
-                   ' The viewer loads [在线用户]='': code writes "" as Null, so the '' is put in the data source by SQL.
-                   Database.Execute("Update 日志 Set 在线用户 = '' Where 在线用户 Is Null")
+                   Seed("日志", {"在线用户", "", "公司名称", "甲", "日志状态", "张三退出"})
                    Click("登录用户")
                    Dim f = Forms("登录用户")
                    Assert.Equal("张三退出", Tables("登录用户_Table1").Rows(0)("日志状态"))

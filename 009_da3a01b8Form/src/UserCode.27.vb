@@ -175,7 +175,7 @@ Partial Public Module UserCode
 
     Sub AfterLoad_a74af450(ByVal e As Foxtable.FormEventArgs)
         Dim dt As DataTable = GlobalProperties.DataTables("日志")
-        dt.LoadFilter = "[在线用户]=''"
+        dt.LoadFilter = "[在线用户] Is Null"
         dt.Load(True)
         dt = Nothing
     End Sub
