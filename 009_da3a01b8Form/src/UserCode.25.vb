@@ -116,7 +116,7 @@ Partial Public Module UserCode
         For i = 0 To Tb.Cols.Count - 1
             If Tb.Cols(i).Visible Then
                 For j = 0 To Tb.Rows.Count(True) - 1
-                    sheet(j + c, j1).Value = Tb(j, i)
+                    sheet(j + c, j1).Value = Tb(j, i, True)
                 Next
                 j1 = j1 + 1
             End If
