@@ -10,9 +10,9 @@ Partial Public Module UserCode
         For Each r In Vars("编辑表").Rows
             For Each c In Vars("编辑表").cols
 
-                ' The first empty field in any row blocks the save, and its column name is
-                ' reported.
-                If r(c.Name) = Nothing Then
+                ' The first empty visible field in any row blocks the save, and its column name
+                ' is reported.
+                If r(c.Name) = Nothing AndAlso c.Visible = True Then
                     MessageBox.Show(c.Name & "为空,保存失败!")
                     Exit Sub
                 End If

@@ -218,8 +218,10 @@ Partial Public Module UserCode
         Dim t As Table = GlobalProperties.Tables($"{e.Form.Name}_table1")
         For Each r As Row In t.Rows
             For Each c As Col In t.Cols
-                ' Every space is removed, including spaces inside a value.
-                r.Item(c.Name) = r.Item(c.Name).Replace(" ", "")
+                ' Every space is removed, including spaces inside a value; numeric columns are skipped.
+                If Not c.IsNumeric Then
+                    r.Item(c.Name) = r.Item(c.Name).Replace(" ", "")
+                End If
             Next
         Next
         '删除空行'

@@ -12,7 +12,7 @@ Partial Public Module UserCode
         Dim cl As Col
         For Each r In Vars.Var("编辑表").Rows
             For Each cl In Vars.Var("编辑表").cols
-                If r.Item(cl.Name) = Nothing Then
+                If r.Item(cl.Name) = Nothing AndAlso cl.Visible = True Then
                     MessageBox.Show(cl.Name & "为空,保存失败!")
                     Exit Sub
                 End If
