@@ -105,6 +105,8 @@ Public Class GridToolTests
         Ui.Run(Sub()
                    Dim f = OpenSlip({"钢板", 2, 10}, {"螺栓", 3, 1.5})
                    Dim t = Tables("工业单据_Table1")
+                   ' The 存货名称 list, once closed, leaves 录入表 to the slip's own lines.
+                   Click(f, "存货名称") : Forms("存货名称").Close()
                    Click(f, "导出Excel")
                    Dim file = IO.Path.Combine(Host.DriveFolder, "reports", "test.xls")
                    Using s = IO.File.OpenRead(file)

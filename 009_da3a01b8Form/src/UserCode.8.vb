@@ -80,6 +80,8 @@ Partial Public Module UserCode
         ' 临时表 is cleared on close as well as on open, so rows from an earlier opening do not pile
         ' up.
         DataTables("临时表").DataRows.Clear(True)
+        ' 工业单据, which opened this list, gets its own lines back as 录入表.
+        Vars.Var("录入表") = Tables("工业单据_table1")
     End Sub
 #End Region
 
