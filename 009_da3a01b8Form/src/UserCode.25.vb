@@ -12,7 +12,7 @@ Partial Public Module UserCode
         Dim cl As Col
         For Each r In Vars.Var("编辑表").Rows
             For Each cl In Vars.Var("编辑表").cols
-                If r.Item(cl.Name) = Nothing Then
+                If r.Item(cl.Name) = Nothing AndAlso cl.Visible = True Then
                     MessageBox.Show(cl.Name & "为空,保存失败!")
                     Exit Sub
                 End If
@@ -116,7 +116,7 @@ Partial Public Module UserCode
         For i = 0 To Tb.Cols.Count - 1
             If Tb.Cols(i).Visible Then
                 For j = 0 To Tb.Rows.Count(True) - 1
-                    sheet(j + c, j1).Value = Tb(j, i)
+                    sheet(j + c, j1).Value = Tb(j, i, True)
                 Next
                 j1 = j1 + 1
             End If
