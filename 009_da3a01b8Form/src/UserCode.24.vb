@@ -254,9 +254,9 @@ Partial Public Module UserCode
         '保存子表
         For Each rw As Foxtable.Row In Vars("编辑表").Rows
             For Each col1 As Foxtable.Col In Vars("编辑表").cols
-                ' Every column of every row must be non-empty. The first empty cell stops the
-                ' check before anything is saved.
-                If rw.Item(col1.Name) = Nothing Then
+                ' Every visible column of every row must be non-empty. The first empty cell stops
+                ' the check before anything is saved.
+                If rw.Item(col1.Name) = Nothing AndAlso col1.Visible = True Then
                     MessageBox.Show("" & col1.Name & "为空,保存失败!")
                     Exit Sub
                 End If

@@ -98,9 +98,9 @@ Partial Public Module UserCode
         '控件 Button6 的 Click 事件执行的代码
         For Each dr As Row In Vars("编辑表").Rows
             For Each ed As Col In Vars("编辑表").cols
-                ' The first empty cell in any row or column stops the save, so nothing is saved
-                ' until every field is filled.
-                If dr(ed.Name) = Nothing Then
+                ' The first empty visible cell in any row stops the save, so nothing is saved
+                ' until every shown field is filled.
+                If dr(ed.Name) = Nothing AndAlso ed.Visible = True Then
                     MessageBox.Show(ed.Name + "为空,保存失败!")
                     Return
                 End If
