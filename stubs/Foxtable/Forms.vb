@@ -137,7 +137,8 @@ Namespace Foxtable.WinForm
                 Next
                 If Def.@TimerTick IsNot Nothing Then
                     timer = New SWF.Timer With {.Interval = CInt(If(Def.@interval, "1000"))}
-                    AddHandler timer.Tick, Sub() f.Raise(Def.@TimerTick, New Object())
+                    ' The timer keeps the form's Vars current while it is the window in use: a form left behind another does not take them back.
+                    AddHandler timer.Tick, Sub() If SWF.Form.ActiveForm Is f._base Then f.Raise(Def.@TimerTick, New Object())
                     AddHandler _base.Shown, Sub() f.timer.Start()
                 End If
             End If
