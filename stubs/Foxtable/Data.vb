@@ -75,6 +75,11 @@ Namespace Foxtable
             pending.Remove(key)
         End Sub
 
+        ''' <summary>Whether a row is still in its table (a handler may have deleted it).</summary>
+        Friend Shared Function Live(row As System.Data.DataRow) As Boolean
+            Return row.RowState <> System.Data.DataRowState.Detached AndAlso row.RowState <> System.Data.DataRowState.Deleted
+        End Function
+
         ' Raises DataColChanged for a row's changes once the row holds them (after the change is
         ' complete, so Compute and Select already see the new value).
         Friend Sub Flush(row As System.Data.DataRow)
@@ -82,7 +87,7 @@ Namespace Foxtable
             While i >= 0
                 Dim c = changed(i)
                 changed.RemoveAt(i)
-                If row.RowState <> System.Data.DataRowState.Detached AndAlso row.RowState <> System.Data.DataRowState.Deleted Then
+                If Live(row) Then
                     Dim col = Base.Columns(CStr(c(1)))
                     Host.Raise(Parts, "DataColChanged", New DataColEventArgs With {.DataTable = Me, .DataRow = New DataRow(Me, row), .DataCol = DataCols(col.ColumnName),
                         .OldValue = c(2), .NewValue = Value(row(col), col)})

@@ -136,7 +136,7 @@ Namespace Foxtable
             ' The host's grid puts a finished cell edit into the row at once (DataColChanged runs, a save sees it).
             Table.Binding.EndEdit()
             ' A handler may have deleted the row (a duplicate name): its edit went with it.
-            If row IsNot Nothing AndAlso col IsNot Nothing AndAlso row.Base.RowState <> System.Data.DataRowState.Detached AndAlso row.Base.RowState <> System.Data.DataRowState.Deleted AndAlso Not Object.Equals(editOld, row.DataRow.Base(col.Name)) Then
+            If row IsNot Nothing AndAlso col IsNot Nothing AndAlso DataTable.Live(row.Base) AndAlso Not Object.Equals(editOld, row.DataRow.Base(col.Name)) Then
                 Host.Edited(row.DataRow.Base, col.Name, editOld, row.DataRow.Base(col.Name))
             End If
         End Sub
@@ -149,7 +149,7 @@ Namespace Foxtable
             Dim old = r.DataRow.Base(col)
             r(col) = value
             ' A handler may have deleted the row (a duplicate name): its edit went with it.
-            If r.Base.RowState = System.Data.DataRowState.Detached OrElse r.Base.RowState = System.Data.DataRowState.Deleted Then Return
+            If Not DataTable.Live(r.Base) Then Return
             If Not Object.Equals(old, r.DataRow.Base(col)) Then Host.Edited(r.DataRow.Base, col, old, r.DataRow.Base(col))
         End Sub
 
