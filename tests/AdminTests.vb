@@ -156,6 +156,8 @@ Public Class AdminTests
                    Ui.WhenOpen("万年历", Sub(c) c.DropDownBox.Value = #6/10/2011#)
                    Assert.True(g.BeginEdit(q.Rows(0), q.Cols("查询内容")))
                    Assert.Equal(#6/10/2011#, CDate(q.Rows(0)("查询内容")))
+                   g.EditCell(0, "比较", "=")
+                   Assert.Equal("[发生日期] = #" & q.Rows(0)("查询内容") & "#", DataTables("查询").DataRows(0)("公式"))
                    g.EditCell(0, "查询项目", "单位名称")
                    g.EditCell(0, "比较", "=")
                    g.EditCell(0, "查询内容", "甲公司")

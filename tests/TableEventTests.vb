@@ -62,6 +62,19 @@ Public Class TableEventTests
                    End Using
                    Assert.Equal(2, t.Rows.Count)
                    Assert.Equal(1, t.Compute("count(合同名称)", "合同名称 = '甲\\'"))
+                   ' A duplicate made in a row that is not the current one: that row goes, the current one stays.
+                   For Each n In {"合同名称", "员工姓名", "单位名称", "地区名称", "公司名称"}
+                       Dim lt = Tables(n)
+                       Dim col = If(n = "公司名称", n, n & "0")
+                       Dim keep = lt.AddNew()
+                       keep(col) = "丙"
+                       Dim dup = lt.AddNew()
+                       dup(col) = "丁"
+                       lt.Position = keep.Index
+                       dup(col) = "丙"
+                       Assert.Equal("丙", keep(col))
+                       Assert.Equal(1, lt.Compute("count(" & n & ")", col & " = '丙'"))
+                   Next
                End Sub)
     End Sub
 
@@ -78,10 +91,12 @@ Public Class TableEventTests
                    p("房产名称") = "1号楼"
                    p("房产名称") = "2号楼"
                    p("数量") = 120
+                   p("计量单位") = "平方米"
                    DataTables("数据库").LoadFilter = "[地块名称] = 'L1'"
                    DataTables("数据库").Load()
                    Assert.Equal("2号楼", DataTables("数据库").DataRows(0)("房产名称"))
                    Assert.Equal(120.0, DataTables("数据库").DataRows(0)("数量"))
+                   Assert.Equal("平方米", DataTables("数据库").DataRows(0)("计量单位"))
                End Sub)
     End Sub
 
@@ -141,6 +156,17 @@ Public Class TableEventTests
                    Assert.Equal("单价必须大于或等于零!", Ui.Messages(0))
                    Assert.EndsWith("之后有交易记录,不能修改!", Ui.Messages(1))
                    Assert.Equal("发生日期为空才能修改!", Ui.Messages(2))
+                   ' A saved contract moved earlier: its own lines do not count as a later contract.
+                   Seed("数据库", {"单据编号", "HT1", "地块名称", "L1", "房产名称", "2号楼", "单据类型", "销售合同", "发生日期", #5/1/2011#})
+                   Dim c = DataTables("主表").AddNew()
+                   c("行业") = "房产"
+                   c("单据类型") = "销售合同"
+                   c("单据编号") = "HT1"
+                   c("地块名称") = "L1"
+                   c("房产名称") = "2号楼"
+                   c("发生日期") = #4/1/2011#
+                   Assert.Equal(#4/1/2011#, c("发生日期"))
+                   Assert.Equal(3, Ui.Messages.Count)
                End Sub)
     End Sub
 
@@ -169,22 +195,28 @@ Public Class TableEventTests
                    Dim r = DataTables("数据库").AddNew()
                    r("金额") = 2.345
                    r("原币金额") = -2.345
+                   r("收入") = 2.3441
                    Host.CallPart("015_My", "ASSWR", New Object() {New Object() {r}})
                    Assert.Equal(2.35, r("金额"))
                    Assert.Equal(-2.35, r("原币金额"))
+                   Assert.Equal(2.34, r("收入"))
                End Sub)
     End Sub
 
     <Fact>
-    Public Sub B13_KeyUnlocksAndReleaseRelocksAuditedRow()
+    Public Sub B13_KeyUnlocksAnUnauditedRowAndAnAuditedRowStaysLocked()
         Ui.Run(Sub()
                    Dim t = Tables("数据库")
+                   t.DataGrid.PressKey(SWF.Keys.Down)
+                   t.DataGrid.ReleaseKey(SWF.Keys.Down)
                    Dim r = t.AddNew()
-                   r("审核") = "张三"
                    r.Locked = True
                    t.DataGrid.PressKey(SWF.Keys.A)
                    Assert.False(r.Locked)
+                   r("审核") = "张三"
                    t.DataGrid.ReleaseKey(SWF.Keys.A)
+                   Assert.True(r.Locked)
+                   t.DataGrid.PressKey(SWF.Keys.A)
                    Assert.True(r.Locked)
                End Sub)
     End Sub

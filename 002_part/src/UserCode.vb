@@ -17,14 +17,15 @@ Public Module UserCode
         End Select
 
 
-        ' Runs on every column change and checks the current row, not e.DataRow.
-        Dim curRow As Row = GlobalProperties.Tables("合同名称").Current
+        ' A level change sets 合同名称, whose own change checks the changed row.
+        If e.DataCol.Name <> "合同名称" Then Return
+        Dim curRow As DataRow = e.DataRow
 
         '统计符合要求的记录数
         Dim i As Integer = GlobalProperties.Tables("合同名称").Compute("count(合同名称)", "合同名称='" & Replace(curRow("合同名称") & "", "'", "''") & "'and " & GlobalProperties.Vars.Var("filter") & "")
 
-        ' Count includes the current row, so above 1 means another row shares its name.
-        If i > 1 Then curRow.Delete() '删除当前行
+        ' Count includes this row, so above 1 means another row shares its name.
+        If i > 1 Then curRow.Delete() '删除该行
 
     End Sub
 End Module

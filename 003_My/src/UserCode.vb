@@ -10,8 +10,10 @@ Sub DataColChanged(ByVal e As Foxtable.DataColEventArgs)
 			e.DataRow("员工姓名")=e.DataRow("员工姓名0") & "\" & e.DataRow("员工姓名1") & "\" & e.DataRow("员工姓名2")
 	End Select
 	
-	Dim DRC As Foxtable.Row
-	DRC = Tables("员工姓名").Current
+	' A level change sets 员工姓名, whose own change checks the changed row.
+	If e.DataCol.Name <> "员工姓名" Then Return
+	Dim DRC As Foxtable.DataRow
+	DRC = e.DataRow
 	Dim rowCount As Integer
 	' Apostrophes are doubled so names containing one keep the quoted filter valid.
 	rowCount = Tables("员工姓名").Compute("count(员工姓名)", "员工姓名='" & Replace(DRC("员工姓名") & "", "'", "''") & "' and " & Vars.Var("filter") & "")

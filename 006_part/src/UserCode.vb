@@ -135,7 +135,7 @@ Public Module UserCode
 
 
                 ' This check also covers contract, reservation and pricing rows, and it runs after
-                ' the first one. Pricing entries are not searched, and the old date is not
+                ' the first one. Pricing entries are not searched, and the document's own lines are
                 ' excluded.
                 If (e.DataRow("单据类型") Like "*销售*" And e.DataRow("行业") Like "*房产*") And (Not e.DataRow("单据类型") Like "*收款*" And Not e.DataRow("单据类型") Like "*发票*") Then
                     '如果某房产当前日期小于上一次的合同或预定的日期,发生日期不能修改
@@ -151,11 +151,11 @@ Public Module UserCode
 
                     If dt.SourceType = 1 Then
 
-                        comm.CommandText = "Select Max(发生日期) From {数据库} Where " & Vars.Var("filter") & " and 地块名称='" & Replace(e.DataRow("地块名称") & "", "'", "''") & "' and 房产名称='" & Replace(e.DataRow("房产名称") & "", "'", "''") & "' And (单据类型 Like '%合同%' Or 单据类型 Like '%预定%') And 房产状态 is null"
+                        comm.CommandText = "Select Max(发生日期) From {数据库} Where " & Vars.Var("filter") & " and 地块名称='" & Replace(e.DataRow("地块名称") & "", "'", "''") & "' and 房产名称='" & Replace(e.DataRow("房产名称") & "", "'", "''") & "' And (单据类型 Like '%合同%' Or 单据类型 Like '%预定%') And 房产状态 is null And 单据编号 <> '" & Replace(e.DataRow("单据编号") & "", "'", "''") & "'"
 
                     ElseIf dt.SourceType = 2 Then
 
-                        comm.CommandText = "Select Max(发生日期) From {数据库} Where " & Vars.Var("filter") & " and 地块名称='" & Replace(e.DataRow("地块名称") & "", "'", "''") & "' and 房产名称='" & Replace(e.DataRow("房产名称") & "", "'", "''") & "' And (单据类型 Like '%合同%' Or 单据类型 Like '%预定%') and 房产状态 is null"
+                        comm.CommandText = "Select Max(发生日期) From {数据库} Where " & Vars.Var("filter") & " and 地块名称='" & Replace(e.DataRow("地块名称") & "", "'", "''") & "' and 房产名称='" & Replace(e.DataRow("房产名称") & "", "'", "''") & "' And (单据类型 Like '%合同%' Or 单据类型 Like '%预定%') and 房产状态 is null and 单据编号 <> '" & Replace(e.DataRow("单据编号") & "", "'", "''") & "'"
 
                     End If
 

@@ -28,7 +28,7 @@ Public Module UserCode
                     ' Single quotes are doubled so a value like O'Neil stays inside the literal:
                     ' '%O''Neil%'.
                     e.DataRow("公式") = e.DataRow("逻辑") & "[" & e.DataRow("查询项目") & "] " & e.DataRow("比较") & " " & "'" & "%" & Replace(CStr(e.DataRow("查询内容")), "'", "''") & "%" & "'"
-                ElseIf e.DataRow("比较") <> "Like" Then
+                ElseIf Not GlobalProperties.DataTables("数据库").DataCols(a).IsDate Then
                     e.DataRow("公式") = e.DataRow("逻辑") & "[" & e.DataRow("查询项目") & "] " & e.DataRow("比较") & " " & "'" & Replace(CStr(e.DataRow("查询内容")), "'", "''") & "'"
                 ElseIf GlobalProperties.DataTables("数据库").DataCols(a).IsDate Then
                     e.DataRow("公式") = e.DataRow("逻辑") & "[" & e.DataRow("查询项目") & "] " & e.DataRow("比较") & " #" & e.DataRow("查询内容") & "#"

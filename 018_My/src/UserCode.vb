@@ -4,7 +4,7 @@ Imports Foxtable
 
 Public Module UserCode
    Sub DataColChanged(ByVal e As DataColEventArgs)
-      Dim r As Row = GlobalProperties.Tables("公司名称").Current
+      Dim r As DataRow = e.DataRow
       ' Doubling single quotes keeps apostrophes in names from breaking the filter.
       Dim NameC As Integer = GlobalProperties.Tables("公司名称").Compute("count(公司名称)", "公司名称='" & Replace(r("公司名称") & "", "'", "''") & "'")
       If NameC > 1 Then  '如果公司名称超过一个

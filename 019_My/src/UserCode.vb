@@ -28,13 +28,14 @@ Public Module UserCode
 
     Sub KeyDown(ByVal e As KeyEventArgs)
         Dim r = CurrentTable.Current
-
-        ' Any key press unlocks the current record, whatever the key or the value of 审核.
-        r.Locked = False
+        If r Is Nothing Then Return
+        ' A key press unlocks the current record only while 审核 is empty: an audited record stays locked.
+        If (r("审核") = Nothing) Then r.Locked = False
 
     End Sub
     Sub KeyUp(ByVal e As KeyEventArgs)
         Dim r = CurrentTable.Current
+        If r Is Nothing Then Return
         ' An empty 审核 field leaves the record editable after release; any value locks it again.
         If (r("审核") = Nothing) Then
 

@@ -20,10 +20,12 @@ Public Module UserCode
         End Select
 
 
-        Dim r As Row = GlobalProperties.Tables("单位名称").Current
+        ' A level change sets 单位名称, whose own change checks the changed row.
+        If e.DataCol.Name <> "单位名称" Then Return
+        Dim r As DataRow = e.DataRow
         ' Doubling apostrophes keeps the name intact inside the quoted filter.
         Dim n As Integer = GlobalProperties.Tables("单位名称").Compute("count(单位名称)", "单位名称='" & CStr(r.Item("单位名称") & "").Replace("'", "''") & "'and " & GlobalProperties.Vars.Var("filter") & "")
-        ' The count includes the current row, so above one means a duplicate.
+        ' The count includes this row, so above one means a duplicate.
         If n > 1 Then
             r.Delete()
         End If

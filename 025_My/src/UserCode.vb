@@ -9,7 +9,9 @@ Public Module UserCode
                 ' Empty lower levels leave trailing separators, so "A\B\" becomes "A\B".
                 e.DataRow("地区名称") = e.DataRow("地区名称").Trimend("\")
         End Select
-        Dim r = Tables("地区名称").Current
+        ' A level change sets 地区名称, whose own change checks the changed row.
+        If e.DataCol.Name <> "地区名称" Then Return
+        Dim r = e.DataRow
         ' Quotes are doubled so names containing apostrophes keep the filter expression valid.
         Dim intc As Integer = Tables("地区名称").Compute("count(地区名称)", "地区名称='" & Replace(r("地区名称") & "", "'", "''") & "' and " & GlobalProperties.Vars.Var("filter") & "")
         If intc > 1 Then
