@@ -8,8 +8,8 @@ Partial Public Module UserCode
     ''' <param name="e">事件参数，使用e.Form访问表单，e.Sender访问触发事件的控件</param>
     ''' <remarks></remarks>
     Public Sub Click_f811d72e(ByVal e As Foxtable.ControlEventArgs)
-        ' Opens the help form with both coordinates set to Integer.MaxValue, like the other helper
-        ' forms.
+        ' Integer.MaxValue for both coordinates (Open's default) leaves the help form at its own
+        ' position, like the other helper forms.
         Forms("帮助").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 End Module

@@ -319,7 +319,7 @@ Partial Module UserCode
         Dim com As New Foxtable.SQLCommand
         For Each cn As Foxtable.Connection In GlobalProperties.Connections
             If Vars("外部数据源") = cn.Name Then
-                com.ConnectionName = "erp"
+                com.ConnectionName = Vars("外部数据源")
             End If
         Next
         '把查询SQL语句放入SQLcommand的CommandText属性中

@@ -222,7 +222,7 @@ Partial Module UserCode
 		Dim drs As Foxtable.DataRow
 		For Each c As Foxtable.Connection In Foxtable.GlobalProperties.Connections
 			If Vars("外部数据源") = c.Name Then
-				sql.ConnectionName = "erp"
+				sql.ConnectionName = Vars("外部数据源")
 			End If
 		Next
 

@@ -19,11 +19,11 @@ Partial Public Module UserCode
         Dim Command As New SQLCommand '定义数据命令
         Dim dt As DataTable '定义数据命令执行的结果表
         Dim newRow As DataRow, Connect As Connection
-        ' The query uses "erp" only if a connection named as 外部数据源 exists; otherwise it uses the
+        ' The query uses the connection named as 外部数据源 if one exists; otherwise it uses the
         ' default source.
         For Each Connect In Connections
             If Vars.Var("外部数据源") = Connect.Name Then
-                Command.ConnectionName = "erp"
+                Command.ConnectionName = Vars.Var("外部数据源")
             End If
         Next
         Command.CommandText = "SELECT DISTINCT 事业部 From {主表}"

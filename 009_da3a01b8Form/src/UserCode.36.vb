@@ -163,7 +163,7 @@ Partial Public Module UserCode
         com = New SQLCommand
         For Each con In Connections
             If Vars("外部数据源") = con.Name Then
-                com.ConnectionName = "erp"
+                com.ConnectionName = Vars("外部数据源")
             End If
         Next
         com.CommandText = "SELECT DISTINCT 单位性质 From {单位名称}" '选择所有不重复的数据源

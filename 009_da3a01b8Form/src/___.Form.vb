@@ -261,7 +261,7 @@ Partial Module UserCode
         Dim drdc As Foxtable.DataRow
         For Each item In Connections
             If Vars("外部数据源") = item.Name Then
-                command.ConnectionName = "erp"
+                command.ConnectionName = Vars("外部数据源")
             End If
         Next
         command.CommandText = "SELECT DISTINCT 单位 From {存货名称}"
