@@ -173,6 +173,14 @@ Public Class DocumentTests
                    Ctl(f, "末张").PerformClick()
                    GetType(SWF.Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lines.DataGrid, {New SWF.KeyEventArgs(SWF.Keys.Insert)})
                    Assert.Equal({"销售合同3"}, Nos("房产单据_Table1"))
+                   ' A number typed with an apostrophe: the document and its lines are deleted.
+                   Typed("销售合同9'", "销售合同", #11/20/2011#, "9号楼")
+                   Ctl(f, "末张").PerformClick()
+                   Assert.Equal({"销售合同9'"}, Nos("房产单据_Table1"))
+                   Ui.Answer(SWF.DialogResult.Yes)
+                   Ctl(f, "删除单据").PerformClick()
+                   Assert.Equal(0L, Database.Scalar("Select Count(*) From 数据库 Where 单据编号 Like '%9''%'"))
+                   Assert.Equal(0L, Database.Scalar("Select Count(*) From 主表 Where 单据编号 Like '%9''%'"))
                End Sub)
     End Sub
 

@@ -188,7 +188,7 @@ Partial Public Module UserCode
                 ' Move to the last document so the detail reload shows its lines.
                 Vars("父表t").Position = Vars("父表t").Rows.Count - 1    '记录的标定到表格的最后一行
                 row2 = Vars("父表t").current
-                Vars("子表dt").LoadFilter = "[单据编号] = '" & row2("单据编号") & "' and " & Vars("filter") & ""
+                Vars("子表dt").LoadFilter = "[单据编号] = '" & Replace(row2("单据编号") & "", "'", "''") & "' and " & Vars("filter") & ""
                 Vars("子表dt").Load()
             Else
 
@@ -230,9 +230,9 @@ Partial Public Module UserCode
         If rs = DialogResult.Yes Then
             ' Load the document's detail lines first so DeleteFor reaches them before the parent
             ' row is deleted.
-            Vars("子表dt").LoadFilter = "[单据编号] = '" & editrow("单据编号") & "' and " & Vars("filter") & ""
+            Vars("子表dt").LoadFilter = "[单据编号] = '" & Replace(editrow("单据编号") & "", "'", "''") & "' and " & Vars("filter") & ""
             Vars("子表dt").Load()
-            Vars("子表dt").DeleteFor("[单据编号] = '" & editrow("单据编号") & "' and " & Vars("filter") & "")
+            Vars("子表dt").DeleteFor("[单据编号] = '" & Replace(editrow("单据编号") & "", "'", "''") & "' and " & Vars("filter") & "")
             editrow.Delete()
         End If
 
@@ -241,7 +241,7 @@ Partial Public Module UserCode
         Vars("子表dt").Save()
         row2 = Vars("父表t").current
         If Not row2 Is Nothing Then
-            Vars("子表dt").LoadFilter = "[单据编号] = '" & row2("单据编号") & "' and " & Vars("filter") & ""
+            Vars("子表dt").LoadFilter = "[单据编号] = '" & Replace(row2("单据编号") & "", "'", "''") & "' and " & Vars("filter") & ""
             Vars("子表dt").Load()
         End If
     End Sub

@@ -206,9 +206,9 @@ Partial Public Module UserCode
         If dlgrslt = DialogResult.Yes Then
             ' The child rows must be loaded with the same filter first so that DeleteFor can reach
             ' them.
-            Vars("子表dt").LoadFilter = "[单据编号] = '" & r.Item("单据编号") & "' and " & Vars("filter") & ""
+            Vars("子表dt").LoadFilter = "[单据编号] = '" & Replace(r.Item("单据编号") & "", "'", "''") & "' and " & Vars("filter") & ""
             Vars("子表dt").Load
-            Vars("子表dt").DeleteFor("[单据编号] = '" & r.Item("单据编号") & "' and " & Vars("filter") & "")
+            Vars("子表dt").DeleteFor("[单据编号] = '" & Replace(r.Item("单据编号") & "", "'", "''") & "' and " & Vars("filter") & "")
             r.Delete()
         End If
 
@@ -218,7 +218,7 @@ Partial Public Module UserCode
         ' document are reloaded.
         r = Vars("父表t").current
         If r Is Nothing = False Then
-            Vars("子表dt").LoadFilter = "[单据编号] = '" & r.Item("单据编号") & "' and " & Vars("filter") & ""
+            Vars("子表dt").LoadFilter = "[单据编号] = '" & Replace(r.Item("单据编号") & "", "'", "''") & "' and " & Vars("filter") & ""
             Vars("子表dt").Load
         End If
     End Sub

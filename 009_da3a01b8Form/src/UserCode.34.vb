@@ -205,7 +205,7 @@ Partial Public Module UserCode
 
             ' The detail rows are limited to the current document number and the shared filter.
             ' Load() must follow, or the new LoadFilter has no effect.
-            GlobalProperties.Vars.Var("子表dt").LoadFilter = "[单据编号] = '" & r1.item("单据编号") & "' and " & GlobalProperties.Vars.Var("filter") & ""
+            GlobalProperties.Vars.Var("子表dt").LoadFilter = "[单据编号] = '" & Replace(r1.item("单据编号") & "", "'", "''") & "' and " & GlobalProperties.Vars.Var("filter") & ""
             '设置完记得要一定要重新加载
             GlobalProperties.Vars.Var("子表dt").Load()
         Else

@@ -282,7 +282,7 @@ Partial Public Module UserCode
             Vars("父表t").Position += 1
             r = Vars("父表t").current
             With Vars("子表dt")
-                .LoadFilter = "[单据编号] = '" & r.Item("单据编号") & "' and " & Vars("filter") & ""
+                .LoadFilter = "[单据编号] = '" & Replace(r.Item("单据编号") & "", "'", "''") & "' and " & Vars("filter") & ""
                 .Load()
 
             End With

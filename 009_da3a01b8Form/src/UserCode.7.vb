@@ -39,7 +39,7 @@ Partial Public Module UserCode
 
                 With Vars.Var("子表dt")
                     ' The shared filter is joined with "and", so it must be a complete condition.
-                    .LoadFilter = "[单据编号] = '" & r("单据编号") & "' and " & Vars.Var("filter") & ""
+                    .LoadFilter = "[单据编号] = '" & Replace(r("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & ""
                     .Load()
                 End With
             Else
@@ -61,11 +61,11 @@ Partial Public Module UserCode
             dr = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
             If dr = DialogResult.Yes Then
                 With Vars.Var("子表dt")
-                    .LoadFilter = "[单据编号] = '" & r("单据编号") & "' and " & Vars.Var("filter") & ""
+                    .LoadFilter = "[单据编号] = '" & Replace(r("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & ""
                     .Load()
                 End With
                 ' Deletes the same rows that were just loaded, then the parent document.
-                Vars.Var("子表dt").DeleteFor("[单据编号] = '" & r("单据编号") & "' and " & Vars.Var("filter") & "")
+                Vars.Var("子表dt").DeleteFor("[单据编号] = '" & Replace(r("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & "")
                 r.Delete()
             End If
             ' These saves run whether or not the deletion was confirmed.
@@ -76,7 +76,7 @@ Partial Public Module UserCode
             r = Vars.Var("父表t").current
             If r IsNot Nothing Then
                 With Vars.Var("子表dt")
-                    .LoadFilter = "[单据编号] = '" & r("单据编号") & "' and " & Vars.Var("filter") & ""
+                    .LoadFilter = "[单据编号] = '" & Replace(r("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & ""
                     .Load()
                 End With
             End If

@@ -516,12 +516,11 @@ Partial Public Module UserCode
         If result = DialogResult.Yes Then
             With Vars.Var("子表dt")
                 ' Child rows of this document are loaded before DeleteFor, so they are all present
-                ' and get deleted, not only those already loaded. 单据编号 goes into the filter
-                ' without its apostrophes doubled.
-                .LoadFilter = "[单据编号] = '" & sel("单据编号") & "' and " & Vars.Var("filter") & ""
+                ' and get deleted, not only those already loaded.
+                .LoadFilter = "[单据编号] = '" & Replace(sel("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & ""
                 .Load()
             End With
-            Vars.Var("子表dt").DeleteFor("[单据编号] = '" & sel("单据编号") & "' and " & Vars.Var("filter") & "")
+            Vars.Var("子表dt").DeleteFor("[单据编号] = '" & Replace(sel("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & "")
             sel.Delete()
         End If
         ' Both tables are saved whether or not the deletion was confirmed.
@@ -532,7 +531,7 @@ Partial Public Module UserCode
         sel = Vars.Var("父表t").current
         If sel Is Nothing Then Exit Sub
         With Vars.Var("子表dt")
-            .LoadFilter = "[单据编号] = '" & sel("单据编号") & "' and " & Vars.Var("filter") & ""
+            .LoadFilter = "[单据编号] = '" & Replace(sel("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & ""
             .Load()
         End With
     End Sub

@@ -47,7 +47,7 @@ Partial Public Module UserCode
         r = Vars.Var("父表t").current
         With Vars.Var("子表dt")
         ' Child rows are reloaded for the current voucher number only, within the period filter.
-        .LoadFilter = "[单据编号] = '"&r.Item("单据编号")&"' and "&Vars.Var("filter")&""
+        .LoadFilter = "[单据编号] = '"&Replace(r.Item("单据编号")&"","'","''")&"' and "&Vars.Var("filter")&""
         .Load
         End With
         Else
@@ -176,7 +176,7 @@ Partial Public Module UserCode
         Vars.Var("父表t").Position = Vars.Var("父表t").Position + 1
         r = Vars.Var("父表t").current
         With Vars.Var("子表dt")
-        .LoadFilter = "[单据编号] = '"&r.Item("单据编号")&"' and "&Vars.Var("filter")&""
+        .LoadFilter = "[单据编号] = '"&Replace(r.Item("单据编号")&"","'","''")&"' and "&Vars.Var("filter")&""
         .Load
         End With
         Else
