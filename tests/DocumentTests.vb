@@ -138,6 +138,10 @@ Public Class DocumentTests
                    Ctl(f, "首张").PerformClick()
                    Assert.Equal({"销售交房1", "销售交房1"}, Nos("房产交房_Table1"))
                    Assert.Equal("2号楼", lines.Rows(1)("房产名称"))
+                   ' A header added in the main window and left without 单据类型 is dropped by the save.
+                   Tables("主表").AddNew()
+                   Ctl(f, "保存").PerformClick()
+                   Assert.Equal(1L, Database.Scalar("Select Count(*) From 主表"))
                End Sub)
     End Sub
 

@@ -209,7 +209,7 @@ Partial Module UserCode
 
 
         ' Rows with an empty 单据类型 are removed before saving, so they are never stored.
-        Vars("父表dt").deletefor("单据类型=''")
+        Vars("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Vars("父表dt").Save()
         Vars("子表dt").save()
         MessageBox.Show("保存成功!")

@@ -115,7 +115,7 @@ Partial Public Module UserCode
         Next
 
         ' Rows without a document type are dropped before saving.
-        Vars("父表dt").deletefor("单据类型=''")
+        Vars("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Vars("父表dt").Save
         Vars("子表dt").save
     End Sub

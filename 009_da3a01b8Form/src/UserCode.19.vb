@@ -50,7 +50,7 @@ Partial Public Module UserCode
         Next
         ' Parent rows with an empty 单据类型 are discarded, then the parent is saved before the child
         ' table.
-        Vars("父表dt").deletefor("单据类型=''")
+        Vars("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Vars("父表dt").Save()
         Vars("子表dt").save()
     End Sub

@@ -251,7 +251,7 @@ Partial Public Module UserCode
 
         ' Parent rows with an empty 单据类型 are removed before saving, and the parent is saved before
         ' the child.
-        Vars("父表dt").deletefor("单据类型=''")
+        Vars("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Vars("父表dt").Save()
 
         Vars("子表dt").save()

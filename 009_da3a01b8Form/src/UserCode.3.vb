@@ -38,7 +38,7 @@ Partial Public Module UserCode
 
 
         ' Parent rows with an empty 单据类型 are deleted before the save.
-        Vars("父表dt").deletefor("单据类型=''")
+        Vars("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
 
 
         Vars("父表dt").Save

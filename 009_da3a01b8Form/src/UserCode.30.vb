@@ -164,7 +164,7 @@ Partial Public Module UserCode
         Next
         ' Rows with an empty 单据类型 are deleted before saving, and the parent table is saved before
         ' the child table.
-        Vars.Var("父表dt").deletefor("单据类型=''")
+        Vars.Var("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Vars.Var("父表dt").Save()
         Vars.Var("子表dt").save()
 

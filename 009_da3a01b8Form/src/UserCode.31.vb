@@ -296,7 +296,7 @@ Partial Public Module UserCode
             Next
         Next
         ' Parent rows with an empty 单据类型 are dropped before saving.
-        Foxtable.GlobalProperties.Vars.Var("父表dt").deletefor("单据类型=''")
+        Foxtable.GlobalProperties.Vars.Var("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Foxtable.GlobalProperties.Vars.Var("父表dt").save()
         Foxtable.GlobalProperties.Vars.Var("子表dt").save()
         MessageBox.Show("保存成功!")

@@ -143,7 +143,7 @@ Partial Public Module UserCode
 
         ' Header rows with an empty 单据类型 are deleted before saving, so they never reach the
         ' database.
-        GlobalProperties.Vars.Var("父表dt").deletefor("单据类型=''")
+        GlobalProperties.Vars.Var("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
 
         ' The header table is saved before the detail table.
         GlobalProperties.Vars.Var("父表dt").Save()

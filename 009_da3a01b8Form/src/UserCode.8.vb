@@ -142,7 +142,7 @@ Partial Public Module UserCode
             Next
         Next
         ' Rows with an empty 单据类型 are removed before saving, so they are never written.
-        Vars.Var("父表dt").deletefor("单据类型=''")
+        Vars.Var("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         ' The parent table is saved before the child table.
         Vars.Var("父表dt").Save()
         Vars.Var("子表dt").save()
@@ -436,7 +436,7 @@ Partial Public Module UserCode
             Next
         Next
         ' Rows with an empty 单据类型 are dropped, then the parent is saved before the child.
-        Vars.Var("父表dt").deletefor("单据类型=''")
+        Vars.Var("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Vars.Var("父表dt").Save()
         Vars.Var("子表dt").save()
     End Sub

@@ -126,7 +126,7 @@ Partial Public Module UserCode
             Next
         Next
 
-        Vars("父表dt").deletefor("单据类型=''")
+        Vars("父表dt").deletefor("单据类型='' Or 单据类型 Is Null")
         Vars("父表dt").Save()
         Vars("子表dt").save()
 
