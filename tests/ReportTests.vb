@@ -209,6 +209,7 @@ Public Class ReportTests
         Ui.Run(Sub()
                    Add("销售收款预测", "收入", "A", #6/1/2011#, 1000000)
                    Add("销售收款预测", "收入", "A", #10/10/2011#, 400000)
+                   Add("销售收款预测", "收入", "A", #10/10/2011#, 400000)
                    DataTables("数据库").Save()
                    For Each x In {({"税费\土地增值税", "0.03"}), ({"税费\企业所得税", "0.25"})}
                        Dim r = DataTables("税费名称").AddNew()
@@ -232,15 +233,15 @@ Public Class ReportTests
                    Assert.Equal(1000000.0, land("数量"))
                    Assert.Equal(0.03, land("单价"))
                    Assert.Equal("开发成本预测", land("业务性质"))
-                   Assert.Equal(1400000.0, DataTables("数据库").Compute("Sum(数量)", "科目名称 = '税费\土地增值税'"))
+                   Assert.Equal(1800000.0, DataTables("数据库").Compute("Sum(数量)", "科目名称 = '税费\土地增值税'"))
                    Assert.Equal(50000.0, DataTables("数据库").Compute("Sum(金额)", "科目名称 = '税费\土地增值税'"))
                    Assert.Equal(200000.0, DataTables("数据库").Compute("Sum(金额)", "科目名称 = '税费\企业所得税'"))
-                   Assert.Equal(4, DataTables("数据库").DataRows.Count)
+                   Assert.Equal(6, DataTables("数据库").DataRows.Count)
                    Click(f, "付款税费预测")
-                   Assert.Equal(1400000.0, DataTables("数据库").Compute("Sum(数量)", "科目名称 = '税费\土地增值税'"))
+                   Assert.Equal(1800000.0, DataTables("数据库").Compute("Sum(数量)", "科目名称 = '税费\土地增值税'"))
                    DataTables("数据库").LoadFilter = "业务性质 = '开发成本预测'"
                    DataTables("数据库").Load()
-                   Assert.Equal(4, DataTables("数据库").DataRows.Count)
+                   Assert.Equal(6, DataTables("数据库").DataRows.Count)
                End Sub)
     End Sub
 

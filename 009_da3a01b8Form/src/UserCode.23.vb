@@ -73,8 +73,8 @@ Partial Public Module UserCode
 				cmd.ConnectionName = Vars("外部数据源")
 			End If
 		Next
-		' DISTINCT merges receipts with the same amount and date into one forecast pass.
-		cmd.CommandText = "SELECT DISTINCT 金额,日期 From {数据库} where " &vars("filter")&" And 地块名称='"&Replace(CStr(vars("地块名称")), "'", "''")&"' and 单据类型 like '%收款预测%'"
+		' Each expected receipt of the plot, with its amount and date, drives one forecast pass.
+		cmd.CommandText = "SELECT 金额,日期 From {数据库} where " &vars("filter")&" And 地块名称='"&Replace(CStr(vars("地块名称")), "'", "''")&"' and 单据类型 like '%收款预测%'"
 		dt = cmd.ExecuteReader()
 
 		DataTables("数据库").StopRedraw()

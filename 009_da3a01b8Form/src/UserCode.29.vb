@@ -84,9 +84,9 @@ Partial Public Module UserCode
                 Command.ConnectionName = Vars.Var("外部数据源")
             End If            
         Next
-        ' Each distinct date and amount of this parcel's expected receipts drives one pass of the
+        ' Each of this parcel's expected receipts, with its date and amount, drives one pass of the
         ' fill loop.
-        Command.CommandText = "SELECT DISTINCT 日期,金额 From {数据库} where " & vars.var("filter") & " And 地块名称='" & Replace(Vars.Var("地块名称"), "'", "''") & "' and 单据类型 like '%收款预测%'"
+        Command.CommandText = "SELECT 日期,金额 From {数据库} where " & vars.var("filter") & " And 地块名称='" & Replace(Vars.Var("地块名称"), "'", "''") & "' and 单据类型 like '%收款预测%'"
         dt = Command.ExecuteReader()
         ' Redrawing is paused during the bulk fill and resumed afterwards.
         DataTables("数据库").StopRedraw
