@@ -170,6 +170,7 @@ Public Class ReportTests
                    Assert.Equal("上期结转", t.Rows(0)("摘要"))
                    Assert.Equal(70.0, t.Rows(0)("期末数量"))
                    Assert.Equal(700.0, t.Rows(0)("期末金额"))
+                   Assert.True(t.Rows(0).IsNull("单价"))
                    Assert.Equal(90.0, t.Rows(1)("期末数量"))
                    Assert.Equal(11.0, t.Rows(1)("单价"))
                    Assert.Equal(-20.0, t.Rows(3)("期末数量"))

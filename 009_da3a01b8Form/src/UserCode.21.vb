@@ -183,8 +183,9 @@ Partial Public Module UserCode
             Dim yqje, yqsl As Double
             For Each row In t.Rows
                 ' Each movement row fills only the inbound or the outbound side, so adding both
-                ' gives that side's price; for example, 500 over 50 gives 10.
-                row.Item("单价") = (row.Item("入库金额") + row.Item("出库金额")) / (row.Item("入库数量") + row.Item("出库数量"))
+                ' gives that side's price; for example, 500 over 50 gives 10. A row with no quantity
+                ' (the carried-forward row) gets no price.
+                If row.Item("入库数量") + row.Item("出库数量") <> 0 Then row.Item("单价") = (row.Item("入库金额") + row.Item("出库金额")) / (row.Item("入库数量") + row.Item("出库数量"))
                 ' The running balance starts from row 0, which must hold the carried-forward
                 ' totals set above.
                 If row.Index = 0 Then
