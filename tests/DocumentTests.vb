@@ -231,6 +231,7 @@ Public Class DocumentTests
                    DataTables("数据库").Load()
                    Assert.Equal({"2号楼", "3号楼"}, Tables("数据库").Rows.Cast(Of Row).Select(Function(r) CStr(r("房产名称"))).OrderBy(Function(s) s).ToArray())
                    Assert.Equal(no & "00001", Tables("数据库").Rows(0)("单据编号"))
+                   Assert.Equal({"待售", "待售"}, DataTables("统计表1").DataRows.Select(Function(r) CStr(r("状态"))))
                    Ctl(f, "单据信息").PerformClick()
                    Assert.Equal("发生日期为空,单据信息失败!", Ui.Messages.Last())
                    Ctl(f, "月").Text = "12"

@@ -68,15 +68,16 @@ Partial Public Module UserCode
         For Each dr1 As Row In c.Rows
             If Vars.Var("子表dt").SourceType = 1 Then
                 dr = da.Find("房产名称='" & Replace(dr1("房产名称"), "'", "''") & "' and 发生日期='" & dr1("发生日期") & "'")
-            ElseIf da.SourceType = 2 Then
+            ElseIf Vars.Var("子表dt").SourceType = 2 Then
                 dr = da.Find("房产名称='" & Replace(dr1("房产名称"), "'", "''") & "' and 发生日期='" & dr1("发生日期") & "'")
             End If
             If dr IsNot Nothing Then
                 If dr("单据类型") = "销售定价" OrElse dr("单据类型") = "开发交房" Then
                     dr1("状态") = "待售"
                     dr1("汇率") = 1
+                Else
+                    dr1("状态") = dr("单据类型")
                 End If
-                dr1("状态") = dr("单据类型")
             Else
                 dr1("状态") = "待售"
                 dr1("汇率") = 1
