@@ -40,6 +40,25 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub H1_SelectAllAndClearAllSetEveryPermissionOfTheUser()
+        Ui.Run(Sub()
+                   Seed("用户管理", {"公司名称", "甲", "用户分组", "销售", "用户姓名", "张三"})
+                   Seed("用户管理", {"公司名称", "甲", "用户分组", "财务", "用户姓名", "李四", "房产", True, "工业", True})
+                   Dim f = Forms("用户管理")
+                   f.Open()
+                   Ctl(f, "公司名称").Text = "甲"
+                   Ctl(f, "用户分组").Text = "财务"
+                   Dim user = Function() Tables("用户管理").Rows(0)
+                   Ctl(f, "全不选").PerformClick()
+                   Assert.Equal(New Object() {"李四", False, False}, {user()("用户姓名"), user()("房产"), user()("工业")})
+                   CType(f.Controls("权限设置"), CheckedListBox).SetItemChecked(1, True)
+                   Ctl(f, "用户分组").Text = "销售"
+                   Ctl(f, "全选").PerformClick()
+                   Assert.Equal(New Object() {"张三", True, True}, {user()("用户姓名"), user()("房产"), user()("工业")})
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub H1_GroupsRefuseALockedDeleteAndAnEmptySave()
         Ui.Run(Sub()
                    Seed("用户分组", {"公司名称", "甲", "用户分组", "销售"})

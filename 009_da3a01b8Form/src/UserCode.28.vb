@@ -285,7 +285,7 @@ Partial Public Module UserCode
             For i As Integer = 0 To .Items.Count - 1
                 .SetItemChecked(i, True)
                 Dim t As Row = Tables("用户管理").Rows(0)
-                t.Item(.SelectedValue) = True
+                t.Item(.Items(i)) = True
             Next
         End With
     End Sub

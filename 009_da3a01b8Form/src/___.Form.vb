@@ -134,7 +134,7 @@ Partial Module UserCode
         For x = 0 To clb.Items.Count - 1
             clb.SetItemChecked(x, False)
             Row = Tables("用户管理").Rows(0)
-            Row.Item(clb.Value) = False
+            Row.Item(clb.Items(x)) = False
             MessageBox.Show(clb.Items(x))
         Next
 
