@@ -144,7 +144,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Sub Click_22feef4b(ByVal e As Foxtable.ControlEventArgs) '上一笔
+    Sub Click_22feef4b(ByVal e As Foxtable.ControlEventArgs) '重做
         Syscmd.Edit.Redo()
     End Sub
 
