@@ -138,6 +138,10 @@ Public Class DocumentTests
                    Ctl(f, "首张").PerformClick()
                    Assert.Equal({"销售交房1", "销售交房1"}, Nos("房产交房_Table1"))
                    Assert.Equal("2号楼", lines.Rows(1)("房产名称"))
+                   ' A header added in the main window and left without 单据类型 is dropped by the save.
+                   Tables("主表").AddNew()
+                   Ctl(f, "保存").PerformClick()
+                   Assert.Equal(1L, Database.Scalar("Select Count(*) From 主表"))
                End Sub)
     End Sub
 
@@ -173,6 +177,14 @@ Public Class DocumentTests
                    Ctl(f, "末张").PerformClick()
                    GetType(SWF.Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lines.DataGrid, {New SWF.KeyEventArgs(SWF.Keys.Insert)})
                    Assert.Equal({"销售合同3"}, Nos("房产单据_Table1"))
+                   ' A number typed with an apostrophe: the document and its lines are deleted.
+                   Typed("销售合同9'", "销售合同", #11/20/2011#, "9号楼")
+                   Ctl(f, "末张").PerformClick()
+                   Assert.Equal({"销售合同9'"}, Nos("房产单据_Table1"))
+                   Ui.Answer(SWF.DialogResult.Yes)
+                   Ctl(f, "删除单据").PerformClick()
+                   Assert.Equal(0L, Database.Scalar("Select Count(*) From 数据库 Where 单据编号 Like '%9''%'"))
+                   Assert.Equal(0L, Database.Scalar("Select Count(*) From 主表 Where 单据编号 Like '%9''%'"))
                End Sub)
     End Sub
 
@@ -219,6 +231,7 @@ Public Class DocumentTests
                    DataTables("数据库").Load()
                    Assert.Equal({"2号楼", "3号楼"}, Tables("数据库").Rows.Cast(Of Row).Select(Function(r) CStr(r("房产名称"))).OrderBy(Function(s) s).ToArray())
                    Assert.Equal(no & "00001", Tables("数据库").Rows(0)("单据编号"))
+                   Assert.Equal({"待售", "待售"}, DataTables("统计表1").DataRows.Select(Function(r) CStr(r("状态"))))
                    Ctl(f, "单据信息").PerformClick()
                    Assert.Equal("发生日期为空,单据信息失败!", Ui.Messages.Last())
                    Ctl(f, "月").Text = "12"
