@@ -52,6 +52,11 @@ Public Class GridToolTests
                    CType(Forms("单位名称").Controls("字体大小"), WF.ComboBox).Text = "16"
                    Assert.Equal(16.0F, Tables("单位名称_Table1").Font.Size)
                    Assert.Equal("16", Vars("字体大小") & "")
+                   ' A box cleared or mistyped on the way to a new size leaves the font as it is.
+                   For Each typed In {"", "1a", "0"}
+                       CType(Forms("单位名称").Controls("字体大小"), WF.ComboBox).Text = typed
+                   Next
+                   Assert.Equal(16.0F, Tables("单位名称_Table1").Font.Size)
                End Sub)
     End Sub
 

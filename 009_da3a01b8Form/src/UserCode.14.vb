@@ -267,13 +267,13 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_575e0b3d(ByVal e As ControlEventArgs)
+        ' An empty box, a text that is not a number or 0 is no size: the font stays as it is.
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim p As Table
         Dim f As Font
 
         p = Vars("编辑表")
-        ' The box text must parse as a number; an empty or non-numeric entry makes the conversion
-        ' fail.
         f = New Drawing.Font(p.Font.Name, CType(Vars("字体大小"), Single), p.Font.Style)
         p.Font = f
     End Sub
@@ -287,6 +287,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_5a031e80(ByVal e As ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim p As Table
         Dim f As Font

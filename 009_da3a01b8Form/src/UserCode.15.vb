@@ -52,9 +52,10 @@ Partial Module UserCode
     End Sub
 
     Public Sub TextChanged_5ec0a374(ByVal e As Foxtable.ControlEventArgs)
+        ' An empty box, a text that is not a number or 0 is no size: the font stays as it is.
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         vars("字体大小") = e.Form.Controls("字体大小").text
         Dim t As Table = Vars("录入表")
-        ' CSng throws if the text box is empty or not a number.
         Dim newFont As New Font(t.Font.Name, CSng(Vars("字体大小")), t.Font.Style)
         t.Font = newFont
     End Sub

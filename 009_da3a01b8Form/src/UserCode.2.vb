@@ -257,9 +257,11 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_114e29da(ByVal e As Foxtable.ControlEventArgs)
+        ' An empty box, a text that is not a number or 0 is no size: the font stays as it is.
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim t As Foxtable.Table = Vars("编辑表")
-        ' Only the size changes; name and style are kept. The text box must hold a number.
+        ' Only the size changes; name and style are kept.
         Dim fo As New System.Drawing.Font(t.Font.Name, Vars("字体大小"), t.Font.Style)
         t.Font = fo
     End Sub

@@ -75,12 +75,13 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_775f56ef(ByVal e As Foxtable.ControlEventArgs)
+        ' An empty box, a text that is not a number or 0 is no size: the font stays as it is.
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Dim f As Font
         '获取控件的值 '
         GlobalProperties.Vars.Var("字体大小") = e.Form.Controls("字体大小").text
         '对表的字体进行修改 '
         Dim t As Table = GlobalProperties.Tables($"{e.Form.Name}_table1")
-        ' CSng needs numeric text. An empty or non-numeric entry throws.
         f = New Font(t.Font.Name, CSng(GlobalProperties.Vars.Var("字体大小")), t.Font.Style)
         t.Font = f
         ' Column widths are refit so they match the new font size.

@@ -29,6 +29,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_87cef6f9(ByVal e As Foxtable.ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars.Var("字体大小") = e.Form.Controls("字体大小").text
         Dim ft As Font
         Dim ta As Table = Vars.Var("录入表")
@@ -140,6 +141,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_8bc1ffe0(ByVal e As Foxtable.ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars.Var("字体大小") = e.Form.Controls("字体大小").text
         Dim ft As Font
         Dim ta As Table = Vars.Var("录入表")

@@ -62,6 +62,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_e32ec3eb(ByVal e As Foxtable.ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim table As Table
         table = GlobalProperties.Tables("" & e.Form.Name & "_table1")

@@ -306,6 +306,7 @@ Partial Public Module UserCode
 
 
     Public Sub TextChanged_ff97cd31(ByVal e As Foxtable.ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim t As Table = Vars("编辑表")
         ' Only the size changes; the name and style are carried over from the current font.

@@ -162,6 +162,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_b03272f3(ByVal e As Foxtable.ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim t As Table = Vars("编辑表")
         Dim f As New Font(t.Font.Name, Vars("字体大小"), t.Font.Style)

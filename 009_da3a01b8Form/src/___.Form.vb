@@ -167,6 +167,7 @@ Partial Module UserCode
     End Sub
 
     Public Sub TextChanged_7f9b7700(ByVal e As ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Dim font As Font
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim table As Table = Vars("录入表")
