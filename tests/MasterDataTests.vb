@@ -87,6 +87,16 @@ Public Class MasterDataTests
                    Dim f = Forms("地块名称")
                    Dim tv = Tree(f)
                    Dim rows = Tables("地块名称")
+                   ' No node chosen (the trees are still empty): 删除, 重命名 and 增加下级 do nothing.
+                   For Each form In {f, Forms("科目名称"), Forms("地区名称")}
+                       If Not form.Opened Then form.Open()
+                       For Each button In {"删除", "重命名", "增加下级"}
+                           Click(form, button)
+                       Next
+                   Next
+                   Assert.Empty(Ui.Messages)
+                   Assert.Equal(0, rows.Rows.Count)
+                   Forms("科目名称").Close() : Forms("地区名称").Close()
                    Click(f, "增加")
                    tv.EditNode(tv.SelectedNode, "东区")
                    Click(f, "增加下级")

@@ -20,6 +20,8 @@ Partial Public Module UserCode
         Dim fields As String = e.Form.Name '获取表的物理名称
         Dim t, Cnt As Integer
         Dim Current As Row = (CType(Tables(fields), Table)).Current '获取当前行
+        ' Nothing is deleted while no node is chosen in the tree (an empty tree has none).
+        If e.Form.Controls("TreeView1").SelectedNode Is Nothing Then Exit Sub
         Dim sql As New SQLCommand
         Dim drr As DialogResult
         For Each c In Connections
@@ -194,6 +196,7 @@ Partial Public Module UserCode
         Dim Cnt As Integer
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim currentnode As Foxtable.WinForm.TreeNode = tr.SelectedNode
+        If currentnode Is Nothing Then Exit Sub
         fields = e.Form.Name
         Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " like '*" & currentnode.FullPath & "*'")
         If Cnt > 1 Then

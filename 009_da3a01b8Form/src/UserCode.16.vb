@@ -114,6 +114,7 @@ Partial Module UserCode
         Dim tv As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         '将选择的节点
         Dim sNode As Foxtable.WinForm.TreeNode = tv.SelectedNode
+        If sNode Is Nothing Then Exit Sub
 
 
         Dim tableName As String

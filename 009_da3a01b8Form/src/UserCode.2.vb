@@ -145,6 +145,8 @@ Partial Public Module UserCode
         Dim myint1 As Integer
         表名 = e.Form.Name
         Dim r As Foxtable.Row = GlobalProperties.Tables(表名).Current
+        ' Nothing is deleted while no node is chosen in the tree (an empty tree has none).
+        If e.Form.Controls("TreeView1").SelectedNode Is Nothing Then Exit Sub
 
         Dim myCommand1 As New Foxtable.SQLCommand
         For Each conn As Foxtable.Connection In GlobalProperties.Connections

@@ -157,6 +157,8 @@ Partial Public Module UserCode
             TreeView1.Select()
             TreeView1.BeginEdit()
         End If
+        ' Without a selected node, no row is added.
+        If n Is Nothing Then Exit Sub
         Dim r As Foxtable.Row
         r = Tables(name).AddNew()
         ' Rows store the node's full path as the key that links them to the tree.

@@ -171,6 +171,7 @@ Partial Public Module UserCode
     Public Sub Click_e660a603(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim selectNode As WinForm.TreeNode = t.SelectedNode
+        If selectNode Is Nothing Then Exit Sub
         Dim tablename As String
         tablename = e.Form.Name
         Dim xiaji As Integer

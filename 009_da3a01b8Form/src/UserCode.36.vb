@@ -55,6 +55,8 @@ Partial Public Module UserCode
         name = e.Form.Name
         Dim r As Row
         r = Tables(name).Current
+        ' Nothing is deleted while no node is chosen in the tree (an empty tree has none).
+        If e.Form.Controls("TreeView1").SelectedNode Is Nothing Then Return
         Dim com As New SQLCommand
         Dim con As Connection
         For Each con In Connections
