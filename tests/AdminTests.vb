@@ -15,6 +15,9 @@ Public Class AdminTests
                    Seed("用户管理", {"公司名称", "乙", "用户分组", "销售", "用户姓名", "王五"})
                    Dim login = Forms("登录")
                    login.Open()
+                   ' A text naming no company (one still being typed) sets nothing.
+                   Ctl(login, "公司名称").Text = "丙"
+                   Assert.Null(Vars("行业"))
                    Ctl(login, "公司名称").Text = "甲"
                    Assert.Equal("房产", Vars("行业"))
                    Assert.Equal(True, Vars("事业部选项"))

@@ -277,7 +277,8 @@ Partial Public Module UserCode
         dt.Load(True)
         dt = Nothing
         Dim r As Row
-        ' This needs at least one loaded 公司名称 row matching the selected company.
+        ' Until the text names a company (e.g. while it is typed) no row is loaded and nothing is set.
+        If GlobalProperties.Tables("公司名称").Rows.Count = 0 Then Exit Sub
         r = GlobalProperties.Tables("公司名称").Rows(0)
         Vars("事业部选项") = r.Item("事业部")
         Vars("行业") = r.Item("行业")
