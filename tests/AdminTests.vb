@@ -45,6 +45,7 @@ Public Class AdminTests
     <Fact>
     Public Sub H1_GroupsRefuseALockedDeleteAndAnEmptySave()
         Ui.Run(Sub()
+                   Forms("用户分组").Open() : Ctl(Forms("用户分组"), "删除").PerformClick() : Forms("用户分组").Close()
                    Seed("用户分组", {"公司名称", "甲", "用户分组", "销售"})
                    DataTables("用户分组").DataRows(0).Locked = True
                    DataTables("用户分组").Save()

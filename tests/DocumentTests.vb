@@ -168,9 +168,10 @@ Public Class DocumentTests
                    DataTables("数据库").LoadFilter = Vars("filter")
                    DataTables("数据库").Load()
                    Assert.Equal({"销售合同2"}, Nos("数据库"))
-                   ' A document typed without lines: Insert in the line grid adds its first line, with its key.
+                   ' A document typed without lines: 删除行 finds none to delete; Insert in the line grid adds its first line, with its key.
                    Typed("销售合同3", "销售合同", #11/19/2011#)
                    Ctl(f, "末张").PerformClick()
+                   Ctl(f, "删除行").PerformClick()
                    GetType(SWF.Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lines.DataGrid, {New SWF.KeyEventArgs(SWF.Keys.Insert)})
                    Assert.Equal({"销售合同3"}, Nos("房产单据_Table1"))
                End Sub)

@@ -205,6 +205,22 @@ Public Class MasterDataTests
     End Sub
 
     <Fact>
+    Public Sub G3_DeleteOnAnEmptyListDoesNothing()
+        Ui.Run(Sub()
+                   ' With no current row 删除 has nothing to delete, and asks nothing.
+                   Click("员工姓名")
+                   Click("存货类别")
+                   Forms("币种").Open()
+                   Forms("业务类型").Open()
+                   Grid(Forms("业务类型")).DataGrid.Focus()
+                   For Each name In {"窗口名称", "存货类别", "币种", "业务类型"}
+                       Click(Forms(name), "删除")
+                   Next
+                   Assert.Empty(Ui.Messages)
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub B12_EditGridAutosizesAndWarnsOnALockedRow()
         Ui.Run(Sub()
                    Seed("公司名称", {"公司名称", "总公司"}, {"公司名称", "分公司"})

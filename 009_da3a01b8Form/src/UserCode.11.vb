@@ -90,6 +90,7 @@ Partial Module UserCode
         '删除按钮代码
         Dim rtb As Foxtable.Row
         rtb = Vars("编辑表").current
+        If rtb Is Nothing Then Exit Sub
         Dim str4 As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If str4 = DialogResult.No Then
             Exit Sub

@@ -97,6 +97,7 @@ Partial Public Module UserCode
     'Form：触发此事件的窗体
     Public Sub Click_4cc27891(ByVal e As Foxtable.ControlEventArgs)
         Dim editrow As Row = Vars("编辑表").current
+        If editrow Is Nothing Then Exit Sub
         ' Locked rows are refused deletion.
         If editrow.Locked = True Then
             MessageBox.Show("" & editrow(Vars("编辑名称")) & "已使用,不能删除")
@@ -151,6 +152,7 @@ Partial Public Module UserCode
     'Form：触发此事件的窗体
     Public Sub Click_4dd6a5be(ByVal e As Foxtable.ControlEventArgs)
         Dim editrow As Row = Tables(e.Form.Name & "_table1").current
+        If editrow Is Nothing Then Exit Sub
         editrow.Delete()
 
     End Sub

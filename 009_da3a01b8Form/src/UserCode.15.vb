@@ -127,6 +127,7 @@ Partial Module UserCode
 
     Public Sub Click_5fd25acd(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Table = Tables("" & e.Form.Name & "_table1")
+        If t.Current Is Nothing Then Exit Sub
         Dim result = MessageBox.Show("再次确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = Windows.Forms.DialogResult.Yes Then
             t.Current.Delete()

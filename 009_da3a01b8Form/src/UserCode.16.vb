@@ -428,6 +428,7 @@ Partial Module UserCode
         '按钮的单击事件
 
         Dim r As Foxtable.Row = Vars("录入表").Current
+        If r Is Nothing Then Exit Sub
         If r("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")
             Exit Sub
@@ -471,6 +472,7 @@ Partial Module UserCode
         '记录
 
         Dim r As Foxtable.Row = Vars("编辑表").current
+        If r Is Nothing Then Exit Sub
 
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
 

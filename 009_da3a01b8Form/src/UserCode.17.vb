@@ -82,6 +82,7 @@ Partial Module UserCode
 	End Sub
 
 	Sub Click_6b174ee3(ByVal e As Foxtable.ControlEventArgs)
+		If CurrentTable.Current Is Nothing Then Exit Sub
 		CurrentTable.Current.Delete()
 	End Sub
 

@@ -229,6 +229,7 @@ Partial Public Module UserCode
     ''' </summary>
     Public Sub Click_9482b8ec(ByVal e As Foxtable.ControlEventArgs)
         Dim curRow As Foxtable.Row = Vars("编辑表").current
+        If curRow Is Nothing Then Exit Sub
         ' A locked row counts as already used and cannot be deleted.
         If curRow.Locked Then
             MessageBox.Show("" & Vars("窗口名称") & "," & curRow.Item(Vars("窗口名称")) & ",已使用,不能删除!")

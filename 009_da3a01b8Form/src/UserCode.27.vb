@@ -261,6 +261,7 @@ Partial Public Module UserCode
 
     Sub Click_aafa50d3(ByVal e As Foxtable.ControlEventArgs)
         Dim row As Row = Tables(e.Form.Name & "_table1").current
+        If row Is Nothing Then Return
 
         Dim result As DialogResult = MessageBox.Show("再次确认是否删除" + e.Form.Name & "--" & row.Item(e.Form.Name) & "!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.Yes Then

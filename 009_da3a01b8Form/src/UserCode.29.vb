@@ -261,6 +261,7 @@ Partial Public Module UserCode
     Public Sub Click_ca0eb7b2(ByVal e As Foxtable.ControlEventArgs)
         '控件的Click事件中，主窗口或子窗体的控件被单击后触发。
         Dim row As Row = Vars.Var("录入表").Current
+        If row Is Nothing Then Exit Sub
         ' Audited rows cannot be deleted.
         If row.Item("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")

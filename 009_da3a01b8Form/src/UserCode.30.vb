@@ -129,6 +129,7 @@ Partial Public Module UserCode
     End Sub
     Public Sub Click_d556dd60(ByVal e As Foxtable.ControlEventArgs)
         Dim row As Foxtable.Row = Vars.Var("编辑表").current
+        If row Is Nothing Then Exit Sub
         Dim result As DialogResult
         result = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = vbNo Then

@@ -25,6 +25,7 @@ Partial Public Module UserCode
 
     Public Sub Click_e28e2069(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row = Vars("录入表").Current
+        If r Is Nothing Then Exit Sub
         ' Any value in 审核 blocks the delete.
         If r.Item("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")

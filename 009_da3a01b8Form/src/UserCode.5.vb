@@ -219,6 +219,7 @@ Partial Public Module UserCode
         Dim r As Row
 
         r = Tables(e.Form.Name & "_table1").current
+        If r Is Nothing Then Exit Sub
         Dim stq As System.Windows.Forms.DialogResult
         stq = MessageBox.Show("再次确认是否删除" & e.Form.Name & "--" & r.Item(e.Form.Name) & "!", "提示", MessageBoxButtons.YesNo)
         If stq = DialogResult.Yes Then
@@ -244,6 +245,7 @@ Partial Public Module UserCode
     Public Sub Click_194bd5a1(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row
         r = Vars("编辑表").current
+        If r Is Nothing Then Return
         ' A locked row counts as in use and is never deleted.
         If r.Locked Then
             MessageBox.Show(r.Item(Vars("窗口名称")) & ",已使用,不能删除!")

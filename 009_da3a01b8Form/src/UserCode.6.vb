@@ -279,6 +279,7 @@ Partial Module UserCode
 
     Public Sub Click_20c34430(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Foxtable.Row = GlobalProperties.Vars.Var("录入表").Current
+        If r Is Nothing Then Exit Sub
         ' Reviewed rows are refused before the confirmation prompt appears.
         If r.Item("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")

@@ -125,6 +125,7 @@ Partial Public Module UserCode
 
     Sub Click_22f5d0f0(ByVal e As Foxtable.ControlEventArgs) '删除行
         Dim r As Row = Vars.Var("录入表").Current
+        If r Is Nothing Then Return
         ' Any value in 审核 blocks deleting the row.
         If r("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")

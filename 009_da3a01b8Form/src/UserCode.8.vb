@@ -163,6 +163,7 @@ Partial Public Module UserCode
     '================================================================================
     Public Sub Click_2980e919(ByVal e As ControlEventArgs)
         Dim r As Row = Tables(e.Form.Name & "_table1").current
+        If r Is Nothing Then Return
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.No Then
             Return
@@ -232,6 +233,7 @@ Partial Public Module UserCode
     '================================================================================
     Public Sub Click_2a96b193(ByVal e As ControlEventArgs)
         Dim r As Row = Tables(e.Form.Name & "_table1").current
+        If r Is Nothing Then Return
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.No Then
             Return
@@ -551,6 +553,7 @@ Partial Public Module UserCode
     '================================================================================
     Public Sub Click_3316a803(ByVal e As ControlEventArgs)
         Dim r As Row = Tables(e.Form.Name & "_table1").current
+        If r Is Nothing Then Return
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = DialogResult.No Then
             Return

@@ -361,6 +361,7 @@ Partial Public Module UserCode
     Public Sub Click_b6d16afc(ByVal e As Foxtable.ControlEventArgs)
         Dim row As Foxtable.Row
         row = Vars("录入表").Current
+        If row Is Nothing Then Return
 
         If row("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")
