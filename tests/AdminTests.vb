@@ -15,6 +15,9 @@ Public Class AdminTests
                    Seed("用户管理", {"公司名称", "乙", "用户分组", "销售", "用户姓名", "王五"})
                    Dim login = Forms("登录")
                    login.Open()
+                   ' A text naming no company (one still being typed) sets nothing.
+                   Ctl(login, "公司名称").Text = "丙"
+                   Assert.Null(Vars("行业"))
                    Ctl(login, "公司名称").Text = "甲"
                    Assert.Equal("房产", Vars("行业"))
                    Assert.Equal(True, Vars("事业部选项"))
@@ -61,6 +64,7 @@ Public Class AdminTests
     <Fact>
     Public Sub H1_GroupsRefuseALockedDeleteAndAnEmptySave()
         Ui.Run(Sub()
+                   Forms("用户分组").Open() : Ctl(Forms("用户分组"), "删除").PerformClick() : Forms("用户分组").Close()
                    Seed("用户分组", {"公司名称", "甲", "用户分组", "销售"})
                    DataTables("用户分组").DataRows(0).Locked = True
                    DataTables("用户分组").Save()

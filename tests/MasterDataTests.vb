@@ -87,6 +87,16 @@ Public Class MasterDataTests
                    Dim f = Forms("地块名称")
                    Dim tv = Tree(f)
                    Dim rows = Tables("地块名称")
+                   ' No node chosen (the trees are still empty): 删除, 重命名 and 增加下级 do nothing.
+                   For Each form In {f, Forms("科目名称"), Forms("地区名称")}
+                       If Not form.Opened Then form.Open()
+                       For Each button In {"删除", "重命名", "增加下级"}
+                           Click(form, button)
+                       Next
+                   Next
+                   Assert.Empty(Ui.Messages)
+                   Assert.Equal(0, rows.Rows.Count)
+                   Forms("科目名称").Close() : Forms("地区名称").Close()
                    Click(f, "增加")
                    tv.EditNode(tv.SelectedNode, "东区")
                    Click(f, "增加下级")
@@ -191,6 +201,22 @@ Public Class MasterDataTests
                    Click(f, "删除")
                    Assert.Equal({"单位性质重复,不能增加!", "确认是否删除!", "该单位性质已使用,不能删除!"}, Ui.Messages)
                    Assert.Equal(2, t.Rows.Count)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub G3_DeleteOnAnEmptyListDoesNothing()
+        Ui.Run(Sub()
+                   ' With no current row 删除 has nothing to delete, and asks nothing.
+                   Click("员工姓名")
+                   Click("存货类别")
+                   Forms("币种").Open()
+                   Forms("业务类型").Open()
+                   Grid(Forms("业务类型")).DataGrid.Focus()
+                   For Each name In {"窗口名称", "存货类别", "币种", "业务类型"}
+                       Click(Forms(name), "删除")
+                   Next
+                   Assert.Empty(Ui.Messages)
                End Sub)
     End Sub
 

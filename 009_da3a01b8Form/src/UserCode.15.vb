@@ -52,9 +52,10 @@ Partial Module UserCode
     End Sub
 
     Public Sub TextChanged_5ec0a374(ByVal e As Foxtable.ControlEventArgs)
+        ' An empty box, a text that is not a number or 0 is no size: the font stays as it is.
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         vars("字体大小") = e.Form.Controls("字体大小").text
         Dim t As Table = Vars("录入表")
-        ' CSng throws if the text box is empty or not a number.
         Dim newFont As New Font(t.Font.Name, CSng(Vars("字体大小")), t.Font.Style)
         t.Font = newFont
     End Sub
@@ -126,6 +127,7 @@ Partial Module UserCode
 
     Public Sub Click_5fd25acd(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Table = Tables("" & e.Form.Name & "_table1")
+        If t.Current Is Nothing Then Exit Sub
         Dim result = MessageBox.Show("再次确认是否删除!", "提示", MessageBoxButtons.YesNo)
         If result = Windows.Forms.DialogResult.Yes Then
             t.Current.Delete()

@@ -114,6 +114,7 @@ Partial Module UserCode
         Dim tv As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         '将选择的节点
         Dim sNode As Foxtable.WinForm.TreeNode = tv.SelectedNode
+        If sNode Is Nothing Then Exit Sub
 
 
         Dim tableName As String
@@ -427,6 +428,7 @@ Partial Module UserCode
         '按钮的单击事件
 
         Dim r As Foxtable.Row = Vars("录入表").Current
+        If r Is Nothing Then Exit Sub
         If r("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")
             Exit Sub
@@ -470,6 +472,7 @@ Partial Module UserCode
         '记录
 
         Dim r As Foxtable.Row = Vars("编辑表").current
+        If r Is Nothing Then Exit Sub
 
         Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
 

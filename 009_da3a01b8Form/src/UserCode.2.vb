@@ -145,6 +145,8 @@ Partial Public Module UserCode
         Dim myint1 As Integer
         表名 = e.Form.Name
         Dim r As Foxtable.Row = GlobalProperties.Tables(表名).Current
+        ' Nothing is deleted while no node is chosen in the tree (an empty tree has none).
+        If e.Form.Controls("TreeView1").SelectedNode Is Nothing Then Exit Sub
 
         Dim myCommand1 As New Foxtable.SQLCommand
         For Each conn As Foxtable.Connection In GlobalProperties.Connections
@@ -257,9 +259,11 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_114e29da(ByVal e As Foxtable.ControlEventArgs)
+        ' An empty box, a text that is not a number or 0 is no size: the font stays as it is.
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim t As Foxtable.Table = Vars("编辑表")
-        ' Only the size changes; name and style are kept. The text box must hold a number.
+        ' Only the size changes; name and style are kept.
         Dim fo As New System.Drawing.Font(t.Font.Name, Vars("字体大小"), t.Font.Style)
         t.Font = fo
     End Sub

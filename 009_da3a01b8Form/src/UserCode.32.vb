@@ -25,6 +25,7 @@ Partial Public Module UserCode
 
     Public Sub Click_e28e2069(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row = Vars("录入表").Current
+        If r Is Nothing Then Exit Sub
         ' Any value in 审核 blocks the delete.
         If r.Item("审核") <> Nothing Then
             MessageBox.Show("已审核,不能删除行!")
@@ -62,6 +63,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_e32ec3eb(ByVal e As Foxtable.ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim table As Table
         table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
@@ -170,6 +172,7 @@ Partial Public Module UserCode
     Public Sub Click_e660a603(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim selectNode As WinForm.TreeNode = t.SelectedNode
+        If selectNode Is Nothing Then Exit Sub
         Dim tablename As String
         tablename = e.Form.Name
         Dim xiaji As Integer

@@ -55,6 +55,8 @@ Partial Public Module UserCode
         name = e.Form.Name
         Dim r As Row
         r = Tables(name).Current
+        ' Nothing is deleted while no node is chosen in the tree (an empty tree has none).
+        If e.Form.Controls("TreeView1").SelectedNode Is Nothing Then Return
         Dim com As New SQLCommand
         Dim con As Connection
         For Each con In Connections
@@ -306,6 +308,7 @@ Partial Public Module UserCode
 
 
     Public Sub TextChanged_ff97cd31(ByVal e As Foxtable.ControlEventArgs)
+        If Not IsNumeric(e.Form.Controls("字体大小").text) OrElse Val(e.Form.Controls("字体大小").text) <= 0 Then Exit Sub
         Vars("字体大小") = e.Form.Controls("字体大小").text
         Dim t As Table = Vars("编辑表")
         ' Only the size changes; the name and style are carried over from the current font.
