@@ -168,8 +168,22 @@ Public Class MasterDataTests
                    u.Close()
                    Assert.True(u.Opened)
                    Assert.Equal("单位名称有空", Ui.Messages.Last())
+                   ' The refused close keeps the blank row for the user to fill.
+                   Assert.Equal(3, Grid(u).Rows.Count)
+                   Grid(u).DataGrid.EditCell(2, "单位名称0", "丙公司")
                    u.Close()
                    Assert.False(u.Opened)
+                   For Each n In {"币种", "业务类型", "员工姓名", "合同名称"}
+                       Vars("窗口名称") = n
+                       Dim g = Forms(n)
+                       g.Open()
+                       Click(g, "增加")
+                       g.Close()
+                       Assert.Equal({n & "有空", "1"}, {Ui.Messages.Last(), CStr(Grid(g).Rows.Count)})
+                       Grid(g).Rows(0)(n) = "甲"
+                       g.Close()
+                       Assert.False(g.Opened)
+                   Next
                End Sub)
     End Sub
 

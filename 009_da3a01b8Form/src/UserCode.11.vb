@@ -262,9 +262,9 @@ Partial Module UserCode
         If Tables(e.Form.Name & "_table1").Compute("count(" & e.Form.Name & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(e.Form.Name & "有空")
             e.Cancel = True
+            Exit Sub
         End If
-        ' This runs even when closing was cancelled above, so blank rows are deleted and the table
-        ' saved either way.
+        ' This runs only when the form closes, so rows left blank for the user to fill are kept.
         DataTables(e.Form.Name).DeleteFor("[" & e.Form.Name & "] Is null")
         DataTables(e.Form.Name).Save()
     End Sub

@@ -7,6 +7,7 @@ Partial Module UserCode
         If Tables(e.Form.Name & "_table1").Compute("count(" & e.Form.Name & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(e.Form.Name & "有空")
             e.Cancel = True
+            Exit Sub
         End If
         '原位删除所有空行，如果有的话
         GlobalProperties.DataTables(e.Form.Name).DeleteFor("[" & e.Form.Name & "] Is null")

@@ -58,9 +58,9 @@ Partial Public Module UserCode
         If Tables(e.Form.Name & "_table1").Compute("count(" & Vars.Var("窗口名称") & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(Vars.Var("窗口名称") & "有空")
             e.Cancel = True
+            Exit Sub
         End If
-        ' Rows with an empty key column are deleted and saved here even when closing was cancelled
-        ' above.
+        ' Rows with an empty key column are deleted and saved only when the form closes.
         DataTables(Vars.Var("窗口名称")).DeleteFor("[" & Vars.Var("窗口名称") & "] Is null")
         DataTables(Vars.Var("窗口名称")).save()
     End Sub

@@ -77,6 +77,7 @@ Partial Public Module UserCode
         If Tables(e.Form.Name & "_table1").Compute("count(" & Vars("窗口名称") & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(Vars("窗口名称") & "有空")
             e.Cancel = True
+            Exit Sub
         End If
 
         GlobalProperties.DataTables(Vars("窗口名称")).DeleteFor("[" & Vars("窗口名称") & "] Is null")

@@ -222,9 +222,9 @@ Partial Module UserCode
         If Tables(e.Form.Name & "_table1").Compute("count(" & e.Form.Name & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(e.Form.Name & "有空")
             e.Cancel = True
+            Exit Sub
         End If
-        ' Rows still empty are deleted and the table is saved, even when closing was cancelled
-        ' above.
+        ' Rows still empty are deleted and the table is saved only when the form closes.
         DataTables(e.Form.Name).DeleteFor("[" & e.Form.Name & "] Is null")
         DataTables(e.Form.Name).Save
     End Sub
