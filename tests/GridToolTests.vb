@@ -147,6 +147,28 @@ Public Class GridToolTests
     End Sub
 
     <Fact>
+    Public Sub F7_SlipOverSeveralPagesKeepsItsLines()
+        Ui.Run(Sub()
+                   Dim f = OpenSlip({"钢板", 1, 1}, {"螺栓", 1, 2}, {"垫圈", 1, 3})
+                   Click(f, "打印设置")
+                   Dim p = Forms("打印设置")
+                   CType(p.Controls("每页行数"), WF.TextBox).Text = "2"
+                   CType(p.Controls("行高"), WF.TextBox).Text = "8"
+                   p.Close()
+                   For Each slip In {"入库单", "出库单"}
+                       Click(f, slip)
+                       ' Each page: the column heads, its lines, then the amount in words.
+                       Dim pages = PrintDoc.Last.Body.Children.Select(Function(c) c.Content.Split(CChar(vbLf))).Where(Function(l) l.Last().StartsWith("大写:陆元整")).ToList()
+                       Assert.Equal(2, pages.Count)
+                       Assert.All(pages, Sub(l) Assert.Contains("数量", l(0)))
+                       Assert.Contains("螺栓", pages(0)(pages(0).Length - 2))
+                       Assert.Contains("合计", pages(1)(pages(1).Length - 2))
+                       Assert.Equal(3, Tables("工业单据_Table1").Rows.Count)
+                   Next
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub F7_CapitalFigures()
         Assert.Equal("壹仟贰佰叁拾肆元伍角", ChineseFunctions.CUMoney(1234.5))
         Assert.Equal("壹拾万零叁元整", ChineseFunctions.CUMoney(100003))

@@ -171,8 +171,9 @@ Partial Module UserCode
             Exit Sub
         End If
         ' Pads the entry table with blank rows up to 每页行数 so the last row can carry the totals.
-        ' For example, 7 rows at 10 per page adds 3 rows, and the last one becomes 合计.
-        nt.AddNew(Vars("每页行数") - nt.Rows.Count)
+        ' For example, 7 rows at 10 per page adds 3 rows, and the last one becomes 合计; 10 rows or
+        ' more get one row.
+        nt.AddNew(Math.Max(Vars("每页行数") - nt.Rows.Count, 1))
         r = nt.Rows(nt.Rows.Count - 1)
         r.Item("科目名称") = "合计"
         r.Item("数量") = nt.Compute("sum(数量)")
@@ -238,6 +239,7 @@ Partial Module UserCode
                         Else
                             s = c.Name
                         End If
+                        t2.Cells(0, w).Text = s
                         If c.IsNumeric = True Then
 
                             If r.IsNull(c.name) = False Then
@@ -287,9 +289,10 @@ Partial Module UserCode
                 ' total of 金额.
                 r1 = nt.Rows(nt.Rows.Count(True) - 1, True)
 
-                t2.Cells(nt.Rows.Count(True) + 1, 0).SpanCols = w
-                t2.Cells(nt.Rows.Count(True) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(r1.Item("金额")) & ""
-                t2.Rows(nt.Rows.Count(True) + 1).Height = ht
+                ' It sits one past this page's rows.
+                t2.Cells(Math.Min(c2, nt.Rows.Count(True) - c2 * i) + 1, 0).SpanCols = w
+                t2.Cells(Math.Min(c2, nt.Rows.Count(True) - c2 * i) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(r1.Item("金额")) & ""
+                t2.Rows(Math.Min(c2, nt.Rows.Count(True) - c2 * i) + 1).Height = ht
             Next
             pd.Body.children.add(t2)
 

@@ -34,9 +34,9 @@ Partial Public Module UserCode
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Return
         End If
-        ' Pads the table with blank rows up to the rows-per-page count, so the last row becomes
-        ' the total row and the page is filled.
-        t.AddNew(Vars("每页行数") - t.Rows.Count)
+        ' Pads the table with blank rows up to the rows-per-page count (at least one row), so the
+        ' last row becomes the total row and the page is filled.
+        t.AddNew(Math.Max(Vars("每页行数") - t.Rows.Count, 1))
         Dim r As Row = t.Rows(t.Rows.Count - 1)
         r("科目名称") = "合计"
         r("数量") = t.Compute("sum(数量)")
@@ -107,6 +107,7 @@ Partial Public Module UserCode
                         Else
                             ColName = tc.name
                         End If
+                        tab1.Cells(0, col).Text = ColName
                         If tc.IsNumeric Then      '如果是数字则设置右对齐
                             If Not rd.IsNull(tc.Name) Then
                                 ' The cell row is relative to the page and offset by one, which
@@ -150,12 +151,12 @@ Partial Public Module UserCode
                 tab1.Cols(col).Width = 15
                 tab1.Cells(1, col).SpanRows = Vars("每页行数")
                 Dim rr As Row = t.Rows(t.Rows.Count(True) - 1, True)
-                ' The amount-in-words row sits one past the row count and spans every printed
+                ' The amount-in-words row sits one past this page's rows and spans every printed
                 ' column. It reads 金额 from the last row, which is the total row.
-                tab1.Cells(t.Rows.Count(True) + 1, 0).SpanCols = col
+                tab1.Cells(Math.Min(v, t.Rows.Count(True) - v * r1) + 1, 0).SpanCols = col
                 '将合计金额换算成中文
-                tab1.Cells(t.Rows.Count(True) + 1, 0).Text = "大写:" & CUMoney(rr("金额")) & ""
-                tab1.Rows(t.Rows.Count(True) + 1).Height = value2
+                tab1.Cells(Math.Min(v, t.Rows.Count(True) - v * r1) + 1, 0).Text = "大写:" & CUMoney(rr("金额")) & ""
+                tab1.Rows(Math.Min(v, t.Rows.Count(True) - v * r1) + 1).Height = value2
             Next
             doc.Body.Children.Add(tab1)
             rd = Vars("父表t").current

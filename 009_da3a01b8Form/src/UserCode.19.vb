@@ -215,8 +215,9 @@ Partial Public Module UserCode
             Exit Sub
 
         End If
-        ' Pads the table up to 每页行数 rows; the last row then becomes the 合计 row.
-        t.AddNew(Vars("每页行数") - t.Rows.Count)
+        ' Pads the table up to 每页行数 rows (at least one row); the last row then becomes the 合计
+        ' row.
+        t.AddNew(Math.Max(Vars("每页行数") - t.Rows.Count, 1))
         Dim r As Foxtable.Row = t.Rows(t.Rows.Count - 1)
         r("科目名称") = "合计"
         r("数量") = t.Compute("sum(数量)")
@@ -284,6 +285,7 @@ Partial Public Module UserCode
                         Else
                             l = c.Name
                         End If
+                        rt.Cells(0, k).Text = l
                         If c.IsNumeric = True Then
                             If r.IsNull(c.Name) = False Then
                                 ' Cell row j+1-per*n restarts at 1 on each page, so row 0 of every
@@ -327,11 +329,11 @@ Partial Public Module UserCode
                 rt.Cols(k).Width = 15
                 rt.Cells(1, k).SpanRows = Vars("每页行数")
                 Dim f As Foxtable.Row = t.Rows(t.Rows.Count(True) - 1, True)
-                rt.Cells(t.Rows.Count(True) + 1, 0).SpanCols = k
-                ' The uppercase amount takes 金额 from the last visible row, which is the 合计 row
-                ' filled before printing.
-                rt.Cells(t.Rows.Count(True) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(f("金额")) & ""
-                rt.Rows(t.Rows.Count(True) + 1).Height = m
+                rt.Cells(Math.Min(per, t.Rows.Count(True) - per * n) + 1, 0).SpanCols = k
+                ' The uppercase amount, one past this page's rows, takes 金额 from the last visible
+                ' row, which is the 合计 row filled before printing.
+                rt.Cells(Math.Min(per, t.Rows.Count(True) - per * n) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(f("金额")) & ""
+                rt.Rows(Math.Min(per, t.Rows.Count(True) - per * n) + 1).Height = m
             Next
 
             p.Body.Children.Add(rt)

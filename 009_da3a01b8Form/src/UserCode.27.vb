@@ -31,7 +31,7 @@ Partial Public Module UserCode
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Exit Sub
         End If
-        录入表.addnew(GlobalProperties.Vars.Var("每页行数") - 录入表.Rows.Count)
+        录入表.addnew(Math.Max(GlobalProperties.Vars.Var("每页行数") - 录入表.Rows.Count, 1))
         Dim totalrow As Row = 录入表.Rows(录入表.Rows.Count - 1)
         totalrow("科目名称") = "合计"
         totalrow("数量") = 录入表.compute("sum(数量)")
@@ -98,6 +98,7 @@ Partial Public Module UserCode
                     Else
                         cn = col.Name
                     End If
+                    renderTable.Cells(0, i).Text = cn
 
                     If col.IsNumeric Then
 
@@ -139,9 +140,9 @@ Partial Public Module UserCode
                 renderTable.Cols(i).Width = 15
                 renderTable.Cells(1, i).SpanRows = GlobalProperties.Vars.Var("每页行数")
                 Dim trow As Row = 录入表.Rows.Item(录入表.Rows.Count(True) - 1, True)
-                renderTable.Cells(录入表.Rows.Count(True) + 1, 0).SpanCols = i
-                renderTable.Cells(录入表.Rows.Count(True) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(trow.Item("金额")) & ""
-                renderTable.Rows(录入表.Rows.Count(True) + 1).Height = colh
+                renderTable.Cells(Math.Min(PerRowCount, 录入表.Rows.Count(True) - PerRowCount * q) + 1, 0).SpanCols = i
+                renderTable.Cells(Math.Min(PerRowCount, 录入表.Rows.Count(True) - PerRowCount * q) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(trow.Item("金额")) & ""
+                renderTable.Rows(Math.Min(PerRowCount, 录入表.Rows.Count(True) - PerRowCount * q) + 1).Height = colh
 
             Next
 

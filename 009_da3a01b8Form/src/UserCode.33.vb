@@ -175,9 +175,9 @@ Partial Public Module UserCode
         If rowsPerPage = 0 Or sRow("行高") = 0 Then     '判断行数和行高是否为0
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
         Else
-            ' Pad the table to 每页行数 rows. The last row then becomes the totals row, and the sums run
-            ' while it is still blank.
-            ftable.AddNew(Vars!每页行数 - ftable.Rows.Count)
+            ' Pad the table to 每页行数 rows (at least one row). The last row then becomes the totals
+            ' row, and the sums run while it is still blank.
+            ftable.AddNew(Math.Max(Vars!每页行数 - ftable.Rows.Count, 1))
             Dim curRow As Foxtable.Row = ftable.Rows(ftable.Rows.Count - 1)
             curRow("科目名称") = "合计"
             curRow("数量") = ftable.Compute("sum(数量)")
@@ -245,6 +245,7 @@ Partial Public Module UserCode
                             Else
                                 colname = column.Name
                             End If
+                            t.Cells(0, c).Text = colname
                             If column.IsNumeric() Then
                                 If curRow.IsNull(column.Name) = False Then
                                     ' Table row 0 is left for the header, so page rows start at 1.
@@ -287,11 +288,11 @@ Partial Public Module UserCode
                     ' merged cell.
                     t.Cells(1, c).SpanRows = Vars!每页行数
                     Dim row1 As Foxtable.Row = ftable.Rows(ftable.Rows.Count(True) - 1, True)
-                    t.Cells(ftable.Rows.Count(True) + 1, 0).SpanCols = c
+                    t.Cells(Math.Min(rowsPerPage, ftable.Rows.Count(True) - rowsPerPage * k) + 1, 0).SpanCols = c
                     ' The last visible row is the 合计 row, so its 金额 is the one written in Chinese
-                    ' capitals below the data.
-                    t.Cells(ftable.Rows.Count(True) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(row1("金额")) & ""
-                    t.Rows(ftable.Rows.Count(True) + 1).Height = a
+                    ' capitals below this page's rows.
+                    t.Cells(Math.Min(rowsPerPage, ftable.Rows.Count(True) - rowsPerPage * k) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(row1("金额")) & ""
+                    t.Rows(Math.Min(rowsPerPage, ftable.Rows.Count(True) - rowsPerPage * k) + 1).Height = a
                 Next
                 doc.Body.Children.Add(t)
                 curRow = Vars!父表t.current  '定义页头

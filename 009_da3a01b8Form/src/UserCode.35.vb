@@ -46,8 +46,9 @@ Partial Public Module UserCode
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Return
         End If
-        ' Adds rows until the grid holds 每页行数 rows, then turns the last one into the totals row.
-        t.AddNew(Vars("每页行数") - t.Rows.Count)
+        ' Adds rows until the grid holds 每页行数 rows (at least one row), then turns the last one
+        ' into the totals row.
+        t.AddNew(Math.Max(Vars("每页行数") - t.Rows.Count, 1))
         r = t.Rows(t.Rows.Count - 1)
         r.Item("科目名称") = "合计"
         ' The sums run while this row's own 数量 and 金额 are still empty, so it does not count
@@ -130,6 +131,7 @@ Partial Public Module UserCode
                         Else
                             k1 = c.Name
                         End If
+                        cr.Cells(0, j).Text = k1
 
                         If c.IsNumeric Then
 
@@ -179,11 +181,11 @@ Partial Public Module UserCode
                 ' The last visible row is the totals row, so its 金额 gives the amount in Chinese
                 ' words.
                 r_total = t.Rows(t.Rows.Count(True) - 1, True)
-                ' The words row sits below all visible rows and spans every data column.
-                cr.Cells(t.Rows.Count(True) + 1, 0).SpanCols = j
-                cr.Cells(t.Rows.Count(True) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(r_total.Item("金额")) & ""
+                ' The words row sits below this page's rows and spans every data column.
+                cr.Cells(Math.Min(ms, t.Rows.Count(True) - ms * w) + 1, 0).SpanCols = j
+                cr.Cells(Math.Min(ms, t.Rows.Count(True) - ms * w) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(r_total.Item("金额")) & ""
 
-                cr.Rows(t.Rows.Count(True) + 1).Height = h
+                cr.Rows(Math.Min(ms, t.Rows.Count(True) - ms * w) + 1).Height = h
             Next
             doc.Body.Children.Add(cr)
 
