@@ -117,7 +117,9 @@ Public Class MasterDataTests
         Ui.Run(Sub()
                    Seed("地块名称", {"地块名称0", "东区", "标题", "东区", "公司名称", "总公司"},
                         {"地块名称0", "西区", "标题", "西区", "公司名称", "总公司"},
-                        {"地块名称0", "西区", "地块名称1", "一期", "标题", "一期", "公司名称", "总公司"})
+                        {"地块名称0", "西区", "地块名称1", "一期", "标题", "一期", "公司名称", "总公司"},
+                        {"地块名称0", "东区", "地块名称1", "二期", "标题", "二期", "公司名称", "总公司"},
+                        {"地块名称0", "东", "标题", "东", "公司名称", "总公司"})
                    Seed("地区名称", {"地区名称0", "华北", "标题", "华北", "公司名称", "总公司"})
                    Seed("数据库", {"地块名称", "东区", "地区名称", "华北"})
                    Click("地块名称")
@@ -131,7 +133,20 @@ Public Class MasterDataTests
                    tv.ClickNode(node("东区"))
                    tv.EditNode(node("东区"), "西区")
                    Assert.Equal({"已使用,不能删除!", "有下级名称,不能重命名!", "名称不能重复!"}, Ui.Messages)
-                   Assert.Equal(3, DataTables("地块名称").DataRows.Count)
+                   Assert.Equal(5, DataTables("地块名称").DataRows.Count)
+                   ' A name found inside another path is no sub-item and no duplicate: 东 becomes 一, then goes.
+                   tv.ClickNode(node("东"))
+                   Click(f, "重命名")
+                   tv.EditNode(node("东"), "一")
+                   tv.ClickNode(node("一"))
+                   Ui.Answer(SWF.DialogResult.Yes)
+                   Click(f, "删除")
+                   Assert.Equal({"名称不能重复!", "确认是否删除?"}, Ui.Messages.Skip(2))
+                   Assert.Equal(4, DataTables("地块名称").DataRows.Count)
+                   ' A click on a sub-item folds the other sub-items, not its own branch.
+                   tv.ClickNode(node("西区"))
+                   tv.ClickNode(node("西区\一期"))
+                   Assert.True(CType(tv.BaseControl, SWF.TreeView).Nodes.Cast(Of SWF.TreeNode)().First(Function(n) n.Text = "西区").IsExpanded)
                    ' 地区名称's 删除 counts the uses: the document line naming the node stays.
                    Dim area = Forms("地区名称")
                    area.Open()

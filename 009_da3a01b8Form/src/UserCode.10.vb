@@ -36,7 +36,7 @@ Partial Public Module UserCode
 
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim currentnode As Foxtable.WinForm.TreeNode = tr.SelectedNode
-        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " like '*" & currentnode.FullPath & "*'")
+        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " = '" & currentnode.FullPath & "' or " & fields & " like '" & currentnode.FullPath & "\*'")
         If Cnt > 1 Then
             MessageBox.Show("有下级名称,不能删除!")
             Exit Sub
@@ -195,7 +195,7 @@ Partial Public Module UserCode
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim currentnode As Foxtable.WinForm.TreeNode = tr.SelectedNode
         fields = e.Form.Name
-        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " like '*" & currentnode.FullPath & "*'")
+        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " = '" & currentnode.FullPath & "' or " & fields & " like '" & currentnode.FullPath & "\*'")
         If Cnt > 1 Then
             MessageBox.Show("有下级名称,不能重命名!")
             Exit Sub

@@ -119,9 +119,9 @@ Partial Module UserCode
         Dim tableName As String
         tableName = e.Form.Name
 
-        ' The node's own row matches its path once, so a count above 1 means other rows share the
-        ' path.
-        Dim c As Integer = GlobalProperties.Tables(tableName).Compute("count(公司名称)", tableName & " like '*" & sNode.FullPath & "*'")
+        ' The node's own row matches its path once, so a count above 1 means other rows sit under
+        ' the path.
+        Dim c As Integer = GlobalProperties.Tables(tableName).Compute("count(公司名称)", tableName & " = '" & sNode.FullPath & "' or " & tableName & " like '" & sNode.FullPath & "\*'")
 
 
         If c > 1 Then
@@ -250,7 +250,7 @@ Partial Module UserCode
         For i As Integer = tv.Nodes.Count - 1 To 0 Step -1
             For Each n As Foxtable.WinForm.TreeNode In tv.AllNodes
                 If n.Level = e.Node.Level AndAlso n.FullPath <> e.Node.FullPath Then
-                    tv.Nodes(i).CollapseAll() '关闭其他节点下的全部子节点
+                    n.CollapseAll() '关闭其他节点下的全部子节点
                 End If
             Next
             e.Node.Expand() '展开所选节点
@@ -268,8 +268,8 @@ Partial Module UserCode
 
         End If
 
-        ' Any row whose path contains the new path counts, so a value above 0 rejects the rename.
-        Dim c As Integer = GlobalProperties.Tables(tableName).Compute("count(公司名称)", tableName & " like '*" & e.Node.FullPath & "*'")
+        ' Any row that already has the new path counts, so a value above 0 rejects the rename.
+        Dim c As Integer = GlobalProperties.Tables(tableName).Compute("count(公司名称)", tableName & " = '" & e.Node.FullPath & "'")
 
         If c > 0 Then
             MessageBox.Show("名称不能重复!")

@@ -162,8 +162,8 @@ Partial Public Module UserCode
         Dim tv As Foxtable.WinForm.TreeView = CType(e.Form.Controls("TreeView1"), Foxtable.WinForm.TreeView)
         Dim node As Foxtable.WinForm.TreeNode = tv.SelectedNode
         ' The selected entry matches its own path once, so a count above one means another entry
-        ' contains this path.
-        myint1 = GlobalProperties.Tables(表名).Compute("count(公司名称)", "" & 表名 & " like '*" & node.FullPath & "*'")
+        ' sits under this path.
+        myint1 = GlobalProperties.Tables(表名).Compute("count(公司名称)", "" & 表名 & " = '" & node.FullPath & "' or " & 表名 & " like '" & node.FullPath & "\*'")
         If myint1 > 1 Then
             MessageBox.Show("有下级名称,不能删除!")
             Exit Sub

@@ -105,7 +105,7 @@ Partial Public Module UserCode
             For Each node As WinForm.TreeNode In tree.AllNodes
                 If node.level = e.Node.Level Then
                     If node.FullPath <> e.Node.FullPath Then
-                        tree.Nodes(num).CollapseAll()
+                        node.CollapseAll()
                     End If
                 End If
             Next
@@ -122,7 +122,7 @@ Partial Public Module UserCode
 
         Dim ta As Table = Tables(TableName)
 
-        Dim SeqSelf As Integer = ta.Compute("count(公司名称)", "" + TableName + " like '*" + e.Node.FullPath + "*'")
+        Dim SeqSelf As Integer = ta.Compute("count(公司名称)", "" + TableName + " = '" + e.Node.FullPath + "'")
 
         '判断不能重复
         If SeqSelf > 0 Then

@@ -213,8 +213,7 @@ Partial Public Module UserCode
         End If
 
         Dim i As Integer
-        ' The like pattern also matches paths that contain this one, not only exact duplicates.
-        i = CInt(Tables(name).Compute("count(公司名称)", "" & name & " like '*" & e.Node.FullPath & "*'"))
+        i = CInt(Tables(name).Compute("count(公司名称)", "" & name & " = '" & e.Node.FullPath & "'"))
         If i > 0 Then
             MessageBox.Show("名称不能重复!")
             e.Cancel = True

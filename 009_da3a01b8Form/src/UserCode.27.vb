@@ -223,7 +223,7 @@ Partial Public Module UserCode
         For k As Integer = tree.Nodes.Count - 1 To 0 Step -1
             For Each treeNode As Foxtable.WinForm.TreeNode In tree.AllNodes
                 If treeNode.Level = e.Node.Level And treeNode.FullPath <> e.Node.FullPath Then
-                    tree.Nodes(k).CollapseAll()
+                    treeNode.CollapseAll()
                 End If
 
             Next
@@ -240,7 +240,7 @@ Partial Public Module UserCode
             e.Node.Text = e.NewText
         End If
 
-        Dim n As Integer = GlobalProperties.Tables(tbName).Compute("count(公司名称)", "" & tbName & " like '*" & e.Node.FullPath & "*'")
+        Dim n As Integer = GlobalProperties.Tables(tbName).Compute("count(公司名称)", "" & tbName & " = '" & e.Node.FullPath & "'")
         If n > 0 Then
             MessageBox.Show("名称不能重复!")
             e.Cancel = True

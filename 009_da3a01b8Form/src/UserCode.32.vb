@@ -174,7 +174,7 @@ Partial Public Module UserCode
         Dim tablename As String
         tablename = e.Form.Name
         Dim xiaji As Integer
-        xiaji = GlobalProperties.Tables(tablename).Compute("count(公司名称)", "" & tablename & " like '*" & selectNode.FullPath & "*'")
+        xiaji = GlobalProperties.Tables(tablename).Compute("count(公司名称)", "" & tablename & " = '" & selectNode.FullPath & "' or " & tablename & " like '" & selectNode.FullPath & "\*'")
 
         ' The selected node matches its own path, so a count above 1 means other entries sit
         ' beneath it.

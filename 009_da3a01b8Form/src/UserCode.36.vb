@@ -77,8 +77,8 @@ Partial Public Module UserCode
         Dim i As Integer
         node = t.SelectedNode
         ' The count includes the selected row itself, so a result above 1 means another name
-        ' contains this node's full path.
-        i = Tables(name).Compute("count(公司名称)", "" & name & " like '*" & node.FullPath & "*'")
+        ' sits under this node's full path.
+        i = Tables(name).Compute("count(公司名称)", "" & name & " = '" & node.FullPath & "' or " & name & " like '" & node.FullPath & "\*'")
         If i > 1 Then
             MessageBox.Show("有下级名称,不能删除!")
             Return
