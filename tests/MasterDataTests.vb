@@ -220,6 +220,23 @@ Public Class MasterDataTests
                    Click(f, "删除")
                    Assert.Equal({"单位性质重复,不能增加!", "确认是否删除!", "该单位性质已使用,不能删除!"}, Ui.Messages)
                    Assert.Equal(2, t.Rows.Count)
+                   ' A save counts names as it stores them: blank rows (dropped) not at all, spaces left out.
+                   Dim u = Forms("单位名称")
+                   u.Open()
+                   Click(u, "增加") : Click(u, "增加")
+                   Click(u, "保存")
+                   Assert.Equal(1, Grid(u).Rows.Count)
+                   Click(u, "增加")
+                   Grid(u).DataGrid.EditCell(1, "单位名称0", "甲 公司")
+                   Click(u, "保存")
+                   Assert.Equal("单位名称重复,不能保存!", Ui.Messages.Last())
+                   ' 币种's save takes a rate of 0 as a value.
+                   Dim c = Forms("币种")
+                   c.Open()
+                   Click(c, "增加")
+                   Grid(c).Rows(0)("币种") = "美元" : Grid(c).Rows(0)("汇率") = 0
+                   Click(c, "保存")
+                   Assert.Equal("保存成功!", Ui.Messages.Last())
                End Sub)
     End Sub
 

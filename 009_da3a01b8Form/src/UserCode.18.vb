@@ -228,12 +228,14 @@ Partial Public Module UserCode
     Public Sub Click_705cb13d(ByVal e As ControlEventArgs)
         Dim dt As Foxtable.DataTable = DataTables(e.Form.Name)
         Dim num = 0
-        ' Row count must equal the number of unique values; any duplicate blocks the save.
-        Dim uv = dt.GetUniqueValues("", e.Form.Name)
-        For Each s As String In uv
-            num += 1
+        ' Row count must equal the number of unique values; any duplicate blocks the save. Values
+        ' count as they are saved: without their spaces, and blank ones (dropped below) not at all.
+        Dim uv As New List(Of String)
+        For Each s As String In dt.GetUniqueValues("Trim(" & e.Form.Name & ") <> ''", e.Form.Name)
+            If Not uv.Contains(s.Replace(" ", "")) Then num += 1
+            uv.Add(s.Replace(" ", ""))
         Next
-        If dt.DataRows.Count <> num Then
+        If dt.Compute("count(" & e.Form.Name & ")", "Trim(" & e.Form.Name & ") <> ''") <> num Then
             MessageBox.Show(e.Form.Name & "重复,不能保存!")
         Else
             Dim dts = DataTables(e.Form.Name)

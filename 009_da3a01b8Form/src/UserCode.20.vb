@@ -204,12 +204,14 @@ Partial Public Module UserCode
         Dim i As Integer = 0
         Dim dt As DataTable = GlobalProperties.DataTables(e.Form.Name)
         ' Counting unique values and comparing the count with the row count stops the save before
-        ' any row is changed or deleted.
-        Dim uniqueValues As List(Of String) = dt.GetUniqueValues("", e.Form.Name)
-        For Each val As String In uniqueValues
-            i += 1
+        ' any row is changed or deleted. Values count as they are saved: without their spaces, and
+        ' blank ones (deleted below) not at all.
+        Dim uniqueValues As New List(Of String)
+        For Each val As String In dt.GetUniqueValues("Trim(" & e.Form.Name & ") <> ''", e.Form.Name)
+            If Not uniqueValues.Contains(val.Replace(" ", "")) Then i += 1
+            uniqueValues.Add(val.Replace(" ", ""))
         Next
-        If dt.DataRows.Count <> i Then
+        If dt.Compute("count(" & e.Form.Name & ")", "Trim(" & e.Form.Name & ") <> ''") <> i Then
             MessageBox.Show($"{e.Form.Name}重复,不能保存!")
             Exit Sub
         End If

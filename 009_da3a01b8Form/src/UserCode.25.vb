@@ -60,12 +60,15 @@ Partial Public Module UserCode
     Public Sub Click_9a98f03c(ByVal e As Foxtable.ControlEventArgs)
         Dim dt As DataTable = GlobalProperties.DataTables.Item(Vars.Var("窗口名称"))
         Dim i As Integer = 0
-        Dim li As Generic.List(Of String) = dt.GetUniqueValues("", CType(Vars.Var("窗口名称"), String))
+        ' Values count as they are saved: without their spaces, and blank ones (deleted below) not
+        ' at all.
+        Dim li As New Generic.List(Of String)
         Dim i1 As String
-        For Each i1 In li
-            i = i + 1
+        For Each i1 In dt.GetUniqueValues("Trim(" & Vars.Var("窗口名称") & ") <> ''", CType(Vars.Var("窗口名称"), String))
+            If Not li.Contains(i1.Replace(" ", "")) Then i = i + 1
+            li.Add(i1.Replace(" ", ""))
         Next
-        If dt.DataRows.Count <> i Then
+        If dt.Compute("count(" & Vars.Var("窗口名称") & ")", "Trim(" & Vars.Var("窗口名称") & ") <> ''") <> i Then
             MessageBox.Show("" & Vars.Var("窗口名称") & "重复,不能保存!")
             Exit Sub
         End If

@@ -100,7 +100,7 @@ Partial Public Module UserCode
             For Each ed As Col In Vars("编辑表").cols
                 ' The first empty visible cell in any row stops the save, so nothing is saved
                 ' until every shown field is filled.
-                If dr(ed.Name) = Nothing AndAlso ed.Visible = True Then
+                If dr.IsNull(ed.Name) AndAlso ed.Visible = True Then
                     MessageBox.Show(ed.Name + "为空,保存失败!")
                     Return
                 End If

@@ -137,11 +137,14 @@ Partial Public Module UserCode
         rownumber = 0
 
         ' Counts the distinct values. Fewer distinct values than rows means a duplicate, e.g. 5
-        ' rows A,B,B,C,D give 4, so the save is refused.
-        For Each mysubname As String In mel.GetUniqueValues("", Vars("窗口名称"))
-            rownumber = rownumber + 1
+        ' rows A,B,B,C,D give 4, so the save is refused. Values count as they are saved: without
+        ' their spaces, and blank ones (deleted below) not at all.
+        Dim names As New List(Of String)
+        For Each mysubname As String In mel.GetUniqueValues("Trim(" & Vars("窗口名称") & ") <> ''", Vars("窗口名称"))
+            If Not names.Contains(mysubname.Replace(" ", "")) Then rownumber = rownumber + 1
+            names.Add(mysubname.Replace(" ", ""))
         Next
-        If mel.DataRows.Count <> rownumber Then
+        If mel.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> rownumber Then
             MessageBox.Show("" & Vars("窗口名称") & "重复,不能保存!")
             Exit Sub
         End If

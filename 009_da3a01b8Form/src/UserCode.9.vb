@@ -263,7 +263,7 @@ Partial Public Module UserCode
     Public Sub Click_34dee4fe(ByVal e As Foxtable.ControlEventArgs)
         For Each r As Row In Tables(e.Form.Name & "_table1").Rows
             For Each c As Col In Tables(e.Form.Name & "_table1").cols
-                If r(c.Name) = Nothing AndAlso c.Visible = True Then
+                If r.IsNull(c.Name) AndAlso c.Visible = True Then
                     MessageBox.Show("" & c.Name & "为空,保存失败!")
                     Exit Sub
                 End If
