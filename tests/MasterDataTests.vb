@@ -127,7 +127,9 @@ Public Class MasterDataTests
         Ui.Run(Sub()
                    Seed("地块名称", {"地块名称0", "东区", "标题", "东区", "公司名称", "总公司"},
                         {"地块名称0", "西区", "标题", "西区", "公司名称", "总公司"},
-                        {"地块名称0", "西区", "地块名称1", "一期", "标题", "一期", "公司名称", "总公司"})
+                        {"地块名称0", "西区", "地块名称1", "一期", "标题", "一期", "公司名称", "总公司"},
+                        {"地块名称0", "东区", "地块名称1", "二期", "标题", "二期", "公司名称", "总公司"},
+                        {"地块名称0", "东", "标题", "东", "公司名称", "总公司"})
                    Seed("地区名称", {"地区名称0", "华北", "标题", "华北", "公司名称", "总公司"})
                    Seed("数据库", {"地块名称", "东区", "地区名称", "华北"})
                    Click("地块名称")
@@ -141,7 +143,20 @@ Public Class MasterDataTests
                    tv.ClickNode(node("东区"))
                    tv.EditNode(node("东区"), "西区")
                    Assert.Equal({"已使用,不能删除!", "有下级名称,不能重命名!", "名称不能重复!"}, Ui.Messages)
-                   Assert.Equal(3, DataTables("地块名称").DataRows.Count)
+                   Assert.Equal(5, DataTables("地块名称").DataRows.Count)
+                   ' A name found inside another path is no sub-item and no duplicate: 东 becomes 一, then goes.
+                   tv.ClickNode(node("东"))
+                   Click(f, "重命名")
+                   tv.EditNode(node("东"), "一")
+                   tv.ClickNode(node("一"))
+                   Ui.Answer(SWF.DialogResult.Yes)
+                   Click(f, "删除")
+                   Assert.Equal({"名称不能重复!", "确认是否删除?"}, Ui.Messages.Skip(2))
+                   Assert.Equal(4, DataTables("地块名称").DataRows.Count)
+                   ' A click on a sub-item folds the other sub-items, not its own branch.
+                   tv.ClickNode(node("西区"))
+                   tv.ClickNode(node("西区\一期"))
+                   Assert.True(CType(tv.BaseControl, SWF.TreeView).Nodes.Cast(Of SWF.TreeNode)().First(Function(n) n.Text = "西区").IsExpanded)
                    ' 地区名称's 删除 counts the uses: the document line naming the node stays.
                    Dim area = Forms("地区名称")
                    area.Open()
@@ -178,8 +193,22 @@ Public Class MasterDataTests
                    u.Close()
                    Assert.True(u.Opened)
                    Assert.Equal("单位名称有空", Ui.Messages.Last())
+                   ' The refused close keeps the blank row for the user to fill.
+                   Assert.Equal(3, Grid(u).Rows.Count)
+                   Grid(u).DataGrid.EditCell(2, "单位名称0", "丙公司")
                    u.Close()
                    Assert.False(u.Opened)
+                   For Each n In {"币种", "业务类型", "员工姓名", "合同名称"}
+                       Vars("窗口名称") = n
+                       Dim g = Forms(n)
+                       g.Open()
+                       Click(g, "增加")
+                       g.Close()
+                       Assert.Equal({n & "有空", "1"}, {Ui.Messages.Last(), CStr(Grid(g).Rows.Count)})
+                       Grid(g).Rows(0)(n) = "甲"
+                       g.Close()
+                       Assert.False(g.Opened)
+                   Next
                End Sub)
     End Sub
 
@@ -201,6 +230,23 @@ Public Class MasterDataTests
                    Click(f, "删除")
                    Assert.Equal({"单位性质重复,不能增加!", "确认是否删除!", "该单位性质已使用,不能删除!"}, Ui.Messages)
                    Assert.Equal(2, t.Rows.Count)
+                   ' A save counts names as it stores them: blank rows (dropped) not at all, spaces left out.
+                   Dim u = Forms("单位名称")
+                   u.Open()
+                   Click(u, "增加") : Click(u, "增加")
+                   Click(u, "保存")
+                   Assert.Equal(1, Grid(u).Rows.Count)
+                   Click(u, "增加")
+                   Grid(u).DataGrid.EditCell(1, "单位名称0", "甲 公司")
+                   Click(u, "保存")
+                   Assert.Equal("单位名称重复,不能保存!", Ui.Messages.Last())
+                   ' 币种's save takes a rate of 0 as a value.
+                   Dim c = Forms("币种")
+                   c.Open()
+                   Click(c, "增加")
+                   Grid(c).Rows(0)("币种") = "美元" : Grid(c).Rows(0)("汇率") = 0
+                   Click(c, "保存")
+                   Assert.Equal("保存成功!", Ui.Messages.Last())
                End Sub)
     End Sub
 

@@ -7,6 +7,7 @@ Partial Module UserCode
         If Tables(e.Form.Name & "_table1").Compute("count(" & e.Form.Name & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(e.Form.Name & "有空")
             e.Cancel = True
+            Exit Sub
         End If
         '原位删除所有空行，如果有的话
         GlobalProperties.DataTables(e.Form.Name).DeleteFor("[" & e.Form.Name & "] Is null")
@@ -172,8 +173,9 @@ Partial Module UserCode
             Exit Sub
         End If
         ' Pads the entry table with blank rows up to 每页行数 so the last row can carry the totals.
-        ' For example, 7 rows at 10 per page adds 3 rows, and the last one becomes 合计.
-        nt.AddNew(Vars("每页行数") - nt.Rows.Count)
+        ' For example, 7 rows at 10 per page adds 3 rows, and the last one becomes 合计; 10 rows or
+        ' more get one row.
+        nt.AddNew(Math.Max(Vars("每页行数") - nt.Rows.Count, 1))
         r = nt.Rows(nt.Rows.Count - 1)
         r.Item("科目名称") = "合计"
         r.Item("数量") = nt.Compute("sum(数量)")
@@ -239,6 +241,7 @@ Partial Module UserCode
                         Else
                             s = c.Name
                         End If
+                        t2.Cells(0, w).Text = s
                         If c.IsNumeric = True Then
 
                             If r.IsNull(c.name) = False Then
@@ -288,9 +291,10 @@ Partial Module UserCode
                 ' total of 金额.
                 r1 = nt.Rows(nt.Rows.Count(True) - 1, True)
 
-                t2.Cells(nt.Rows.Count(True) + 1, 0).SpanCols = w
-                t2.Cells(nt.Rows.Count(True) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(r1.Item("金额")) & ""
-                t2.Rows(nt.Rows.Count(True) + 1).Height = ht
+                ' It sits one past this page's rows.
+                t2.Cells(Math.Min(c2, nt.Rows.Count(True) - c2 * i) + 1, 0).SpanCols = w
+                t2.Cells(Math.Min(c2, nt.Rows.Count(True) - c2 * i) + 1, 0).Text = "大写:" & ChineseFunctions.CUMoney(r1.Item("金额")) & ""
+                t2.Rows(Math.Min(c2, nt.Rows.Count(True) - c2 * i) + 1).Height = ht
             Next
             pd.Body.children.add(t2)
 

@@ -79,6 +79,7 @@ Partial Public Module UserCode
         If Tables(e.Form.Name & "_table1").Compute("count(" & Vars("窗口名称") & ")") <> Tables(e.Form.Name & "_table1").Rows.count Then
             MessageBox.Show(Vars("窗口名称") & "有空")
             e.Cancel = True
+            Exit Sub
         End If
 
         GlobalProperties.DataTables(Vars("窗口名称")).DeleteFor("[" & Vars("窗口名称") & "] Is null")
@@ -138,11 +139,14 @@ Partial Public Module UserCode
         rownumber = 0
 
         ' Counts the distinct values. Fewer distinct values than rows means a duplicate, e.g. 5
-        ' rows A,B,B,C,D give 4, so the save is refused.
-        For Each mysubname As String In mel.GetUniqueValues("", Vars("窗口名称"))
-            rownumber = rownumber + 1
+        ' rows A,B,B,C,D give 4, so the save is refused. Values count as they are saved: without
+        ' their spaces, and blank ones (deleted below) not at all.
+        Dim names As New List(Of String)
+        For Each mysubname As String In mel.GetUniqueValues("Trim(" & Vars("窗口名称") & ") <> ''", Vars("窗口名称"))
+            If Not names.Contains(mysubname.Replace(" ", "")) Then rownumber = rownumber + 1
+            names.Add(mysubname.Replace(" ", ""))
         Next
-        If mel.DataRows.Count <> rownumber Then
+        If mel.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> rownumber Then
             MessageBox.Show("" & Vars("窗口名称") & "重复,不能保存!")
             Exit Sub
         End If
@@ -176,7 +180,7 @@ Partial Public Module UserCode
         Dim tablename As String
         tablename = e.Form.Name
         Dim xiaji As Integer
-        xiaji = GlobalProperties.Tables(tablename).Compute("count(公司名称)", "" & tablename & " like '*" & selectNode.FullPath & "*'")
+        xiaji = GlobalProperties.Tables(tablename).Compute("count(公司名称)", "" & tablename & " = '" & selectNode.FullPath & "' or " & tablename & " like '" & selectNode.FullPath & "\*'")
 
         ' The selected node matches its own path, so a count above 1 means other entries sit
         ' beneath it.
