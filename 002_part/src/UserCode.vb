@@ -2,12 +2,6 @@ Option Compare Text
 
 Imports System.Windows.Forms
 Imports Foxtable
-Imports Foxtable.Forms
-Imports Foxtable.Com
-Imports Foxtable.Charting
-Imports Foxtable.Command
-Imports da3a01b8.Public
-Imports da3a01b8.Public.Common
 
 Public Module UserCode
     Public Sub DataColChanged(ByVal e As DataColEventArgs)
