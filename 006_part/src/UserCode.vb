@@ -1,7 +1,6 @@
 Option Compare Text
 Imports System.Windows.Forms
 Imports Foxtable
-Imports Foxtable.Cmd
 ''' <summary>
 ''' Option Compare Text makes string =, Like and Select Case comparisons in this module ignore case.
 ''' </summary>
