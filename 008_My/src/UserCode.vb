@@ -1,8 +1,6 @@
 Option Compare Text
 Imports Foxtable
-Imports Foxtable.Entity
 Imports System
-Imports da3a01b8.Public
 Imports System.Data
 
 Public Module UserCode
