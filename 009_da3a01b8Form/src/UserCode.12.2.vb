@@ -1,6 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports Foxtable.Events
 
 Partial Public Module UserCode
     ''' <summary>

@@ -3,21 +3,15 @@ Imports System
 Imports System.Data
 Imports System.Math
 Imports Foxtable
-Imports Foxtable.Util
 Imports System.Windows.Forms
 Imports Foxtable.WinForm
 Imports System.Drawing
-Imports Foxtable.SendGrid
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports Microsoft.VisualBasic
 Imports System.Resources
 Imports System.Web
-Imports Foxtable.Print
 Imports Foxtable.WinForm.Form
-Imports Foxtable.WinForm.ToolBarItem
-Imports C1.C1Excel
-Imports da3a01b8.Public
 
 Partial Public Module UserCode
 

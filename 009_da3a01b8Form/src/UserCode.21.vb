@@ -7,14 +7,7 @@ Imports System.Math
 Imports System.Convert
 Imports System.Web
 Imports Foxtable
-Imports Foxtable.FoxEventArgs
-Imports Foxtable.Utils
-Imports Foxtable.Sys
-Imports Foxtable.Language
 Imports System.Net.Mail
-Imports com.foxtable.util
-Imports com.foxtable.command
-Imports C1.C1Report
 Imports System.Reflection
 Imports System.Data.OleDb
 

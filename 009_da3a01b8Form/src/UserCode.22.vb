@@ -5,11 +5,7 @@ Imports System.IO
 Imports System.Data
 Imports System.Math
 Imports Foxtable
-Imports Foxtable.Web
-Imports System.Web.Mail
-Imports da3a01b8.Public
 Imports C1.C1Preview
-Imports C1.C1Excel
 Imports System.Drawing
 
 Partial Public Module UserCode

@@ -3,7 +3,6 @@ Option Compare Text
 Imports System.Data.SqlClient
 Imports System.Math
 Imports Foxtable
-Imports Foxtable.Util
 Imports Foxtable.WinForm
 Imports System.Drawing.Imaging
 

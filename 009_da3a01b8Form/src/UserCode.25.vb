@@ -1,11 +1,7 @@
 Option Compare Text
 Imports Foxtable
-Imports Foxtable.Preferences
 Imports System.Windows.Forms
-Imports C1.C1Excel
-Imports C1.Win.C1FlexGrid
 Imports System.Collections.Generic
-Imports C1.C1Report
 Partial Public Module UserCode
     Public Sub Click_9927f7c8(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row

@@ -1,10 +1,6 @@
 Option Compare Text
 Imports Foxtable
-Imports Foxtable.Util
-Imports C1.C1Excel
-Imports Foxtable.Commerce
 Imports C1.C1Preview
-Imports da3a01b8.Declare
 
 Partial Public Module UserCode
 #Region "UserCode"

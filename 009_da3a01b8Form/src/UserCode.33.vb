@@ -7,10 +7,7 @@ Imports System.Data.Odbc
 Imports Microsoft.VisualBasic
 Imports System.Windows.Forms
 Imports Foxtable.WinForm
-Imports C1.Win.C1FlexGrid
-Imports C1.C1Excel
 Imports C1.C1Preview
-Imports da3a01b8.Public.ToolsClass
 Partial Public Module UserCode
 
     Public Sub Click_e8a1b4b7(ByVal e As Foxtable.ControlEventArgs)

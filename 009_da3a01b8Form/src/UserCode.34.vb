@@ -3,18 +3,12 @@ Option Compare Text
 Imports System
 Imports System.IO
 Imports Foxtable
-Imports Foxtable.Web
 Imports System.Web
-Imports System.Web.Caching
-Imports System.Web.Security
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Collections.Generic
 Imports System.Windows.Forms
 Imports System.Reflection
-Imports C1.C1Excel
-Imports C1.C1Report
-Imports Foxtable.Lib
 
 Partial Public Module UserCode
 

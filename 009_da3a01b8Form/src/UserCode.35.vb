@@ -1,7 +1,6 @@
 Option Compare Text
 Imports C1.C1Preview
 Imports Foxtable
-Imports Foxtable.Events
 
 Partial Public Module UserCode
     ''' <summary>

@@ -4,9 +4,6 @@ Imports System.Drawing
 Imports System.Drawing.Color
 Imports System.Windows.Forms
 Imports Foxtable
-Imports Foxtable.Form
-Imports Foxtable.SysConst
-Imports C1.C1Report
 
 Partial Public Module UserCode
 

@@ -1,5 +1,4 @@
 Imports Foxtable
-Imports Foxtable.Events
 
 Partial Public Module UserCode
     ''' <summary>

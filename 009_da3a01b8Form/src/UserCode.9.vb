@@ -2,8 +2,6 @@ Option Compare Text
 Imports System.Windows.Forms
 Imports Foxtable
 Imports Foxtable.GlobalProperties
-Imports Foxtable.Events
-Imports da3a01b8.Public
 Partial Public Module UserCode
 
     '拖动或双击Foxtable窗口元素后，系统会自动生成对应方法，您只需在方法内输入代码即可
