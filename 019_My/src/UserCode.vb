@@ -3,20 +3,8 @@ Imports System.Math
 Imports System.DateTime
 Imports System.Convert
 Imports Foxtable
-Imports Foxtable.Data
-Imports Foxtable.Drawing
-Imports Foxtable.Controls
-Imports Foxtable.Security
-Imports Foxtable.Analysis
-Imports Foxtable.Reports
-Imports Foxtable.Util
-Imports Foxtable.Misc
-Imports Foxtable.Print
 Imports System.Windows.Forms.Form
 Imports System.Data.DataRow
-Imports System.Web.Exception
-Imports MP = Microsoft.Office.Interop.Excel
-Imports Excel = Microsoft.Office.Interop.Excel
 Imports System.io
 Imports System.text.RegularExpressions
 Imports System.Data.OleDb
