@@ -1,6 +1,5 @@
 Imports Foxtable
 Imports Foxtable.GlobalProperties
-Imports Foxtable.GlobalProperties.Vars
 
 Public Module UserCode
     Public Sub DoubleClick(ByVal e As Foxtable.RowColEventArgs)
