@@ -11,7 +11,7 @@ Public Module UserCode
                 ' becomes "A\B"; an empty middle level still leaves "\\" inside.
                 e.DataRow("房产名称") = e.DataRow("房产名称").Trimend("\")
             Case "房产名称","计量单位"
-                Dim Filter,CmdText As String
+                Dim Filter As String
                 ' Child rows still hold the previous name, so a rename matches them on e.OldValue.
                 Filter = "" & Foxtable.GlobalProperties.Vars.Var("filter") & " And 地块名称='" & SqlText(e.DataRow("地块名称")) & "' and 房产名称='" & SqlText(If(e.DataCol.Name = "房产名称", e.OldValue, e.DataRow("房产名称"))) & "'"
                 Dim cmd1 As New Foxtable.SQLCommand
@@ -25,7 +25,7 @@ Public Module UserCode
                 cmd1.CommandText = "UPDATE {" & Foxtable.GlobalProperties.Vars.Var("子表t").name & "} SET " & e.DataCol.Name & " = '" & SqlText(e.DataRow(e.DataCol.Name)) & "' WHERE " & Filter & ""
                 cmd1.ExecuteNonQuery()
             Case "数量"
-                Dim fil,cmdtext As String
+                Dim fil As String
                 fil = "" & Foxtable.GlobalProperties.Vars.Var("filter") & " And 地块名称='" & SqlText(e.DataRow("地块名称")) & "' and 房产名称='" & SqlText(e.DataRow("房产名称")) & "'"
                 Dim cm As New Foxtable.SQLCommand
                 For Each conn As Foxtable.Connection In Foxtable.GlobalProperties.Connections
