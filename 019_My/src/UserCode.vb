@@ -1,13 +1,5 @@
 Option Compare Text
-Imports System.Math
-Imports System.DateTime
-Imports System.Convert
 Imports Foxtable
-Imports System.Windows.Forms.Form
-Imports System.Data.DataRow
-Imports System.io
-Imports System.text.RegularExpressions
-Imports System.Data.OleDb
 
 '-----------------------------------------------------------------------------
 '命名为UserCode的模块，其中的过程将被视为自定义事件并加入到Foxtable的自定义代码列表中
