@@ -1,7 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports System
-Imports System.Data
 
 Public Module UserCode
 
