@@ -1,6 +1,5 @@
 Option Compare Text
 
-Imports System.Windows.Forms
 Imports Foxtable
 
 Public Module UserCode
