@@ -1,6 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports Foxtable.WinForm
 Imports Foxtable.GlobalProperties
 
 Partial Public Module UserCode

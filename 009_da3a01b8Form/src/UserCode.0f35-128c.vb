@@ -1,17 +1,5 @@
 Option Compare Text
-Imports System
-Imports System.Data
-Imports System.Math
 Imports Foxtable
-Imports System.Windows.Forms
-Imports Foxtable.WinForm
-Imports System.Drawing
-Imports System.Data.OleDb
-Imports System.Data.SqlClient
-Imports Microsoft.VisualBasic
-Imports System.Resources
-Imports System.Web
-Imports Foxtable.WinForm.Form
 
 Partial Public Module UserCode
 

@@ -1,8 +1,5 @@
 Option Compare Text
-Imports System
-Imports System.Drawing
 Imports System.Drawing.Color
-Imports System.Windows.Forms
 Imports Foxtable
 
 Partial Public Module UserCode

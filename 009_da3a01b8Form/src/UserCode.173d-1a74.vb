@@ -2,7 +2,6 @@ Option Compare Text
 
 Imports Foxtable
 Imports Foxtable.GlobalProperties
-Imports System.Reflection
 
 
 Partial Public Module UserCode

@@ -1,5 +1,4 @@
 Option Compare Text
-Imports System.Windows.Forms
 Imports Foxtable
 Imports Foxtable.GlobalProperties
 Partial Public Module UserCode

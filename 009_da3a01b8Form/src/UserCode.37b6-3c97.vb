@@ -1,6 +1,4 @@
 Option Compare Text
-Imports System.Drawing
-Imports System.Windows.Forms
 Imports Foxtable
 Imports Foxtable.GlobalProperties
 Imports Foxtable.Syscmd.Edit

@@ -1,6 +1,4 @@
 Option Compare Text
-Imports System
-Imports System.Windows.Forms
 Imports Foxtable
 Partial Public Module UserCode
 

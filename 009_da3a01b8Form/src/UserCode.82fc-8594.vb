@@ -1,15 +1,5 @@
 Option Compare Text
-Imports System
-Imports System.Data
-Imports System.Data.Odbc
-Imports System.Data.SqlClient
-Imports System.Math
-Imports System.Convert
-Imports System.Web
 Imports Foxtable
-Imports System.Net.Mail
-Imports System.Reflection
-Imports System.Data.OleDb
 
 
 Partial Public Module UserCode

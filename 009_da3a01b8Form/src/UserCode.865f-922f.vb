@@ -1,12 +1,8 @@
 Option Compare Text
 Option Explicit On
-Imports System
-Imports System.IO
-Imports System.Data
 Imports System.Math
 Imports Foxtable
 Imports C1.C1Preview
-Imports System.Drawing
 
 Partial Public Module UserCode
     Public Sub TextChanged_865f105d(ByVal e As Foxtable.ControlEventArgs)

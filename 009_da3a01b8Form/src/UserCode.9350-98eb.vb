@@ -1,10 +1,6 @@
 Option Compare Text
 
-Imports System.Data.SqlClient
-Imports System.Math
 Imports Foxtable
-Imports Foxtable.WinForm
-Imports System.Drawing.Imaging
 
 Partial Public Module UserCode
 

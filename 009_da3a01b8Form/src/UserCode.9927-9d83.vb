@@ -1,7 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports System.Windows.Forms
-Imports System.Collections.Generic
 Partial Public Module UserCode
     Public Sub Click_9927f7c8(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row

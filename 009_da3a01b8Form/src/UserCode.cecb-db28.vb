@@ -1,7 +1,4 @@
 Option Compare Text
-Imports System.Xml.XPath
-Imports System.Drawing.Drawing2D
-Imports System.Drawing.Imaging
 Imports Foxtable
 Imports Foxtable.GlobalProperties
 

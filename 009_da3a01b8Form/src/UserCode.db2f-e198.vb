@@ -1,6 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports C1.C1Preview
 
 Partial Public Module UserCode
 #Region "UserCode"

@@ -1,12 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports System
-Imports System.Data
-Imports System.Data.SqlClient
-Imports System.Data.Odbc
-Imports Microsoft.VisualBasic
-Imports System.Windows.Forms
-Imports Foxtable.WinForm
 Imports C1.C1Preview
 Partial Public Module UserCode
 

@@ -1,14 +1,6 @@
 Option Compare Text
 
-Imports System
-Imports System.IO
 Imports Foxtable
-Imports System.Web
-Imports System.Data
-Imports System.Data.SqlClient
-Imports System.Collections.Generic
-Imports System.Windows.Forms
-Imports System.Reflection
 
 Partial Public Module UserCode
 
