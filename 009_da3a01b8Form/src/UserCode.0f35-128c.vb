@@ -73,7 +73,6 @@ Partial Public Module UserCode
         Else
             filter = Vars("filter") & filter & "And 科目名称 like '%" & Replace(Vars("科目名称") & "", "'", "''") & "%'"
         End If
-        Dim p As String = Nothing
         For Each c As Foxtable.WinForm.Control In e.Form.Controls
             If TypeOf c Is Foxtable.WinForm.RadioButton Then
                 Dim rc As Foxtable.WinForm.RadioButton = CType(c, Foxtable.WinForm.RadioButton)

@@ -22,7 +22,7 @@ Partial Public Module UserCode
         If Vars("父表t").current Is Nothing Then Exit Sub '没有当前行则返回
 
         '检查非空
-        Dim h As Foxtable.Row = Vars("父表t").current, cc As Foxtable.Col
+        Dim cc As Foxtable.Col
         For Each r As Foxtable.Row In Vars("录入表").rows
             For Each cc In Vars("录入表").cols
                 ' A column is required only if it is visible and editable. The first empty cell

@@ -19,8 +19,6 @@ Partial Public Module UserCode
         Dim dt As Foxtable.DataTable, filler As Foxtable.Filler
         Dim cmd As New SQLCommand, fields As String
         Dim t As Table, c As Col, con As Connection
-        Dim T1 As Table
-        T1 = Tables(e.Form.Name + "_table1")
         DataTables("临时表").DeleteFor("")
         Vars.Var("录入表") = Tables(e.Form.Name + "_table1")
         Vars.Var("录入窗口") = e.Form.Name

@@ -55,7 +55,6 @@ Partial Public Module UserCode
             date_filter = Vars("filter") & date_filter & "And 科目名称 like '%" & Vars("科目名称") & "%'"
         End If
 
-        Dim vg As String = Nothing
         For Each c As Foxtable.WinForm.Control In e.Form.Controls()
             If TypeOf c Is Foxtable.WinForm.RadioButton Then
                 Dim r As Foxtable.WinForm.RadioButton = CType(c, Foxtable.WinForm.RadioButton)
@@ -114,7 +113,6 @@ Partial Public Module UserCode
             Exit Sub
         End If
 
-        Dim upt As Foxtable.Row = Vars("父表t").current
         For Each r As Row In Vars("录入表").rows
             For Each c As Col In Vars("录入表").cols
                 If c.Visible = True AndAlso r.isnull(c.Name) = True AndAlso c.AllowEdit = True Then

@@ -17,7 +17,6 @@ Partial Public Module UserCode
         Dim r As Row, c As Col, i, j, w, h As Integer
         Dim cr As RenderTable '表格对象
         Dim cr_title_This As RenderText
-        Dim cr_title_Com As RenderText
         Dim date_n As RenderTable
         Dim r_total As Row
 
@@ -27,7 +26,6 @@ Partial Public Module UserCode
 
         cr = New RenderTable()
         cr_title_This = New RenderText()
-        cr_title_Com = New RenderText
 
         doc.PageSetting.TopMargin = 35 '设置距纸上边距
         doc.PageSetting.BottomMargin = 160 '设置距纸下边距
