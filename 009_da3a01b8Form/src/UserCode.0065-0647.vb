@@ -187,25 +187,25 @@ Partial Public Module UserCode
 
     Public Sub AfterLoad_0430ff49(ByVal e As Foxtable.FormEventArgs)
         Dim dt As Foxtable.DataTable
-        Dim ComboCol As String = e.Form.Name
-        GlobalProperties.DataTables(ComboCol).LoadFilter = Vars.Var("filter")
-        GlobalProperties.DataTables(ComboCol).Load
+        Dim tbName As String = e.Form.Name
+        GlobalProperties.DataTables(tbName).LoadFilter = Vars.Var("filter")
+        GlobalProperties.DataTables(tbName).Load
         Dim treeview1 As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
-        dt = GlobalProperties.DataTables(ComboCol)
+        dt = GlobalProperties.DataTables(tbName)
         ' The tree is built from the column named like the form, split into levels on "\".
-        treeview1.CreateTree(ComboCol, ComboCol, "\")
+        treeview1.CreateTree(tbName, tbName, "\")
         '显示名称加入显示值
         For Each tn As Foxtable.WinForm.TreeNode In treeview1.AllNodes
             ' Each node whose full path matches a stored value keeps that value as its Name.
-            Dim r As Foxtable.DataRow = dt.Find("" & ComboCol & " = '" & tn.FullPath & "'")
+            Dim r As Foxtable.DataRow = dt.Find("" & tbName & " = '" & tn.FullPath & "'")
             If r IsNot Nothing Then
-                tn.Name = r.Item(ComboCol)
+                tn.Name = r.Item(tbName)
             End If
         Next
         '设置相同节点文本
         For Each tn As Foxtable.WinForm.TreeNode In treeview1.AllNodes
             ' Nodes are then labelled with the row's 标题 instead of the path segment.
-            Dim r As Foxtable.DataRow = dt.Find("" & ComboCol & "= '" & tn.Name & "'")
+            Dim r As Foxtable.DataRow = dt.Find("" & tbName & "= '" & tn.Name & "'")
             If r IsNot Nothing Then
                 tn.Text = r.Item("标题")
             End If
@@ -219,22 +219,22 @@ Partial Public Module UserCode
     Public Sub AfterLoad_0440b3cc(ByVal e As Foxtable.FormEventArgs)
         Dim dt As Foxtable.DataTable
         ' The first three characters of the form name are dropped to get the table name.
-        Dim ComboCol_1 As String = e.Form.Name.Remove(0,3)
-        GlobalProperties.DataTables(ComboCol_1).LoadFilter = Vars.Var("filter")
-        GlobalProperties.DataTables(ComboCol_1).Load
+        Dim tbName As String = e.Form.Name.Remove(0,3)
+        GlobalProperties.DataTables(tbName).LoadFilter = Vars.Var("filter")
+        GlobalProperties.DataTables(tbName).Load
         Dim treeview1 As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
-        dt = GlobalProperties.DataTables(ComboCol_1)
-        treeview1.CreateTree(ComboCol_1, ComboCol_1, "\")
+        dt = GlobalProperties.DataTables(tbName)
+        treeview1.CreateTree(tbName, tbName, "\")
         '显示名称加入显示值
         For Each tn As Foxtable.WinForm.TreeNode In treeview1.AllNodes
-            Dim r As Foxtable.DataRow = dt.Find("" & ComboCol_1 & " = '" & tn.FullPath & "'")
+            Dim r As Foxtable.DataRow = dt.Find("" & tbName & " = '" & tn.FullPath & "'")
             If r IsNot Nothing Then
-                tn.Name = r.Item(ComboCol_1)
+                tn.Name = r.Item(tbName)
             End If
         Next
         '设置相同节点文本
         For Each tn As Foxtable.WinForm.TreeNode In treeview1.AllNodes
-            Dim r As Foxtable.DataRow = dt.Find("" & ComboCol_1 & "= '" & tn.Name & "'")
+            Dim r As Foxtable.DataRow = dt.Find("" & tbName & "= '" & tn.Name & "'")
             If r IsNot Nothing Then
                 tn.Text = r.Item("标题")
             End If

@@ -164,9 +164,9 @@ Partial Public Module UserCode
             Exit Sub
         End If
 
-        Dim i As DialogResult
-        i = MessageBox.Show("确认是否删除?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-        If i = DialogResult.Yes Then
+        Dim result As DialogResult
+        result = MessageBox.Show("确认是否删除?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+        If result = DialogResult.Yes Then
             Dim tv1 As Foxtable.WinForm.TreeView = CType(e.Form.Controls("TreeView1"), Foxtable.WinForm.TreeView)
             Dim node1 As Foxtable.WinForm.TreeNode = tv1.SelectedNode
             If node1 Is Nothing Then

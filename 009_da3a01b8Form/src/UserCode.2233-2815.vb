@@ -258,8 +258,8 @@ Partial Public Module UserCode
                 .Filter = "业务员 Like " & str
             End If
         End With
-        Dim [Aggregate] As String '合计的字段1,字段2
-        [Aggregate] = "未开票_数量,未开票_金额" '合计的字段1,字段2
+        Dim totalCols As String '合计的字段1,字段2
+        totalCols = "未开票_数量,未开票_金额" '合计的字段1,字段2
         ' Cleared first so each keystroke does not stack another total row.
         t.SubtotalGroups.Clear()
         t.GroupAboveData = False  '分组的内容位于数据的下方
@@ -270,7 +270,7 @@ Partial Public Module UserCode
         sg.Aggregate = AggregateEnum.Sum
         ' Grouping on "*" gives a single grand total over all filtered rows.
         sg.GroupOn = "*"
-        sg.TotalOn = [Aggregate]
+        sg.TotalOn = totalCols
         sg.Caption = "合计"
         t.SubtotalGroups.Add(sg)
 

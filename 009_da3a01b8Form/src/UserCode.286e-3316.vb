@@ -196,16 +196,16 @@ Partial Public Module UserCode
         Dim b As New Foxtable.XLS.Book
         Dim s As Foxtable.XLS.Sheet = b.Sheets(0)
         t.CreateSheetHeader(s) ' 把分组栏+表头复制到Sheet中
-        ' row counts output columns. It grows only for visible columns, so hidden columns leave no
+        ' sheetCol counts output columns. It grows only for visible columns, so hidden columns leave no
         ' gap in the sheet.
-        Dim row As Integer = 0
+        Dim sheetCol As Integer = 0
         For c As Integer = 0 To t.Cols.Count - 1
             If t.Cols(c).Visible Then ' 只打印可见的列
                 For r As Integer = 0 To t.Rows.Count - 1
                     ' 为了考虑分组栏的情况，所以行号加上headerRows。
-                    s(r + headerRows, row).Value = t(r, c, False)
+                    s(r + headerRows, sheetCol).Value = t(r, c, False)
                 Next
-                row += 1
+                sheetCol += 1
             End If
         Next
         ' Every export writes to this same file, so the previous export is replaced.

@@ -9,15 +9,15 @@ Partial Public Module UserCode
     ''' <remarks></remarks>
     Public Sub Click_f7788cb6(ByVal e As Foxtable.ControlEventArgs)
         Dim ro, currowdb As Row
-        Dim tablename As Table
+        Dim t As Table
         Dim col As Col
 
         ' ro is the last row of the edit grid, which supplies 公司名称.
         ro = Vars("编辑表").Rows(Vars("编辑表").Rows.count - 1)
 
-        tablename = Tables("" & e.Form.Name & "_table1")
-        For Each currowdb In tablename.Rows
-            For Each col In tablename.Cols
+        t = Tables("" & e.Form.Name & "_table1")
+        For Each currowdb In t.Rows
+            For Each col In t.Cols
                 If col.IsBoolean = False Then
                     ' Removes every space from each non-boolean column in each row of the form's
                     ' _table1 table.
