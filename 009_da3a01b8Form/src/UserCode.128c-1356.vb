@@ -80,7 +80,7 @@ Partial Public Module UserCode
         '取字段唯一值
         Dim vs As List(Of String) = tb.GetUniqueValues("", e.Form.Name)
 
-        For Each risk As String In vs
+        For Each v As String In vs
             s = s + 1
         Next
         If tb.DataRows.Count <> s Then

@@ -9,10 +9,10 @@ Partial Public Module UserCode
 
 #Region "Click_139c0d4f"
     Public Sub Click_139c0d4f(ByVal e As Foxtable.ControlEventArgs)
-        Dim c As Table, a As SQLGroupTableBuilder, b As SQLCommand, cnn As Connection, cnn1 As Connection, dr As DataRow
+        Dim t As Table, a As SQLGroupTableBuilder, b As SQLCommand, cnn As Connection, cnn1 As Connection, dr As DataRow
         Dim da As DataTable, fil As Filler
         Dim sel As String, times As String
-        c = Tables(e.Form.Name & "_table1")
+        t = Tables(e.Form.Name & "_table1")
         If Vars.Var("日期") = Nothing Then
             MessageBox.Show("录入日期不能为空!")
             Exit Sub
@@ -51,7 +51,7 @@ Partial Public Module UserCode
         a.Totals.AddDef("发生日期", AggregateEnum.max, "发生日期")
         a.Build()
 
-        c.DataSource = DataTables("统计表1")
+        t.DataSource = DataTables("统计表1")
         DataTables("统计表1").DataCols.Add("状态", GetType(System.String))
         DataTables("统计表1").DataCols.Add("汇率", GetType(System.Double))
         b = New SQLCommand
@@ -62,7 +62,7 @@ Partial Public Module UserCode
         Next
         b.CommandText = "SELECT DISTINCT * From {数据库} where " & Vars.Var("filter") & " and 地块名称='" & Replace(Vars.Var("地块名称"), "'", "''") & "'"
         da = b.ExecuteReader
-        For Each dr1 As Row In c.Rows
+        For Each dr1 As Row In t.Rows
             If Vars.Var("子表dt").SourceType = 1 Then
                 dr = da.Find("房产名称='" & Replace(dr1("房产名称"), "'", "''") & "' and 发生日期='" & dr1("发生日期") & "'")
             ElseIf Vars.Var("子表dt").SourceType = 2 Then

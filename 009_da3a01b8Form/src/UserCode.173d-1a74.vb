@@ -10,7 +10,7 @@ Partial Public Module UserCode
     Public Sub Click_173db9af(ByVal e As Foxtable.ControlEventArgs)
         Dim strfilter3 As String
         Dim ft As Table
-        Dim SQlCrossregionBuilder As SQlCrossTableBuilder
+        Dim cb As SQlCrossTableBuilder
         Dim r As Foxtable.DataRow
         Dim c As DataCol
 
@@ -71,7 +71,7 @@ Partial Public Module UserCode
 
 
         ft = GlobalProperties.Tables(e.Form.Name & "_table1")
-        SQlCrossregionBuilder = New SQlCrossTableBuilder("统计表", "数据库")
+        cb = New SQlCrossTableBuilder("统计表", "数据库")
 
 
         ' ConnectionName is set only when 外部数据源 names an existing connection. Otherwise the
@@ -79,25 +79,25 @@ Partial Public Module UserCode
         For Each conn In GlobalProperties.Connections
             If Vars("外部数据源") = conn.Name Then
 
-                SQlCrossregionBuilder.ConnectionName = Vars("外部数据源")
+                cb.ConnectionName = Vars("外部数据源")
             End If
         Next
 
         ' The loop bound is inclusive, so 级数 = 2 adds three row groups, 房产名称0 to 房产名称2.
         For i = 0 To Vars("级数")
-            SQlCrossregionBuilder.HGroups.AddDef("房产名称" & i & "")
+            cb.HGroups.AddDef("房产名称" & i & "")
 
         Next
 
 
-        SQlCrossregionBuilder.VGroups.AddDef("地块名称")
+        cb.VGroups.AddDef("地块名称")
 
-        SQlCrossregionBuilder.Totals.AddDef("金额", False)
+        cb.Totals.AddDef("金额", False)
 
 
-        SQlCrossregionBuilder.Filter = "" & strfilter3 & " And 单据类型='销售收款'"
+        cb.Filter = "" & strfilter3 & " And 单据类型='销售收款'"
 
-        SQlCrossregionBuilder.Build()
+        cb.Build()
         ft.DataSource = GlobalProperties.DataTables("统计表")
         GlobalProperties.DataTables("统计表").AllowEdit = False
         ' 合计 is added after Build, so it sits after every column the builder made.
@@ -220,9 +220,9 @@ Partial Public Module UserCode
 
         r = Tables(e.Form.Name & "_table1").current
         If r Is Nothing Then Exit Sub
-        Dim stq As System.Windows.Forms.DialogResult
-        stq = MessageBox.Show("再次确认是否删除" & e.Form.Name & "--" & r.Item(e.Form.Name) & "!", "提示", MessageBoxButtons.YesNo)
-        If stq = DialogResult.Yes Then
+        Dim result As System.Windows.Forms.DialogResult
+        result = MessageBox.Show("再次确认是否删除" & e.Form.Name & "--" & r.Item(e.Form.Name) & "!", "提示", MessageBoxButtons.YesNo)
+        If result = DialogResult.Yes Then
             Tables(e.Form.Name & "_table1").current.Delete()
         End If
 
@@ -252,9 +252,9 @@ Partial Public Module UserCode
 
             Return
         End If
-        Dim stq As System.Windows.Forms.DialogResult
-        stq = MessageBox.Show("再次确认是否删除" & Vars("窗口名称") & "--" & r.Item(Vars("窗口名称")) & "!", "提示", MessageBoxButtons.YesNo)
-        If stq = DialogResult.Yes Then
+        Dim result As System.Windows.Forms.DialogResult
+        result = MessageBox.Show("再次确认是否删除" & Vars("窗口名称") & "--" & r.Item(Vars("窗口名称")) & "!", "提示", MessageBoxButtons.YesNo)
+        If result = DialogResult.Yes Then
             Vars("编辑表").current.Delete()
         End If
 

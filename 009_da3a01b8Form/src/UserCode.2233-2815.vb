@@ -57,9 +57,9 @@ Partial Public Module UserCode
             MessageBox.Show("没有选择单据")
         Else
             Dim r As Row = Vars.Var("父表t").Current
-            Dim dr As DialogResult
-            dr = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
-            If dr = DialogResult.Yes Then
+            Dim result As DialogResult
+            result = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
+            If result = DialogResult.Yes Then
                 With Vars.Var("子表dt")
                     .LoadFilter = "[单据编号] = '" & Replace(r("单据编号") & "", "'", "''") & "' and " & Vars.Var("filter") & ""
                     .Load()
@@ -94,21 +94,21 @@ Partial Public Module UserCode
             Dim o As New C1.C1Preview.RenderTable
             o.Style.GridLines.All = New C1.C1Preview.LineDef(Drawing.Color.Gray)
             o.CellStyle.Spacing.All = 1  '添加此语句间隔会变大
-            For cols As Integer = 0 To t.Cols.Count - 1
-                o.Cells(0, cols).Text = t.Cols(cols).Caption
+            For c As Integer = 0 To t.Cols.Count - 1
+                o.Cells(0, c).Text = t.Cols(c).Caption
                 ' Cell row is offset by one because row 0 holds the captions: on page 1, data row
                 ' 23 lands in cell row 4.
-                For rows As Integer = page * pagerows To Math.Min(t.Rows.Count - 1, (page + 1) * pagerows - 1)
+                For r As Integer = page * pagerows To Math.Min(t.Rows.Count - 1, (page + 1) * pagerows - 1)
                     ' Columns whose name contains 金额, 合计 or 累计 are right-aligned with two decimals
                     ' and thousands separators, e.g. 1234.5 prints as 1,234.50.
-                    If t.Cols(cols).Name Like "*金额*" OrElse t.Cols(cols).Name Like "*合计*" OrElse t.Cols(cols).Name Like "*累计*" Then
-                        o.Cells(rows - page * pagerows + 1, cols).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
-                        o.Cells(rows - page * pagerows + 1, cols).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
-                        o.Cells(rows - page * pagerows + 1, cols).Text = Format(t.Rows(rows)(cols), "#,##0.00")
+                    If t.Cols(c).Name Like "*金额*" OrElse t.Cols(c).Name Like "*合计*" OrElse t.Cols(c).Name Like "*累计*" Then
+                        o.Cells(r - page * pagerows + 1, c).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
+                        o.Cells(r - page * pagerows + 1, c).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
+                        o.Cells(r - page * pagerows + 1, c).Text = Format(t.Rows(r)(c), "#,##0.00")
                     Else
-                        o.Cells(rows - page * pagerows + 1, cols).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
-                        o.Cells(rows - page * pagerows + 1, cols).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
-                        o.Cells(rows - page * pagerows + 1, cols).Text = t.Rows(rows)(cols)
+                        o.Cells(r - page * pagerows + 1, c).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
+                        o.Cells(r - page * pagerows + 1, c).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
+                        o.Cells(r - page * pagerows + 1, c).Text = t.Rows(r)(c)
                     End If
                 Next
             Next
@@ -132,9 +132,9 @@ Partial Public Module UserCode
             Return
         End If
 
-        Dim dr As DialogResult
-        dr = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
-        If dr = DialogResult.Yes Then
+        Dim result As DialogResult
+        result = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
+        If result = DialogResult.Yes Then
             ' A document must keep at least one row; this is checked after confirmation.
             If Vars.Var("录入表").Rows.count = 1 Then
                 MessageBox.Show("本单据只有一行,不能删除本行")

@@ -141,9 +141,9 @@ Partial Public Module UserCode
         e.Form.Controls("发票").performclick()
         Dim t As Table = Tables("" & e.Form.Name & "_Table1")
 
-        Dim filed As Object
+        Dim fields As Object
 
-        filed = "合同编号,单位名称,项目名称,规格,业务员"
+        fields = "合同编号,单位名称,项目名称,规格,业务员"
 
         '创建统计表
         Dim tbuilder As New DataTableBuilder("统计")
@@ -168,23 +168,23 @@ Partial Public Module UserCode
         Dim cmd As New SQLCommand()
 
         cmd.ConnectionName = "erp"
-        cmd.CommandText = "SELECT " & filed & " From {数据库} where " & Vars("filter") & "  and 单据类型 like '%销售出库%' and 日期<='" & Vars("截止日期") & "'"
+        cmd.CommandText = "SELECT " & fields & " From {数据库} where " & Vars("filter") & "  and 单据类型 like '%销售出库%' and 日期<='" & Vars("截止日期") & "'"
 
 
         Dim dt As Foxtable.DataTable = cmd.ExecuteReader()
         Dim filler As New Filler
         filler.SourceTable = dt
-        filler.SourceCols = filed
+        filler.SourceCols = fields
         filler.DataTable = DataTables("统计")
-        filler.DataCols = filed
+        filler.DataCols = fields
         filler.Fill()
 
-        cmd.CommandText = "SELECT " & filed & " From {发票} where " & Vars("filter") & "  and 日期<='" & Vars("截止日期") & "'"
+        cmd.CommandText = "SELECT " & fields & " From {发票} where " & Vars("filter") & "  and 日期<='" & Vars("截止日期") & "'"
         dt = cmd.ExecuteReader()
         filler.SourceTable = dt
-        filler.SourceCols = filed
+        filler.SourceCols = fields
         filler.DataTable = DataTables("统计")
-        filler.DataCols = filed
+        filler.DataCols = fields
         filler.ExcludeExistValue = True
         filler.Fill()
 
@@ -219,11 +219,11 @@ Partial Public Module UserCode
 
         For Each c As Col In t.Cols
             If c.Name Like "*数量*" Or c.Name Like "*金额*" Then
-                filed = filed & "," & c.Name
+                fields = fields & "," & c.Name
             End If
         Next
 
-        filed = filed.Trim(",", "")
+        fields = fields.Trim(",", "")
         t.SubtotalGroups.Clear()
         t.GroupAboveData = False
         t.TreeVisible = False
@@ -233,7 +233,7 @@ Partial Public Module UserCode
 
         g.Aggregate = AggregateEnum.Sum
         g.GroupOn = "*"
-        g.TotalOn = filed
+        g.TotalOn = fields
         g.Caption = "总计"
         t.SubtotalGroups.Add(g)
 

@@ -122,13 +122,13 @@ Partial Public Module UserCode
                         cr.Style.TextAlignVert = AlignVertEnum.Center
 
 
-                        Dim k1 As String
+                        Dim caption As String
                         If c.Name Like "辅助*" Then
-                            k1 = c.Name.Remove(0, 2)
+                            caption = c.Name.Remove(0, 2)
                         Else
-                            k1 = c.Name
+                            caption = c.Name
                         End If
-                        cr.Cells(0, j).Text = k1
+                        cr.Cells(0, j).Text = caption
 
                         If c.IsNumeric Then
 

@@ -9,7 +9,7 @@ Partial Public Module UserCode
     ''' <remarks></remarks>
     Public Sub Click_f93e2d12(ByVal e As Foxtable.ControlEventArgs)
         Dim r, rzb As Row
-        Dim i As Col
+        Dim c As Col
         ' Year and month must both be chosen before anything is checked or saved.
         If Vars("年") = Nothing Then
             MessageBox.Show("选择年!")
@@ -25,12 +25,12 @@ Partial Public Module UserCode
         End If
         '非必选项
         For Each r In Vars("录入表")
-            For Each i In Vars("录入表").cols
+            For Each c In Vars("录入表").cols
                 ' Stops at the first empty cell that is visible and editable. Hidden or read-only
                 ' empty cells do not block saving.
-                If i.Visible And r.IsNull(i.Name) AndAlso i.AllowEdit Then
+                If c.Visible And r.IsNull(c.Name) AndAlso c.AllowEdit Then
 
-                    MessageBox.Show(i.Name & "为空")
+                    MessageBox.Show(c.Name & "为空")
                     Return
                 End If
             Next
