@@ -5,12 +5,10 @@ Imports Foxtable.GlobalProperties
 Partial Public Module UserCode
 
     Public Sub TimerTick_128c9d99(ByVal e As Foxtable.FormEventArgs)    '浮动窗口1计时器,窗口名称:编辑,计时器间隔:500, 毫秒
-        Dim objectName As String
-        objectName = e.Form.Name
 
         ' Remove(0, 3) drops the first three characters of the form name; a name shorter than
         ' three characters throws here.
-        Vars("编辑名称") = objectName.Remove(0, 3)
+        Vars("编辑名称") = e.Form.Name.Remove(0, 3)
 
         Vars("查询窗口") = e.Form.Name
 
@@ -95,8 +93,7 @@ Partial Public Module UserCode
 
         End If
 
-        Dim r As Foxtable.Row
-        r = Tables(e.Form.Name & "_table1").AddNew(num)
+        Tables(e.Form.Name & "_table1").AddNew(num)
 
 
     End Sub
