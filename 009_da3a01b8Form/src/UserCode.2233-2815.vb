@@ -307,7 +307,7 @@ Partial Public Module UserCode
 
         cb.Totals.AddDef("数量", False)
         cb.Totals.AddDef("金额", False)
-        ' fil must be a complete condition; dates up to and including 截止日期 are kept.
+        ' Vars("filter") must be a complete condition; dates up to and including 截止日期 are kept.
         cb.Filter = "" & Vars.Var("filter") & " And 日期<='" & Vars.Var("截止日期") & "'"
         cb.HorizontalTotal = True
         cb.VerticalTotal = True

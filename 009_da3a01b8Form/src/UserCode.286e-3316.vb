@@ -50,7 +50,7 @@ Partial Public Module UserCode
             End If
         Next
         fields = "存货代码,存货名称,规格型号,单位,规格,型号"
-        ' The where condition comes from fil exactly as stored, so it must already be a valid
+        ' The where condition is Vars("filter") exactly as stored, so it must already be a valid
         ' condition.
         cmd.CommandText = "Select * From {存货名称} where " & Vars.Var("filter") & ""
         dt = cmd.ExecuteReader()
