@@ -294,7 +294,7 @@ Partial Public Module UserCode
     '窗口/主窗口/帮助/链接文字Click
     Public Sub TopicLinkClick_36fd8f85(ByVal e As Foxtable.TopicLinkEventArgs)
         With DataTables("帮助")
-            .LoadFilter = "[帮助名称] ='" & CStr(e.Link.Text).Replace("'", "''") & "'"
+            .LoadFilter = "[帮助名称] ='" & e.Link.Text.Replace("'", "''") & "'"
             .Load()
         End With
     End Sub
