@@ -9,7 +9,7 @@ Partial Public Module UserCode
 
 #Region "Click_139c0d4f"
     Public Sub Click_139c0d4f(ByVal e As Foxtable.ControlEventArgs)
-        Dim t As Table, a As SQLGroupTableBuilder, b As SQLCommand, cnn As Connection, cnn1 As Connection, dr As DataRow
+        Dim t As Table, gb As SQLGroupTableBuilder, cmd As SQLCommand, cnn As Connection, cnn1 As Connection, dr As DataRow
         Dim da As DataTable, fil As Filler
         Dim sel As String, times As String
         t = Tables(e.Form.Name & "_table1")
@@ -36,32 +36,32 @@ Partial Public Module UserCode
                 Exit Sub
             End If
         End If
-        a = New SQLGroupTableBuilder("统计表1", Vars.Var("子表dt").name)
+        gb = New SQLGroupTableBuilder("统计表1", Vars.Var("子表dt").name)
         For Each cnn In Connections
             If Vars.Var("外部数据源") = cnn.Name Then
-                a.ConnectionName = Vars.Var("外部数据源")
+                gb.ConnectionName = Vars.Var("外部数据源")
             End If
         Next
-        a.Filter = "" & Vars.Var("filter") & " And 地块名称='" & Replace(Vars.Var("地块名称"), "'", "''") & "' And 房产名称 not Like '%地下室%'"
-        a.Groups.AddDef("地块名称")
-        a.Groups.AddDef("房产名称")
-        a.Groups.AddDef("房产状态")
-        a.Groups.AddDef("计量单位")
-        a.Groups.AddDef("数量")
-        a.Totals.AddDef("发生日期", AggregateEnum.max, "发生日期")
-        a.Build()
+        gb.Filter = "" & Vars.Var("filter") & " And 地块名称='" & Replace(Vars.Var("地块名称"), "'", "''") & "' And 房产名称 not Like '%地下室%'"
+        gb.Groups.AddDef("地块名称")
+        gb.Groups.AddDef("房产名称")
+        gb.Groups.AddDef("房产状态")
+        gb.Groups.AddDef("计量单位")
+        gb.Groups.AddDef("数量")
+        gb.Totals.AddDef("发生日期", AggregateEnum.max, "发生日期")
+        gb.Build()
 
         t.DataSource = DataTables("统计表1")
         DataTables("统计表1").DataCols.Add("状态", GetType(System.String))
         DataTables("统计表1").DataCols.Add("汇率", GetType(System.Double))
-        b = New SQLCommand
+        cmd = New SQLCommand
         For Each cnn1 In Connections
             If Vars.Var("外部数据源") = cnn1.Name Then
-                b.ConnectionName = Vars.Var("外部数据源")
+                cmd.ConnectionName = Vars.Var("外部数据源")
             End If
         Next
-        b.CommandText = "SELECT DISTINCT * From {数据库} where " & Vars.Var("filter") & " and 地块名称='" & Replace(Vars.Var("地块名称"), "'", "''") & "'"
-        da = b.ExecuteReader
+        cmd.CommandText = "SELECT DISTINCT * From {数据库} where " & Vars.Var("filter") & " and 地块名称='" & Replace(Vars.Var("地块名称"), "'", "''") & "'"
+        da = cmd.ExecuteReader
         For Each dr1 As Row In t.Rows
             If Vars.Var("子表dt").SourceType = 1 Then
                 dr = da.Find("房产名称='" & Replace(dr1("房产名称"), "'", "''") & "' and 发生日期='" & dr1("发生日期") & "'")
@@ -94,8 +94,8 @@ Partial Public Module UserCode
 
         times = Year(dr("录入日期")) & CStr(Month(dr("录入日期"))).PadLeft(2, "0"c)
         dr("录入年月") = times
-        b.CommandText = "Select Max(单据序号) From {" & Vars.Var("父表t").name & "} Where 单据类型 = '" & dr("单据类型") & "' And " & Vars.Var("filter") & " And 录入年月='" & times & "'"
-        sel = b.ExecuteScalar()
+        cmd.CommandText = "Select Max(单据序号) From {" & Vars.Var("父表t").name & "} Where 单据类型 = '" & dr("单据类型") & "' And " & Vars.Var("filter") & " And 录入年月='" & times & "'"
+        sel = cmd.ExecuteScalar()
         If sel = 0 Then
             dr("单据序号") = times & "00001"
         Else

@@ -8,7 +8,7 @@ Partial Public Module UserCode
     ''' <remarks></remarks>
     Public Sub Click_f4dd5ffa(ByVal e As Foxtable.ControlEventArgs)
 
-        Dim c, w, h As Integer
+        Dim c, col, row As Integer
         Dim myt As Table = Vars("录入表")
         ' Data rows are written below the header rows that CreateSheetHeader fills.
         Dim hc As Integer = myt.HeaderRows
@@ -21,13 +21,13 @@ Partial Public Module UserCode
         myt.CreateSheetHeader(s, 0, 0, True) '实际上可以省略第二、第三个参数，默认即从工作表左上角单元格开始创建。
 
         '循环所有列
-        For w = 0 To myt.Cols.Count - 1
+        For col = 0 To myt.Cols.Count - 1
             '仅当当前列可见时才输出
-            If myt.Cols(w).Visible = True Then
+            If myt.Cols(col).Visible = True Then
                 '循环所有数据行
-                For h = 0 To myt.Rows.Count(True) - 1
+                For row = 0 To myt.Rows.Count(True) - 1
                     '写入一个单元格的值
-                    s(h + hc, c).Value = myt(h, w, True)
+                    s(row + hc, c).Value = myt(row, col, True)
                 Next
                 ' c counts only visible columns, so hidden columns leave no gap in the sheet.
                 c = c + 1
