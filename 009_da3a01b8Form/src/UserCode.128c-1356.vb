@@ -5,12 +5,10 @@ Imports Foxtable.GlobalProperties
 Partial Public Module UserCode
 
     Public Sub TimerTick_128c9d99(ByVal e As Foxtable.FormEventArgs)    '浮动窗口1计时器,窗口名称:编辑,计时器间隔:500, 毫秒
-        Dim objectName As String
-        objectName = e.Form.Name
 
         ' Remove(0, 3) drops the first three characters of the form name; a name shorter than
         ' three characters throws here.
-        Vars("编辑名称") = objectName.Remove(0, 3)
+        Vars("编辑名称") = e.Form.Name.Remove(0, 3)
 
         Vars("查询窗口") = e.Form.Name
 
@@ -22,7 +20,7 @@ Partial Public Module UserCode
         If Vars("父表t").current Is Nothing Then Exit Sub '没有当前行则返回
 
         '检查非空
-        Dim h As Foxtable.Row = Vars("父表t").current, cc As Foxtable.Col
+        Dim cc As Foxtable.Col
         For Each r As Foxtable.Row In Vars("录入表").rows
             For Each cc In Vars("录入表").cols
                 ' A column is required only if it is visible and editable. The first empty cell
@@ -80,7 +78,7 @@ Partial Public Module UserCode
         '取字段唯一值
         Dim vs As List(Of String) = tb.GetUniqueValues("", e.Form.Name)
 
-        For Each risk As String In vs
+        For Each v As String In vs
             s = s + 1
         Next
         If tb.DataRows.Count <> s Then
@@ -95,8 +93,7 @@ Partial Public Module UserCode
 
         End If
 
-        Dim r As Foxtable.Row
-        r = Tables(e.Form.Name & "_table1").AddNew(num)
+        Tables(e.Form.Name & "_table1").AddNew(num)
 
 
     End Sub

@@ -19,8 +19,6 @@ Partial Public Module UserCode
         Dim dt As Foxtable.DataTable, filler As Foxtable.Filler
         Dim cmd As New SQLCommand, fields As String
         Dim t As Table, c As Col, con As Connection
-        Dim T1 As Table
-        T1 = Tables(e.Form.Name + "_table1")
         DataTables("临时表").DeleteFor("")
         Vars.Var("录入表") = Tables(e.Form.Name + "_table1")
         Vars.Var("录入窗口") = e.Form.Name
@@ -52,7 +50,7 @@ Partial Public Module UserCode
             End If
         Next
         fields = "存货代码,存货名称,规格型号,单位,规格,型号"
-        ' The where condition comes from fil exactly as stored, so it must already be a valid
+        ' The where condition is Vars("filter") exactly as stored, so it must already be a valid
         ' condition.
         cmd.CommandText = "Select * From {存货名称} where " & Vars.Var("filter") & ""
         dt = cmd.ExecuteReader()
@@ -198,16 +196,16 @@ Partial Public Module UserCode
         Dim b As New Foxtable.XLS.Book
         Dim s As Foxtable.XLS.Sheet = b.Sheets(0)
         t.CreateSheetHeader(s) ' 把分组栏+表头复制到Sheet中
-        ' row counts output columns. It grows only for visible columns, so hidden columns leave no
+        ' sheetCol counts output columns. It grows only for visible columns, so hidden columns leave no
         ' gap in the sheet.
-        Dim row As Integer = 0
+        Dim sheetCol As Integer = 0
         For c As Integer = 0 To t.Cols.Count - 1
             If t.Cols(c).Visible Then ' 只打印可见的列
                 For r As Integer = 0 To t.Rows.Count - 1
                     ' 为了考虑分组栏的情况，所以行号加上headerRows。
-                    s(r + headerRows, row).Value = t(r, c, False)
+                    s(r + headerRows, sheetCol).Value = t(r, c, False)
                 Next
-                row += 1
+                sheetCol += 1
             End If
         Next
         ' Every export writes to this same file, so the previous export is replaced.

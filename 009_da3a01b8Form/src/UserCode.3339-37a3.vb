@@ -54,7 +54,6 @@ Partial Public Module UserCode
             date_filter = Vars("filter") & date_filter & "And 科目名称 like '%" & Vars("科目名称") & "%'"
         End If
 
-        Dim vg As String = Nothing
         For Each c As Foxtable.WinForm.Control In e.Form.Controls()
             If TypeOf c Is Foxtable.WinForm.RadioButton Then
                 Dim r As Foxtable.WinForm.RadioButton = CType(c, Foxtable.WinForm.RadioButton)
@@ -113,7 +112,6 @@ Partial Public Module UserCode
             Exit Sub
         End If
 
-        Dim upt As Foxtable.Row = Vars("父表t").current
         For Each r As Row In Vars("录入表").rows
             For Each c As Col In Vars("录入表").cols
                 If c.Visible = True AndAlso r.isnull(c.Name) = True AndAlso c.AllowEdit = True Then
@@ -142,9 +140,9 @@ Partial Public Module UserCode
         e.Form.Controls("发票").performclick()
         Dim t As Table = Tables("" & e.Form.Name & "_Table1")
 
-        Dim filed As Object
+        Dim fields As Object
 
-        filed = "合同编号,单位名称,项目名称,规格,业务员"
+        fields = "合同编号,单位名称,项目名称,规格,业务员"
 
         '创建统计表
         Dim tbuilder As New DataTableBuilder("统计")
@@ -169,23 +167,23 @@ Partial Public Module UserCode
         Dim cmd As New SQLCommand()
 
         cmd.ConnectionName = "erp"
-        cmd.CommandText = "SELECT " & filed & " From {数据库} where " & Vars("filter") & "  and 单据类型 like '%销售出库%' and 日期<='" & Vars("截止日期") & "'"
+        cmd.CommandText = "SELECT " & fields & " From {数据库} where " & Vars("filter") & "  and 单据类型 like '%销售出库%' and 日期<='" & Vars("截止日期") & "'"
 
 
         Dim dt As Foxtable.DataTable = cmd.ExecuteReader()
         Dim filler As New Filler
         filler.SourceTable = dt
-        filler.SourceCols = filed
+        filler.SourceCols = fields
         filler.DataTable = DataTables("统计")
-        filler.DataCols = filed
+        filler.DataCols = fields
         filler.Fill()
 
-        cmd.CommandText = "SELECT " & filed & " From {发票} where " & Vars("filter") & "  and 日期<='" & Vars("截止日期") & "'"
+        cmd.CommandText = "SELECT " & fields & " From {发票} where " & Vars("filter") & "  and 日期<='" & Vars("截止日期") & "'"
         dt = cmd.ExecuteReader()
         filler.SourceTable = dt
-        filler.SourceCols = filed
+        filler.SourceCols = fields
         filler.DataTable = DataTables("统计")
-        filler.DataCols = filed
+        filler.DataCols = fields
         filler.ExcludeExistValue = True
         filler.Fill()
 
@@ -220,11 +218,11 @@ Partial Public Module UserCode
 
         For Each c As Col In t.Cols
             If c.Name Like "*数量*" Or c.Name Like "*金额*" Then
-                filed = filed & "," & c.Name
+                fields = fields & "," & c.Name
             End If
         Next
 
-        filed = filed.Trim(",", "")
+        fields = fields.Trim(",", "")
         t.SubtotalGroups.Clear()
         t.GroupAboveData = False
         t.TreeVisible = False
@@ -234,7 +232,7 @@ Partial Public Module UserCode
 
         g.Aggregate = AggregateEnum.Sum
         g.GroupOn = "*"
-        g.TotalOn = filed
+        g.TotalOn = fields
         g.Caption = "总计"
         t.SubtotalGroups.Add(g)
 
@@ -295,7 +293,7 @@ Partial Public Module UserCode
     '窗口/主窗口/帮助/链接文字Click
     Public Sub TopicLinkClick_36fd8f85(ByVal e As Foxtable.TopicLinkEventArgs)
         With DataTables("帮助")
-            .LoadFilter = "[帮助名称] ='" & CStr(e.Link.Text).Replace("'", "''") & "'"
+            .LoadFilter = "[帮助名称] ='" & e.Link.Text.Replace("'", "''") & "'"
             .Load()
         End With
     End Sub

@@ -17,7 +17,6 @@ Partial Public Module UserCode
         Dim r As Row, c As Col, i, j, w, h As Integer
         Dim cr As RenderTable '表格对象
         Dim cr_title_This As RenderText
-        Dim cr_title_Com As RenderText
         Dim date_n As RenderTable
         Dim r_total As Row
 
@@ -27,7 +26,6 @@ Partial Public Module UserCode
 
         cr = New RenderTable()
         cr_title_This = New RenderText()
-        cr_title_Com = New RenderText
 
         doc.PageSetting.TopMargin = 35 '设置距纸上边距
         doc.PageSetting.BottomMargin = 160 '设置距纸下边距
@@ -124,13 +122,13 @@ Partial Public Module UserCode
                         cr.Style.TextAlignVert = AlignVertEnum.Center
 
 
-                        Dim k1 As String
+                        Dim caption As String
                         If c.Name Like "辅助*" Then
-                            k1 = c.Name.Remove(0, 2)
+                            caption = c.Name.Remove(0, 2)
                         Else
-                            k1 = c.Name
+                            caption = c.Name
                         End If
-                        cr.Cells(0, j).Text = k1
+                        cr.Cells(0, j).Text = caption
 
                         If c.IsNumeric Then
 
