@@ -17,9 +17,9 @@ Partial Public Module UserCode
     End Sub
     Public Sub Click_392587f5(ByVal e As Foxtable.ControlEventArgs)
         '删除
-        Dim fields As String = e.Form.Name '获取表的物理名称
+        Dim tableName As String = e.Form.Name '获取表的物理名称
         Dim t, Cnt As Integer
-        Dim Current As Row = (CType(Tables(fields), Table)).Current '获取当前行
+        Dim Current As Row = Tables(tableName).Current '获取当前行
         ' Nothing is deleted while no node is chosen in the tree (an empty tree has none).
         If e.Form.Controls("TreeView1").SelectedNode Is Nothing Then Exit Sub
         Dim sql As New SQLCommand
@@ -29,7 +29,7 @@ Partial Public Module UserCode
                 sql.ConnectionName = CStr(Vars("外部数据源"))
             End If
         Next
-        sql.CommandText = "SELECT COUNT(*) FROM {数据库} WHERE " & Vars("filter") & " and " & fields & "='" & Replace(Current.Item(fields) & "", "'", "''") & "'"
+        sql.CommandText = "SELECT COUNT(*) FROM {数据库} WHERE " & Vars("filter") & " and " & tableName & "='" & Replace(Current.Item(tableName) & "", "'", "''") & "'"
         t = sql.ExecuteScalar()
         If t <> 0 Then
             MessageBox.Show("已使用,不能删除!")
@@ -38,7 +38,7 @@ Partial Public Module UserCode
 
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim currentnode As Foxtable.WinForm.TreeNode = tr.SelectedNode
-        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " = '" & currentnode.FullPath & "' or " & fields & " like '" & currentnode.FullPath & "\*'")
+        Cnt = Tables(tableName).Compute("count(公司名称)", "" & tableName & " = '" & currentnode.FullPath & "' or " & tableName & " like '" & currentnode.FullPath & "\*'")
         If Cnt > 1 Then
             MessageBox.Show("有下级名称,不能删除!")
             Exit Sub
@@ -192,13 +192,13 @@ Partial Public Module UserCode
 
     End Sub
     Public Sub Click_3bf31937(ByVal e As Foxtable.ControlEventArgs)
-        Dim fields As String '获取表的物理名称
+        Dim tableName As String '获取表的物理名称
         Dim Cnt As Integer
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim currentnode As Foxtable.WinForm.TreeNode = tr.SelectedNode
         If currentnode Is Nothing Then Exit Sub
-        fields = e.Form.Name
-        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " = '" & currentnode.FullPath & "' or " & fields & " like '" & currentnode.FullPath & "\*'")
+        tableName = e.Form.Name
+        Cnt = Tables(tableName).Compute("count(公司名称)", "" & tableName & " = '" & currentnode.FullPath & "' or " & tableName & " like '" & currentnode.FullPath & "\*'")
         If Cnt > 1 Then
             MessageBox.Show("有下级名称,不能重命名!")
             Exit Sub
