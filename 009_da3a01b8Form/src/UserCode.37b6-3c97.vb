@@ -65,9 +65,9 @@ Partial Public Module UserCode
             .LoadFilter = "[公司名称] = '" & Replace(e.Form.Controls("公司名称").text & "", "'", "''") & "'"
             .Load()
         End With
-        Dim lit As Foxtable.WinForm.ListBox = e.Form.Controls("ListBox1")
-        If lit.Items.Count > 0 Then
-            lit.SelectedIndex = 0
+        Dim lst As Foxtable.WinForm.ListBox = e.Form.Controls("ListBox1")
+        If lst.Items.Count > 0 Then
+            lst.SelectedIndex = 0
         End If
     End Sub
     Public Sub Click_3a100c9a(ByVal e As Foxtable.ControlEventArgs)
@@ -84,11 +84,11 @@ Partial Public Module UserCode
     Public Sub Click_3a5e0177(ByVal e As Foxtable.ControlEventArgs)
         DataTables("表结构").DeleteFor()
         Dim ro As Foxtable.Row
-        For Each e1 As Foxtable.DataTable In DataTables
-            If e1.Name = "表结构" Then Continue For
-            For Each d As Foxtable.DataCol In e1.DataCols
+        For Each dt As Foxtable.DataTable In DataTables
+            If dt.Name = "表结构" Then Continue For
+            For Each d As Foxtable.DataCol In dt.DataCols
                 ro = Tables("表结构").AddNew()
-                ro("表名称") = e1.Name
+                ro("表名称") = dt.Name
                 ro("列名称") = d.Name
                 ro("列类型") = d.DataType.Name
                 ro("列长度") = d.MaxLength
