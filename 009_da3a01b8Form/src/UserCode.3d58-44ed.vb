@@ -88,17 +88,17 @@ Partial Module UserCode
     Public Sub Click_3d7a8de8(ByVal e As Foxtable.ControlEventArgs)
 
         '删除按钮代码
-        Dim rtb As Foxtable.Row
-        rtb = Vars("编辑表").current
-        If rtb Is Nothing Then Exit Sub
-        Dim str4 As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
-        If str4 = DialogResult.No Then
+        Dim r As Foxtable.Row
+        r = Vars("编辑表").current
+        If r Is Nothing Then Exit Sub
+        Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
+        If result = DialogResult.No Then
             Exit Sub
         End If
-        If rtb.Locked = True Then
+        If r.Locked = True Then
             MessageBox.Show("该单位性质已使用,不能删除!")
         Else
-            rtb.Delete()
+            r.Delete()
         End If
 
     End Sub
