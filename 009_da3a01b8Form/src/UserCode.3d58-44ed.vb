@@ -195,8 +195,6 @@ Partial Module UserCode
             Exit Sub
         End If
 
-        Dim td As Foxtable.Row
-        td = Vars("父表t").current
         Dim r As Foxtable.Row
         Dim column As Foxtable.Col
         For Each r In Vars("录入表").rows
