@@ -161,9 +161,9 @@ Partial Module UserCode
 
         Dim r1 As Foxtable.Row
         For Each r1 In Vars("录入表")
-            For Each col3 As Foxtable.Col In Vars("录入表").cols
-                If col3.Visible And r1.IsNull(col3.Name) AndAlso col3.AllowEdit Then
-                    MessageBox.Show(col3.Name & "为空")
+            For Each column As Foxtable.Col In Vars("录入表").cols
+                If column.Visible And r1.IsNull(column.Name) AndAlso column.AllowEdit Then
+                    MessageBox.Show(column.Name & "为空")
                     Exit Sub
                 End If
             Next
@@ -229,9 +229,9 @@ Partial Module UserCode
 
         Dim r1 As Foxtable.Row
         For Each r1 In Vars("录入表")
-            For Each col3 As Foxtable.Col In Vars("录入表").cols
-                If col3.Visible And r1.IsNull(col3.Name) AndAlso col3.AllowEdit Then
-                    MessageBox.Show(col3.Name & "为空")
+            For Each column As Foxtable.Col In Vars("录入表").cols
+                If column.Visible And r1.IsNull(column.Name) AndAlso column.AllowEdit Then
+                    MessageBox.Show(column.Name & "为空")
                     Exit Sub
                 End If
             Next
