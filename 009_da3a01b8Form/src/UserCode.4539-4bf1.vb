@@ -91,7 +91,7 @@ Partial Public Module UserCode
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Public Sub Click_48a7dea5(ByVal e As Foxtable.ControlEventArgs)
-        Dim filter As Foxtable.SQlCrossTableBuilder
+        Dim cb As Foxtable.SqlCrossTableBuilder
 
         Dim DateFilter As String
 
@@ -137,12 +137,12 @@ Partial Public Module UserCode
         Else
             Dim tb As Table = Tables("" & e.Form.Name & "_table1")
 
-            filter = New Foxtable.SqlCrossTableBuilder("统计表1", "数据库")
+            cb = New Foxtable.SqlCrossTableBuilder("统计表1", "数据库")
             For Each conn As Foxtable.Connection In Foxtable.GlobalProperties.Connections
                 ' The connection is set only when the stored name matches an existing connection;
                 ' otherwise the builder keeps its default source.
                 If Vars.var("外部数据源") = conn.Name Then
-                    filter.ConnectionName = Vars.var("外部数据源")
+                    cb.ConnectionName = Vars.var("外部数据源")
                 End If
             Next
 
@@ -151,14 +151,14 @@ Partial Public Module UserCode
             ' Inclusive bound, so 级数 + 1 row groups are added, one per account level starting at
             ' 0.
             For a = 0 To Vars.var("级数")
-                filter.HGroups.AddDef("科目名称" & a & "")
+                cb.HGroups.AddDef("科目名称" & a & "")
             Next
 
-            filter.VGroups.AddDef("" & jindu & "")
-            filter.Totals.AddDef("金额")
+            cb.VGroups.AddDef("" & jindu & "")
+            cb.Totals.AddDef("金额")
             ' Only forecast revenue, forecast cost and forecast area records enter the cross-tab.
-            filter.Filter = "" & DateFilter & " And 地块名称='" & CStr(Vars.var("地块名称") & "").Replace("'", "''") & "' and (业务性质='销售收入预测' or 业务性质='开发成本预测' or 业务性质='销售面积预测')"
-            filter.Build()
+            cb.Filter = "" & DateFilter & " And 地块名称='" & CStr(Vars.var("地块名称") & "").Replace("'", "''") & "' and (业务性质='销售收入预测' or 业务性质='开发成本预测' or 业务性质='销售面积预测')"
+            cb.Build()
 
             '指定数据源来绑定表格
             tb.DataSource = Datatables("统计表1")
