@@ -166,18 +166,18 @@ Partial Public Module UserCode
             Foxtable.GlobalProperties.DataTables("统计表1").AllowEdit = False
 
             Foxtable.GlobalProperties.DataTables("统计表1").DataCols.Add("合计", GetType(Double))
-            Dim dtREAL As Foxtable.DataRow
-            For Each dtREAL In Foxtable.GlobalProperties.DataTables("统计表1").DataRows
+            Dim dr As Foxtable.DataRow
+            For Each dr In Foxtable.GlobalProperties.DataTables("统计表1").DataRows
                 '累计求合
-                For Each dcREAL As Foxtable.DataCol In Foxtable.GlobalProperties.DataTables("统计表1").DataCols
-                    If dcREAL.IsNumeric Then
+                For Each dc As Foxtable.DataCol In Foxtable.GlobalProperties.DataTables("统计表1").DataCols
+                    If dc.IsNumeric Then
                         ' Every numeric column of the row is added into 合计, including 合计 itself at
                         ' whatever value it holds when the loop reaches it; the sum is then halved
                         ' on the next step.
-                        dtREAL("合计") = dtREAL(dcREAL.Name) + dtREAL("合计")
+                        dr("合计") = dr(dc.Name) + dr("合计")
                     End If
                 Next
-                dtREAL("合计") = dtREAL("合计") / 2
+                dr("合计") = dr("合计") / 2
             Next
 
 
