@@ -74,13 +74,13 @@ Partial Public Module UserCode
         '可以使用Sender参数(按钮对象)获取触发事件的对象
         '可以使用GetValue函数获取控件的值
         '可以使用SetValue过程设置控件的值
-        Dim dt As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
+        Dim t As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
         If e.Form.Controls("辅助核算").checked = True Then
-            dt.Cols("辅助单位").Visible = True
-            dt.Cols("辅助数量").Visible = True
+            t.Cols("辅助单位").Visible = True
+            t.Cols("辅助数量").Visible = True
         Else
-            dt.Cols("辅助单位").Visible = False
-            dt.Cols("辅助数量").Visible = False
+            t.Cols("辅助单位").Visible = False
+            t.Cols("辅助数量").Visible = False
         End If
 
     End Sub
@@ -244,13 +244,13 @@ Partial Public Module UserCode
         '可以使用Sender参数(按钮对象)获取触发事件的对象
         '可以使用GetValue函数获取控件的值
         '可以使用SetValue过程设置控件的值
-        Dim dt As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
+        Dim t As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
         If e.Form.Controls("辅助核算").checked = True Then
-            dt.Cols("辅助单位").Visible = True
-            dt.Cols("辅助数量").Visible = True
+            t.Cols("辅助单位").Visible = True
+            t.Cols("辅助数量").Visible = True
         Else
-            dt.Cols("辅助单位").Visible = False
-            dt.Cols("辅助数量").Visible = False
+            t.Cols("辅助单位").Visible = False
+            t.Cols("辅助数量").Visible = False
         End If
     End Sub
     ''' <summary>
