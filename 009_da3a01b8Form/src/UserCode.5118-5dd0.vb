@@ -195,12 +195,10 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_5554923e(ByVal e As ControlEventArgs)
-        Dim c As Object = Vars("编辑表")
 
         Vars("编辑表").AddNew()
         Dim r As Row = Tables("用户管理").AddNew()
         r("用户姓名") = "管理员"
-        c = Nothing
     End Sub
 
     Public Sub Click_5619928d(ByVal e As ControlEventArgs)
