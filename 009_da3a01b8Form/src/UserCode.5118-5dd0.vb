@@ -224,7 +224,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_573914b4(ByVal e As ControlEventArgs)
-        Dim r As DialogResult
+        Dim result As DialogResult
         Dim row As Row
         If Vars("父表t").Current Is Nothing Then
             MessageBox.Show("没有选择单据")
@@ -232,8 +232,8 @@ Partial Public Module UserCode
         End If
 
         row = Vars("父表t").Current
-        r = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
-        If r = DialogResult.Yes Then
+        result = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
+        If result = DialogResult.Yes Then
             With Vars("子表dt")
                 ' The child lines are loaded first so that DeleteFor finds every line of this
                 ' document, not just those already in memory.
