@@ -210,16 +210,16 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_57251bb7(ByVal e As ControlEventArgs)
-        Dim Ftlb As String = e.Form.Controls("TextBox1").Text
+        Dim str As String = e.Form.Controls("TextBox1").Text
         Dim stable As Table
         stable = Vars("编辑表")
-        If Ftlb = "" Then
+        If str = "" Then
             stable.Filter = ""
         Else
             ' Quotes are doubled so typed text cannot end the literal, and the * wildcards match
             ' the text anywhere; the column filtered is the one named like the form.
-            Ftlb = "'*" & Ftlb.Replace("'", "''") & "*'"
-            stable.Filter = "" & e.Form.Name & " Like " & Ftlb
+            str = "'*" & str.Replace("'", "''") & "*'"
+            stable.Filter = "" & e.Form.Name & " Like " & str
         End If
     End Sub
 
