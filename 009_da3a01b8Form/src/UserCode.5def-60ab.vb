@@ -68,14 +68,14 @@ Partial Module UserCode
         GlobalProperties.DataTables(sub_table).LoadFilter = vars("filter")
         GlobalProperties.DataTables(sub_table).Load(True)
 
-        Dim t As WinForm.TreeView = CType(e.Form.Controls("TreeView1"), WinForm.TreeView)
+        Dim tree As WinForm.TreeView = CType(e.Form.Controls("TreeView1"), WinForm.TreeView)
         dtable = GlobalProperties.DataTables(sub_table)
         ' Tree levels come from the column's values split at "\", so a node's FullPath equals the
         ' stored value of its row.
-        t.CreateTree(sub_table, sub_table, "\", "", "")
+        tree.CreateTree(sub_table, sub_table, "\", "", "")
 
         Dim row As Foxtable.DataRow
-        For Each nd As WinForm.TreeNode In t.AllNodes
+        For Each nd As WinForm.TreeNode In tree.AllNodes
             row = dtable.Find("" & sub_table & " = '" & nd.FullPath & "'", "", 0)
             If Not row Is Nothing Then
                 ' Nodes whose full path is not stored in any row keep their default Name.
@@ -84,7 +84,7 @@ Partial Module UserCode
         Next
 
         Dim row1 As Foxtable.DataRow
-        For Each nd As WinForm.TreeNode In t.AllNodes
+        For Each nd As WinForm.TreeNode In tree.AllNodes
             ' Looks up the row again by the Name set above to show its 标题 as the node text.
             row1 = dtable.Find("" & sub_table & "= '" & CType(nd, CustomTreeNodeProperty).Name & "'", "", 0)
             If Not row1 Is Nothing Then
