@@ -79,16 +79,16 @@ Partial Module UserCode
             row = dtable.Find("" & sub_table & " = '" & nd.FullPath & "'", "", 0)
             If Not row Is Nothing Then
                 ' Nodes whose full path is not stored in any row keep their default Name.
-                CType(nd, CustomTreeNodeProperty).Name = row(sub_table)
+                nd.Name = row(sub_table)
             End If
         Next
 
         Dim row1 As Foxtable.DataRow
         For Each nd As WinForm.TreeNode In tree.AllNodes
             ' Looks up the row again by the Name set above to show its 标题 as the node text.
-            row1 = dtable.Find("" & sub_table & "= '" & CType(nd, CustomTreeNodeProperty).Name & "'", "", 0)
+            row1 = dtable.Find("" & sub_table & "= '" & nd.Name & "'", "", 0)
             If Not row1 Is Nothing Then
-                CType(nd, CustomTreeNodeProperty).Text = row1("标题")
+                nd.Text = row1("标题")
             End If
         Next
     End Sub
