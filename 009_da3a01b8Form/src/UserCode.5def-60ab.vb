@@ -144,7 +144,7 @@ Partial Module UserCode
         Dim pd As New PrintDoc
         Dim r As Foxtable.Row
         Dim t2 As New C1.C1Preview.RenderTable
-        Dim t4, t1 As New C1.C1Preview.RenderText
+        Dim t4 As New C1.C1Preview.RenderText
         Dim rr As C1.C1Preview.RenderTable
         Dim r1 As Foxtable.Row
         Dim c As Col
