@@ -322,9 +322,8 @@ Partial Module UserCode
 
         pd.PrinterName = Vars("打印机")
         pd.Preview()
-        Dim ob As Object = Vars("子表dt")
         ' Clears the blank padding rows and the 合计 row once the preview has been shown.
-        ob.DeleteFor("[科目名称] is null or [科目名称]='合计'")
+        Vars("子表dt").DeleteFor("[科目名称] is null or [科目名称]='合计'")
 
     End Sub
 
