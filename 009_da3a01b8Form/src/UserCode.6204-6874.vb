@@ -201,13 +201,13 @@ Partial Module UserCode
 
     Public Sub TextChanged_65209d1f(ByVal e As Foxtable.ControlEventArgs)
         Dim gjz As String = e.Form.Controls("TextBox1").Text
-        Dim dt As Foxtable.Table = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
+        Dim t As Foxtable.Table = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
         If gjz = "" Then
-            dt.Filter = ""
+            t.Filter = ""
         Else
             ' Wrapping the text in * makes it match anywhere in the column named by Vars("窗口名称").
             gjz = "'*" & gjz & "*'"
-            dt.Filter = "" & Vars("窗口名称") & " Like " & gjz
+            t.Filter = "" & Vars("窗口名称") & " Like " & gjz
         End If
 
     End Sub
@@ -219,12 +219,12 @@ Partial Module UserCode
 
     Public Sub TextChanged_6561c9a0(ByVal e As Foxtable.ControlEventArgs)
         Dim gjz As String = e.Form.Controls("TextBox1").Text
-        Dim dt As Foxtable.Table = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
+        Dim t As Foxtable.Table = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
         If gjz = "" Then
-            dt.Filter = ""
+            t.Filter = ""
         Else
             gjz = "'*" & gjz & "*'"
-            dt.Filter = "" & Vars("窗口名称") & " Like " & gjz
+            t.Filter = "" & Vars("窗口名称") & " Like " & gjz
         End If
 
     End Sub
@@ -395,7 +395,7 @@ Partial Module UserCode
     Public Sub Click_674f5434(ByVal e As Foxtable.ControlEventArgs)
 
         Dim r As Foxtable.Row = Foxtable.GlobalProperties.Vars("父表t").current
-        Dim dt As Foxtable.Table = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
+        Dim t As Foxtable.Table = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
 
         ' Any non-empty 审核 value blocks the change.
         If r("审核") <> Nothing Then
@@ -408,7 +408,7 @@ Partial Module UserCode
         Dim c As String
         ' Every row in the grid gets 单位名称 and 合同名称 from the parent's current row, and its currency
         ' is reset to 人民币 at rate 1.
-        For Each editRow As Foxtable.Row In dt.Rows
+        For Each editRow As Foxtable.Row In t.Rows
             For Each c In str
                 editRow.Item(c) = r.Item(c)
                 editRow("币种") = "人民币"
