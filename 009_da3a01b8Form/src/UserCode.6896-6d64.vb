@@ -229,9 +229,9 @@ Partial Module UserCode
 
 		sql.CommandText = "SELECT DISTINCT 部门名称 From {业务员}"
 
-		Dim dttt As Foxtable.DataTable = sql.ExecuteReader()
+		Dim dt As Foxtable.DataTable = sql.ExecuteReader()
 		For Each row1 As Foxtable.Row In Vars("编辑表").Rows
-			drs = dttt.Find("部门名称= '" & row1("部门名称") & "'", "", 0)
+			drs = dt.Find("部门名称= '" & row1("部门名称") & "'", "", 0)
 			If drs IsNot Nothing Then
 				row1.Locked = True
 			Else
