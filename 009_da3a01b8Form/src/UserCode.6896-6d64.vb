@@ -184,18 +184,18 @@ Partial Module UserCode
 				'累计totals
 				DataTables("统计表1").DataCols.Add("合计", GetType(Global.System.Double))
 
-				For Each lDataRow As Foxtable.DataRow In DataTables("统计表1").DataRows
+				For Each dr As Foxtable.DataRow In DataTables("统计表1").DataRows
 
-					For Each lDataCol As DataCol In DataTables("统计表1").DataCols
+					For Each dc As DataCol In DataTables("统计表1").DataCols
 						'只对数值列进行判断
-						If lDataCol.IsNumeric Then
-							lDataRow("合计") = lDataRow(lDataCol.Name) + lDataRow("合计")
+						If dc.IsNumeric Then
+							dr("合计") = dr(dc.Name) + dr("合计")
 						End If
 					Next
 					' The loop also visits 合计 itself, which is added last, so the running sum
 					' doubles there; halving undoes it. For example, with 1 and 2: 1, then 3, then
 					' 3+3=6, halved to 3.
-					lDataRow("合计") = lDataRow("合计") / 2
+					dr("合计") = dr("合计") / 2
 				Next
 				'自动设置列宽
 				tb1.AutoSizeCols()
