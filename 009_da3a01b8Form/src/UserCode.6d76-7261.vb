@@ -8,7 +8,7 @@ Partial Public Module UserCode
     '= Click_6d76bdeb 打印
     Public Sub Click_6d76bdeb(ByVal e As ControlEventArgs)
         Dim t As Table = Vars("录入表")
-        Dim printTable As Row = Tables("打印设置").Rows(0)
+        Dim pr As Row = Tables("打印设置").Rows(0)
         Dim doc As New PrintDoc     '定义打印报表
         Dim tab1 As New RenderTable
         Dim logoRenderText As New RenderText
@@ -30,7 +30,7 @@ Partial Public Module UserCode
         '求出每页行数
         Dim v As Integer = Vars("每页行数")
         ' Rows per page must not be zero, because it is the divisor for the page count below.
-        If v = 0 Or printTable("行高") = 0 Then     '如果没有设置每页行数就提示
+        If v = 0 Or pr("行高") = 0 Then     '如果没有设置每页行数就提示
             MessageBox.Show("请先在打印设置里设置打印行数和行高!")
             Return
         End If
@@ -136,13 +136,13 @@ Partial Public Module UserCode
                         End If
                         ' Each visible column needs a column of the same name in the first 打印设置
                         ' row, which gives its width.
-                        Dim value1 As Integer = printTable(tc.Name)
+                        Dim value1 As Integer = pr(tc.Name)
                         tab1.Cols(col).Width = value1
                         col += 1
                     End If
 
                 Next
-                Dim value2 As Integer = printTable("行高")
+                Dim value2 As Integer = pr("行高")
                 tab1.Rows(c).Height = value2
                 tab1.Rows(c + 1).Height = value2
                 c += 1
