@@ -238,9 +238,8 @@ Partial Public Module UserCode
         If dt.Compute("count(" & e.Form.Name & ")", "Trim(" & e.Form.Name & ") <> ''") <> num Then
             MessageBox.Show(e.Form.Name & "重复,不能保存!")
         Else
-            Dim dts = DataTables(e.Form.Name)
             ' Deletes rows whose value contains both 个 and 体.
-            dts.DeleteFor("" & e.Form.Name & " Like '%个%' and " & e.Form.Name & " like '%体%'")
+            dt.DeleteFor("" & e.Form.Name & " Like '%个%' and " & e.Form.Name & " like '%体%'")
             Dim tb As Table = Vars("编辑表")
             Dim r As Row
 
