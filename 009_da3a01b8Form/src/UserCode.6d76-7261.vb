@@ -286,8 +286,8 @@ Partial Public Module UserCode
         Dim Cmd As SQLCommand = New SQLCommand
         ' The connection is set only when Vars("外部数据源") matches a listed connection; otherwise it
         ' is left unset.
-        For Each Pa As Connection In Connections
-            If Vars("外部数据源") = Pa.Name Then
+        For Each cn As Connection In Connections
+            If Vars("外部数据源") = cn.Name Then
                 Cmd.connectionName = Vars("外部数据源")
             End If
         Next
