@@ -121,11 +121,11 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub AfterLoad_53690efd(ByVal e As FormEventArgs)
-        Dim stable As Table
-        stable = Tables("" & e.Form.Name & "_table1")
+        Dim tb As Table
+        tb = Tables("" & e.Form.Name & "_table1")
         ' The temporary table is cleared first so rows from earlier loads do not pile up.
         DataTables("临时表").DeleteFor("")
-        Vars("查询表") = stable
+        Vars("查询表") = tb
         Vars("查询窗口") = e.Form.Name
         ' This drops the first three characters of the form name; a name shorter than three
         ' characters makes Remove throw.
@@ -153,7 +153,7 @@ Partial Public Module UserCode
         f.DataCols = Vars("编辑名称")
         f.Fill()
 
-        stable.DataSource = DataTables(Vars("编辑名称"))
+        tb.DataSource = DataTables(Vars("编辑名称"))
         bt = Tables("" & e.Form.Name & "_table1")
         For Each cs In bt.Cols
             ' This hides the longer columns whose names contain the edit name, while the column
@@ -211,15 +211,15 @@ Partial Public Module UserCode
 
     Public Sub TextChanged_57251bb7(ByVal e As ControlEventArgs)
         Dim str As String = e.Form.Controls("TextBox1").Text
-        Dim stable As Table
-        stable = Vars("编辑表")
+        Dim tb As Table
+        tb = Vars("编辑表")
         If str = "" Then
-            stable.Filter = ""
+            tb.Filter = ""
         Else
             ' Quotes are doubled so typed text cannot end the literal, and the * wildcards match
             ' the text anywhere; the column filtered is the one named like the form.
             str = "'*" & str.Replace("'", "''") & "*'"
-            stable.Filter = "" & e.Form.Name & " Like " & str
+            tb.Filter = "" & e.Form.Name & " Like " & str
         End If
     End Sub
 
