@@ -295,11 +295,11 @@ Partial Public Module UserCode
         '准备SQLCommand
         Cmd.commandText = "Select * From {" & Vars("编辑名称") & "} where " & Vars("filter") & ""
         '执行SQL语句并获取数据
-        Dim reader As Foxtable.DataTable = Cmd.ExecuteReader()
+        Dim dt As Foxtable.DataTable = Cmd.ExecuteReader()
         '创建Filler对象
         Dim f As Filler = New Filler()
         ' Copies only the column named after the edit table into 临时表.
-        f.SourceTable = reader
+        f.SourceTable = dt
         f.SourceCols = Vars("编辑名称")
         f.DataTable = DataTables("临时表")
         f.DataCols = Vars("编辑名称")
