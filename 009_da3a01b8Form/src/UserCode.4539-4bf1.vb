@@ -40,23 +40,23 @@ Partial Public Module UserCode
         tree.CreateTree(TableName, TableName, "\", "", "")
 
         For Each node As Foxtable.WinForm.TreeNode In tree.AllNodes
-            Dim DataRow As Foxtable.DataRow
+            Dim row As Foxtable.DataRow
             ' Node paths are joined with "\", the same separator CreateTree split on, so a full
             ' path can match a stored value.
-            DataRow = dt.Find("" & TableName & " = '" & node.FullPath & "'")
-            If DataRow IsNot Nothing Then
-                node.Name = DataRow.Item(TableName)
+            row = dt.Find("" & TableName & " = '" & node.FullPath & "'")
+            If row IsNot Nothing Then
+                node.Name = row.Item(TableName)
             End If
 
         Next
 
         For Each node1 As Foxtable.WinForm.TreeNode In tree.AllNodes
-            Dim DataRow1 As Foxtable.DataRow
+            Dim row1 As Foxtable.DataRow
             ' A second pass looks rows up by node name and shows their 标题; nodes with no matching
             ' row keep their original text.
-            DataRow1 = dt.Find("" & TableName & "= '" & node1.Name & "'")
-            If DataRow1 IsNot Nothing Then
-                node1.Text = DataRow1.Item("标题")
+            row1 = dt.Find("" & TableName & "= '" & node1.Name & "'")
+            If row1 IsNot Nothing Then
+                node1.Text = row1.Item("标题")
             End If
 
         Next
