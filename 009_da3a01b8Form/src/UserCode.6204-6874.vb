@@ -403,13 +403,13 @@ Partial Module UserCode
             Exit Sub
         End If
         Foxtable.GlobalProperties.Forms("更改_合同名称").Open(Int32.MaxValue, Int32.MaxValue)
-        Dim str() As String
-        str = {"单位名称", "合同名称"}
+        Dim cols() As String
+        cols = {"单位名称", "合同名称"}
         Dim c As String
         ' Every row in the grid gets 单位名称 and 合同名称 from the parent's current row, and its currency
         ' is reset to 人民币 at rate 1.
         For Each editRow As Foxtable.Row In t.Rows
-            For Each c In str
+            For Each c In cols
                 editRow.Item(c) = r.Item(c)
                 editRow("币种") = "人民币"
                 editRow("汇率") = 1
