@@ -282,16 +282,16 @@ Partial Module UserCode
     End Sub
 
     Public Sub TextChanged_42b33365(ByVal e As Foxtable.ControlEventArgs)
-        Dim str1 As String = e.Form.Controls("TextBox1").Text
+        Dim str As String = e.Form.Controls("TextBox1").Text
 
         Dim tb As Table = Vars("编辑表")
-        If str1 = "" Then
+        If str = "" Then
             tb.Filter = ""
             Exit Sub
         End If
         ' Typing ab'c gives '*ab''c*', a contains-match on the column named after the form.
-        str1 = "'*" & str1.Replace("'", "''") & "*'"
-        tb.Filter = "" & e.Form.Name & " Like " & str1
+        str = "'*" & str.Replace("'", "''") & "*'"
+        tb.Filter = "" & e.Form.Name & " Like " & str
     End Sub
 
     Public Sub Enter_442f9f13(ByVal e As Foxtable.ControlEventArgs)
