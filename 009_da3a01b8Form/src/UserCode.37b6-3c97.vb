@@ -15,9 +15,9 @@ Partial Public Module UserCode
     End Sub
     Public Sub Click_392587f5(ByVal e As Foxtable.ControlEventArgs)
         '删除
-        Dim fields As String = e.Form.Name '获取表的物理名称
+        Dim tableName As String = e.Form.Name '获取表的物理名称
         Dim t, Cnt As Integer
-        Dim Current As Row = (CType(Tables(fields), Table)).Current '获取当前行
+        Dim Current As Row = Tables(tableName).Current '获取当前行
         ' Nothing is deleted while no node is chosen in the tree (an empty tree has none).
         If e.Form.Controls("TreeView1").SelectedNode Is Nothing Then Exit Sub
         Dim sql As New SQLCommand
@@ -27,7 +27,7 @@ Partial Public Module UserCode
                 sql.ConnectionName = CStr(Vars("外部数据源"))
             End If
         Next
-        sql.CommandText = "SELECT COUNT(*) FROM {数据库} WHERE " & Vars("filter") & " and " & fields & "='" & Replace(Current.Item(fields) & "", "'", "''") & "'"
+        sql.CommandText = "SELECT COUNT(*) FROM {数据库} WHERE " & Vars("filter") & " and " & tableName & "='" & Replace(Current.Item(tableName) & "", "'", "''") & "'"
         t = sql.ExecuteScalar()
         If t <> 0 Then
             MessageBox.Show("已使用,不能删除!")
@@ -36,7 +36,7 @@ Partial Public Module UserCode
 
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim currentnode As Foxtable.WinForm.TreeNode = tr.SelectedNode
-        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " = '" & currentnode.FullPath & "' or " & fields & " like '" & currentnode.FullPath & "\*'")
+        Cnt = Tables(tableName).Compute("count(公司名称)", "" & tableName & " = '" & currentnode.FullPath & "' or " & tableName & " like '" & currentnode.FullPath & "\*'")
         If Cnt > 1 Then
             MessageBox.Show("有下级名称,不能删除!")
             Exit Sub
@@ -63,9 +63,9 @@ Partial Public Module UserCode
             .LoadFilter = "[公司名称] = '" & Replace(e.Form.Controls("公司名称").text & "", "'", "''") & "'"
             .Load()
         End With
-        Dim lit As Foxtable.WinForm.ListBox = e.Form.Controls("ListBox1")
-        If lit.Items.Count > 0 Then
-            lit.SelectedIndex = 0
+        Dim lst As Foxtable.WinForm.ListBox = e.Form.Controls("ListBox1")
+        If lst.Items.Count > 0 Then
+            lst.SelectedIndex = 0
         End If
     End Sub
     Public Sub Click_3a100c9a(ByVal e As Foxtable.ControlEventArgs)
@@ -82,11 +82,11 @@ Partial Public Module UserCode
     Public Sub Click_3a5e0177(ByVal e As Foxtable.ControlEventArgs)
         DataTables("表结构").DeleteFor()
         Dim ro As Foxtable.Row
-        For Each e1 As Foxtable.DataTable In DataTables
-            If e1.Name = "表结构" Then Continue For
-            For Each d As Foxtable.DataCol In e1.DataCols
+        For Each dt As Foxtable.DataTable In DataTables
+            If dt.Name = "表结构" Then Continue For
+            For Each d As Foxtable.DataCol In dt.DataCols
                 ro = Tables("表结构").AddNew()
-                ro("表名称") = e1.Name
+                ro("表名称") = dt.Name
                 ro("列名称") = d.Name
                 ro("列类型") = d.DataType.Name
                 ro("列长度") = d.MaxLength
@@ -190,13 +190,13 @@ Partial Public Module UserCode
 
     End Sub
     Public Sub Click_3bf31937(ByVal e As Foxtable.ControlEventArgs)
-        Dim fields As String '获取表的物理名称
+        Dim tableName As String '获取表的物理名称
         Dim Cnt As Integer
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim currentnode As Foxtable.WinForm.TreeNode = tr.SelectedNode
         If currentnode Is Nothing Then Exit Sub
-        fields = e.Form.Name
-        Cnt = Tables(fields).Compute("count(公司名称)", "" & fields & " = '" & currentnode.FullPath & "' or " & fields & " like '" & currentnode.FullPath & "\*'")
+        tableName = e.Form.Name
+        Cnt = Tables(tableName).Compute("count(公司名称)", "" & tableName & " = '" & currentnode.FullPath & "' or " & tableName & " like '" & currentnode.FullPath & "\*'")
         If Cnt > 1 Then
             MessageBox.Show("有下级名称,不能重命名!")
             Exit Sub

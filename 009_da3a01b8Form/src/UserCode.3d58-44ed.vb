@@ -88,17 +88,17 @@ Partial Module UserCode
     Public Sub Click_3d7a8de8(ByVal e As Foxtable.ControlEventArgs)
 
         '删除按钮代码
-        Dim rtb As Foxtable.Row
-        rtb = Vars("编辑表").current
-        If rtb Is Nothing Then Exit Sub
-        Dim str4 As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
-        If str4 = DialogResult.No Then
+        Dim r As Foxtable.Row
+        r = Vars("编辑表").current
+        If r Is Nothing Then Exit Sub
+        Dim result As DialogResult = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
+        If result = DialogResult.No Then
             Exit Sub
         End If
-        If rtb.Locked = True Then
+        If r.Locked = True Then
             MessageBox.Show("该单位性质已使用,不能删除!")
         Else
-            rtb.Delete()
+            r.Delete()
         End If
 
     End Sub
@@ -161,9 +161,9 @@ Partial Module UserCode
 
         Dim r1 As Foxtable.Row
         For Each r1 In Vars("录入表")
-            For Each col3 As Foxtable.Col In Vars("录入表").cols
-                If col3.Visible And r1.IsNull(col3.Name) AndAlso col3.AllowEdit Then
-                    MessageBox.Show(col3.Name & "为空")
+            For Each column As Foxtable.Col In Vars("录入表").cols
+                If column.Visible And r1.IsNull(column.Name) AndAlso column.AllowEdit Then
+                    MessageBox.Show(column.Name & "为空")
                     Exit Sub
                 End If
             Next
@@ -195,8 +195,6 @@ Partial Module UserCode
             Exit Sub
         End If
 
-        Dim td As Foxtable.Row
-        td = Vars("父表t").current
         Dim r As Foxtable.Row
         Dim column As Foxtable.Col
         For Each r In Vars("录入表").rows
@@ -231,9 +229,9 @@ Partial Module UserCode
 
         Dim r1 As Foxtable.Row
         For Each r1 In Vars("录入表")
-            For Each col3 As Foxtable.Col In Vars("录入表").cols
-                If col3.Visible And r1.IsNull(col3.Name) AndAlso col3.AllowEdit Then
-                    MessageBox.Show(col3.Name & "为空")
+            For Each column As Foxtable.Col In Vars("录入表").cols
+                If column.Visible And r1.IsNull(column.Name) AndAlso column.AllowEdit Then
+                    MessageBox.Show(column.Name & "为空")
                     Exit Sub
                 End If
             Next
@@ -284,16 +282,16 @@ Partial Module UserCode
     End Sub
 
     Public Sub TextChanged_42b33365(ByVal e As Foxtable.ControlEventArgs)
-        Dim str1 As String = e.Form.Controls("TextBox1").Text
+        Dim str As String = e.Form.Controls("TextBox1").Text
 
         Dim tb As Table = Vars("编辑表")
-        If str1 = "" Then
+        If str = "" Then
             tb.Filter = ""
             Exit Sub
         End If
         ' Typing ab'c gives '*ab''c*', a contains-match on the column named after the form.
-        str1 = "'*" & str1.Replace("'", "''") & "*'"
-        tb.Filter = "" & e.Form.Name & " Like " & str1
+        str = "'*" & str.Replace("'", "''") & "*'"
+        tb.Filter = "" & e.Form.Name & " Like " & str
     End Sub
 
     Public Sub Enter_442f9f13(ByVal e As Foxtable.ControlEventArgs)

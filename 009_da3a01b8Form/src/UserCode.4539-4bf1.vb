@@ -40,23 +40,23 @@ Partial Public Module UserCode
         tree.CreateTree(TableName, TableName, "\", "", "")
 
         For Each node As Foxtable.WinForm.TreeNode In tree.AllNodes
-            Dim DataRow As Foxtable.DataRow
+            Dim row As Foxtable.DataRow
             ' Node paths are joined with "\", the same separator CreateTree split on, so a full
             ' path can match a stored value.
-            DataRow = dt.Find("" & TableName & " = '" & node.FullPath & "'")
-            If DataRow IsNot Nothing Then
-                node.Name = DataRow.Item(TableName)
+            row = dt.Find("" & TableName & " = '" & node.FullPath & "'")
+            If row IsNot Nothing Then
+                node.Name = row.Item(TableName)
             End If
 
         Next
 
         For Each node1 As Foxtable.WinForm.TreeNode In tree.AllNodes
-            Dim DataRow1 As Foxtable.DataRow
+            Dim row1 As Foxtable.DataRow
             ' A second pass looks rows up by node name and shows their 标题; nodes with no matching
             ' row keep their original text.
-            DataRow1 = dt.Find("" & TableName & "= '" & node1.Name & "'")
-            If DataRow1 IsNot Nothing Then
-                node1.Text = DataRow1.Item("标题")
+            row1 = dt.Find("" & TableName & "= '" & node1.Name & "'")
+            If row1 IsNot Nothing Then
+                node1.Text = row1.Item("标题")
             End If
 
         Next
@@ -74,13 +74,13 @@ Partial Public Module UserCode
         '可以使用Sender参数(按钮对象)获取触发事件的对象
         '可以使用GetValue函数获取控件的值
         '可以使用SetValue过程设置控件的值
-        Dim dt As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
+        Dim t As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
         If e.Form.Controls("辅助核算").checked = True Then
-            dt.Cols("辅助单位").Visible = True
-            dt.Cols("辅助数量").Visible = True
+            t.Cols("辅助单位").Visible = True
+            t.Cols("辅助数量").Visible = True
         Else
-            dt.Cols("辅助单位").Visible = False
-            dt.Cols("辅助数量").Visible = False
+            t.Cols("辅助单位").Visible = False
+            t.Cols("辅助数量").Visible = False
         End If
 
     End Sub
@@ -91,7 +91,7 @@ Partial Public Module UserCode
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Public Sub Click_48a7dea5(ByVal e As Foxtable.ControlEventArgs)
-        Dim filter As Foxtable.SQlCrossTableBuilder
+        Dim cb As Foxtable.SqlCrossTableBuilder
 
         Dim DateFilter As String
 
@@ -137,12 +137,12 @@ Partial Public Module UserCode
         Else
             Dim tb As Table = Tables("" & e.Form.Name & "_table1")
 
-            filter = New Foxtable.SqlCrossTableBuilder("统计表1", "数据库")
+            cb = New Foxtable.SqlCrossTableBuilder("统计表1", "数据库")
             For Each conn As Foxtable.Connection In Foxtable.GlobalProperties.Connections
                 ' The connection is set only when the stored name matches an existing connection;
                 ' otherwise the builder keeps its default source.
                 If Vars.var("外部数据源") = conn.Name Then
-                    filter.ConnectionName = Vars.var("外部数据源")
+                    cb.ConnectionName = Vars.var("外部数据源")
                 End If
             Next
 
@@ -151,14 +151,14 @@ Partial Public Module UserCode
             ' Inclusive bound, so 级数 + 1 row groups are added, one per account level starting at
             ' 0.
             For a = 0 To Vars.var("级数")
-                filter.HGroups.AddDef("科目名称" & a & "")
+                cb.HGroups.AddDef("科目名称" & a & "")
             Next
 
-            filter.VGroups.AddDef("" & jindu & "")
-            filter.Totals.AddDef("金额")
+            cb.VGroups.AddDef("" & jindu & "")
+            cb.Totals.AddDef("金额")
             ' Only forecast revenue, forecast cost and forecast area records enter the cross-tab.
-            filter.Filter = "" & DateFilter & " And 地块名称='" & CStr(Vars.var("地块名称") & "").Replace("'", "''") & "' and (业务性质='销售收入预测' or 业务性质='开发成本预测' or 业务性质='销售面积预测')"
-            filter.Build()
+            cb.Filter = "" & DateFilter & " And 地块名称='" & CStr(Vars.var("地块名称") & "").Replace("'", "''") & "' and (业务性质='销售收入预测' or 业务性质='开发成本预测' or 业务性质='销售面积预测')"
+            cb.Build()
 
             '指定数据源来绑定表格
             tb.DataSource = Datatables("统计表1")
@@ -166,18 +166,18 @@ Partial Public Module UserCode
             Foxtable.GlobalProperties.DataTables("统计表1").AllowEdit = False
 
             Foxtable.GlobalProperties.DataTables("统计表1").DataCols.Add("合计", GetType(Double))
-            Dim dtREAL As Foxtable.DataRow
-            For Each dtREAL In Foxtable.GlobalProperties.DataTables("统计表1").DataRows
+            Dim dr As Foxtable.DataRow
+            For Each dr In Foxtable.GlobalProperties.DataTables("统计表1").DataRows
                 '累计求合
-                For Each dcREAL As Foxtable.DataCol In Foxtable.GlobalProperties.DataTables("统计表1").DataCols
-                    If dcREAL.IsNumeric Then
+                For Each dc As Foxtable.DataCol In Foxtable.GlobalProperties.DataTables("统计表1").DataCols
+                    If dc.IsNumeric Then
                         ' Every numeric column of the row is added into 合计, including 合计 itself at
                         ' whatever value it holds when the loop reaches it; the sum is then halved
                         ' on the next step.
-                        dtREAL("合计") = dtREAL(dcREAL.Name) + dtREAL("合计")
+                        dr("合计") = dr(dc.Name) + dr("合计")
                     End If
                 Next
-                dtREAL("合计") = dtREAL("合计") / 2
+                dr("合计") = dr("合计") / 2
             Next
 
 
@@ -244,13 +244,13 @@ Partial Public Module UserCode
         '可以使用Sender参数(按钮对象)获取触发事件的对象
         '可以使用GetValue函数获取控件的值
         '可以使用SetValue过程设置控件的值
-        Dim dt As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
+        Dim t As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
         If e.Form.Controls("辅助核算").checked = True Then
-            dt.Cols("辅助单位").Visible = True
-            dt.Cols("辅助数量").Visible = True
+            t.Cols("辅助单位").Visible = True
+            t.Cols("辅助数量").Visible = True
         Else
-            dt.Cols("辅助单位").Visible = False
-            dt.Cols("辅助数量").Visible = False
+            t.Cols("辅助单位").Visible = False
+            t.Cols("辅助数量").Visible = False
         End If
     End Sub
     ''' <summary>

@@ -121,11 +121,11 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub AfterLoad_53690efd(ByVal e As FormEventArgs)
-        Dim stable As Table
-        stable = Tables("" & e.Form.Name & "_table1")
+        Dim tb As Table
+        tb = Tables("" & e.Form.Name & "_table1")
         ' The temporary table is cleared first so rows from earlier loads do not pile up.
         DataTables("临时表").DeleteFor("")
-        Vars("查询表") = stable
+        Vars("查询表") = tb
         Vars("查询窗口") = e.Form.Name
         ' This drops the first three characters of the form name; a name shorter than three
         ' characters makes Remove throw.
@@ -153,7 +153,7 @@ Partial Public Module UserCode
         f.DataCols = Vars("编辑名称")
         f.Fill()
 
-        stable.DataSource = DataTables(Vars("编辑名称"))
+        tb.DataSource = DataTables(Vars("编辑名称"))
         bt = Tables("" & e.Form.Name & "_table1")
         For Each cs In bt.Cols
             ' This hides the longer columns whose names contain the edit name, while the column
@@ -195,12 +195,10 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_5554923e(ByVal e As ControlEventArgs)
-        Dim c As Object = Vars("编辑表")
 
         Vars("编辑表").AddNew()
         Dim r As Row = Tables("用户管理").AddNew()
         r("用户姓名") = "管理员"
-        c = Nothing
     End Sub
 
     Public Sub Click_5619928d(ByVal e As ControlEventArgs)
@@ -212,21 +210,21 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_57251bb7(ByVal e As ControlEventArgs)
-        Dim Ftlb As String = e.Form.Controls("TextBox1").Text
-        Dim stable As Table
-        stable = Vars("编辑表")
-        If Ftlb = "" Then
-            stable.Filter = ""
+        Dim str As String = e.Form.Controls("TextBox1").Text
+        Dim tb As Table
+        tb = Vars("编辑表")
+        If str = "" Then
+            tb.Filter = ""
         Else
             ' Quotes are doubled so typed text cannot end the literal, and the * wildcards match
             ' the text anywhere; the column filtered is the one named like the form.
-            Ftlb = "'*" & Ftlb.Replace("'", "''") & "*'"
-            stable.Filter = "" & e.Form.Name & " Like " & Ftlb
+            str = "'*" & str.Replace("'", "''") & "*'"
+            tb.Filter = "" & e.Form.Name & " Like " & str
         End If
     End Sub
 
     Public Sub Click_573914b4(ByVal e As ControlEventArgs)
-        Dim r As DialogResult
+        Dim result As DialogResult
         Dim row As Row
         If Vars("父表t").Current Is Nothing Then
             MessageBox.Show("没有选择单据")
@@ -234,8 +232,8 @@ Partial Public Module UserCode
         End If
 
         row = Vars("父表t").Current
-        r = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
-        If r = DialogResult.Yes Then
+        result = MessageBox.Show("确认是否删除!", "提示", MessageBoxButtons.YesNo)
+        If result = DialogResult.Yes Then
             With Vars("子表dt")
                 ' The child lines are loaded first so that DeleteFor finds every line of this
                 ' document, not just those already in memory.

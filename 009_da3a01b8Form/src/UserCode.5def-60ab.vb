@@ -68,27 +68,27 @@ Partial Module UserCode
         GlobalProperties.DataTables(sub_table).LoadFilter = vars("filter")
         GlobalProperties.DataTables(sub_table).Load(True)
 
-        Dim t As WinForm.TreeView = CType(e.Form.Controls("TreeView1"), WinForm.TreeView)
+        Dim tree As WinForm.TreeView = CType(e.Form.Controls("TreeView1"), WinForm.TreeView)
         dtable = GlobalProperties.DataTables(sub_table)
         ' Tree levels come from the column's values split at "\", so a node's FullPath equals the
         ' stored value of its row.
-        t.CreateTree(sub_table, sub_table, "\", "", "")
+        tree.CreateTree(sub_table, sub_table, "\", "", "")
 
         Dim row As Foxtable.DataRow
-        For Each nd As WinForm.TreeNode In t.AllNodes
+        For Each nd As WinForm.TreeNode In tree.AllNodes
             row = dtable.Find("" & sub_table & " = '" & nd.FullPath & "'", "", 0)
             If Not row Is Nothing Then
                 ' Nodes whose full path is not stored in any row keep their default Name.
-                CType(nd, CustomTreeNodeProperty).Name = row(sub_table)
+                nd.Name = row(sub_table)
             End If
         Next
 
         Dim row1 As Foxtable.DataRow
-        For Each nd As WinForm.TreeNode In t.AllNodes
+        For Each nd As WinForm.TreeNode In tree.AllNodes
             ' Looks up the row again by the Name set above to show its 标题 as the node text.
-            row1 = dtable.Find("" & sub_table & "= '" & CType(nd, CustomTreeNodeProperty).Name & "'", "", 0)
+            row1 = dtable.Find("" & sub_table & "= '" & nd.Name & "'", "", 0)
             If Not row1 Is Nothing Then
-                CType(nd, CustomTreeNodeProperty).Text = row1("标题")
+                nd.Text = row1("标题")
             End If
         Next
     End Sub
@@ -144,7 +144,7 @@ Partial Module UserCode
         Dim pd As New PrintDoc
         Dim r As Foxtable.Row
         Dim t2 As New C1.C1Preview.RenderTable
-        Dim t4, t1 As New C1.C1Preview.RenderText
+        Dim t4 As New C1.C1Preview.RenderText
         Dim rr As C1.C1Preview.RenderTable
         Dim r1 As Foxtable.Row
         Dim c As Col
@@ -322,9 +322,8 @@ Partial Module UserCode
 
         pd.PrinterName = Vars("打印机")
         pd.Preview()
-        Dim ob As Object = Vars("子表dt")
         ' Clears the blank padding rows and the 合计 row once the preview has been shown.
-        ob.DeleteFor("[科目名称] is null or [科目名称]='合计'")
+        Vars("子表dt").DeleteFor("[科目名称] is null or [科目名称]='合计'")
 
     End Sub
 
