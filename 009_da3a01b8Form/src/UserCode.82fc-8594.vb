@@ -227,14 +227,14 @@ Partial Public Module UserCode
         ps = Vars("父表t").current
 
         '判断是否为空，若为空给出提示
-        Dim e1 As Row
-        Dim e2 As Col
-        For Each e1 In Vars("录入表").rows
-            For Each e2 In Vars("录入表").cols
-                If e2.visible = True Then
-                    If e1.isnull(e2.name) = True Then
-                        If e2.allowedit = True Then
-                            MessageBox.Show("" & e2.name & "为空,保存失败!")
+        Dim r As Row
+        Dim c As Col
+        For Each r In Vars("录入表").rows
+            For Each c In Vars("录入表").cols
+                If c.visible = True Then
+                    If r.isnull(c.name) = True Then
+                        If c.allowedit = True Then
+                            MessageBox.Show("" & c.name & "为空,保存失败!")
                             Return
                         End If
                     End If
@@ -277,14 +277,14 @@ Partial Public Module UserCode
 
     Sub Click_84dd6d9f(ByVal e As Foxtable.ControlEventArgs)
         '判断是否为空，若为空给出提示
-        Dim e1 As Row
-        Dim e2 As Col
-        For Each e1 In Vars("录入表").rows
-            For Each e2 In Vars("录入表").cols
-                If e2.visible = True Then
-                    If e1.isnull(e2.name) = True Then
-                        If e2.allowedit = True Then
-                            MessageBox.Show("" & e2.name & "为空," & e.Sender.text & "失败!")
+        Dim r As Row
+        Dim c As Col
+        For Each r In Vars("录入表").rows
+            For Each c In Vars("录入表").cols
+                If c.visible = True Then
+                    If r.isnull(c.name) = True Then
+                        If c.allowedit = True Then
+                            MessageBox.Show("" & c.name & "为空," & e.Sender.text & "失败!")
                             Return
                         End If
                     End If
