@@ -18,31 +18,31 @@ Partial Public Module UserCode
         MessageBox.Show("保存成功!")
     End Sub
     Public Sub TextChanged_99dc89f5(ByVal e As Foxtable.ControlEventArgs)
-        If CType(e.Form.Controls("用户分组"), Object).text = "" Then
-            CType(e.Form.Controls("用户姓名"), Object).text = "管理员"
+        If e.Form.Controls("用户分组").text = "" Then
+            e.Form.Controls("用户姓名").text = "管理员"
             With Foxtable.GlobalProperties.DataTables("用户管理")
-                .LoadFilter = "[公司名称] = '" & Replace(CType(e.Form.Controls("公司名称"), Object).text, "'", "''") & "' and [用户姓名] = '" & "管理员" & "'"
+                .LoadFilter = "[公司名称] = '" & Replace(e.Form.Controls("公司名称").text, "'", "''") & "' and [用户姓名] = '" & "管理员" & "'"
                 .Load(True)
             End With
         Else
             With Foxtable.GlobalProperties.DataTables("用户管理")
-                .LoadFilter = "[公司名称] = '" & Replace(CType(e.Form.Controls("公司名称"), Object).text, "'", "''") & "' and [用户分组] = '" & Replace(CType(e.Form.Controls("用户分组"), Object).text, "'", "''") & "'"
+                .LoadFilter = "[公司名称] = '" & Replace(e.Form.Controls("公司名称").text, "'", "''") & "' and [用户分组] = '" & Replace(e.Form.Controls("用户分组").text, "'", "''") & "'"
                 .Load(True)
             End With
-            CType(e.Form.Controls("用户姓名"), Object).text = ""
+            e.Form.Controls("用户姓名").text = ""
         End If
     End Sub
     Public Sub Click_9a3b0054(ByVal e As Foxtable.ControlEventArgs)
-        Dim str As String = CType(e.Form.Controls("新密码1"), Object).Value
+        Dim str As String = e.Form.Controls("新密码1").Value
         With Foxtable.GlobalProperties.Tables("用户管理").Rows(0)
 
-            If CType(e.Form.Controls("旧密码"), Object).Value = .Item("用户密码") Then
-                If CType(e.Form.Controls("新密码1"), Object).Value <> CType(e.Form.Controls("新密码2"), Object).Value Then
+            If e.Form.Controls("旧密码").Value = .Item("用户密码") Then
+                If e.Form.Controls("新密码1").Value <> e.Form.Controls("新密码2").Value Then
                     MessageBox.Show("新密码不一致,请重新输入密码!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
                     Exit Sub
                 Else
-                    .Item("用户密码") = CType(e.Form.Controls("新密码1"), Object).Value
+                    .Item("用户密码") = e.Form.Controls("新密码1").Value
 
                 End If
             Else
@@ -87,7 +87,7 @@ Partial Public Module UserCode
 
     End Sub
     Public Sub TextChanged_9acdd61f(ByVal e As Foxtable.ControlEventArgs)
-        Dim Keyword As String = CType(e.Form.Controls("TextBox1"), Object).Text
+        Dim Keyword As String = e.Form.Controls("TextBox1").Text
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
 
         If Keyword = "" Then
@@ -134,7 +134,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_9b6b2d1a(ByVal e As Foxtable.ControlEventArgs)
-        Dim Keyword As String = CType(e.Form.Controls("TextBox1"), Object).Text
+        Dim Keyword As String = e.Form.Controls("TextBox1").Text
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
 
         If Keyword = "" Then
