@@ -113,8 +113,8 @@ Partial Public Module UserCode
     Public Sub AfterEditNode_8a2febaa(ByVal e As Foxtable.TreeNodeEditEventArgs)
         Dim TableName As String = e.Form.Name
         If e.NewText <> Nothing Then
-            CType(e.Node, CustomTreeNodeProperty).Name = e.NewText
-            CType(e.Node, CustomTreeNodeProperty).Text = e.NewText
+            e.Node.Name = e.NewText
+            e.Node.Text = e.NewText
         End If
 
         Dim ta As Table = Tables(TableName)

@@ -210,8 +210,8 @@ Partial Public Module UserCode
     Public Sub AfterEditNode_a5e11437(ByVal e As Foxtable.TreeNodeEditEventArgs)
         Dim name As String = e.Form.Name
         If e.NewText <> Nothing Then
-            CType(e.Node, Foxtable.CustomTreeNodeProperty).Name = e.NewText
-            CType(e.Node, Foxtable.CustomTreeNodeProperty).Text = e.NewText
+            e.Node.Name = e.NewText
+            e.Node.Text = e.NewText
         End If
 
         Dim i As Integer
@@ -230,7 +230,7 @@ Partial Public Module UserCode
         n = TreeView1.SelectedNode
         ' The node text is always reset to the stored title, so a cancelled edit shows the old
         ' name.
-        CType(n, Foxtable.CustomTreeNodeProperty).Text = Tables(name).Current.Item("标题")
+        n.Text = Tables(name).Current.Item("标题")
     End Sub
 
     Public Sub Click_a61c97ac(ByVal e As Foxtable.ControlEventArgs)
