@@ -83,7 +83,7 @@ Partial Public Module UserCode
     End Sub
 
     Sub Click_742b8db2(ByVal e As Foxtable.ControlEventArgs)
-        Dim d3 As Foxtable.DataTable = Datatables("数据库")
+        Dim dt As Foxtable.DataTable = Datatables("数据库")
         Vars("filter3") = "先按进度查询!"
         Vars("单据类型") = "开发发票预测"
         Dim filter As String
@@ -100,19 +100,19 @@ Partial Public Module UserCode
             If Vars("起始日期") IsNot Nothing Then
                 ' sourcetype 1 delimits dates with #, sourcetype 2 with quotes; any other type
                 ' adds no date condition.
-                If d3.sourcetype = 1 Then
+                If dt.sourcetype = 1 Then
                     filter &= " and " & Vars("统计日期") & " >= #" & Vars("起始日期") & "#"
 
-                ElseIf d3.sourcetype = 2 Then
+                ElseIf dt.sourcetype = 2 Then
                     filter &= " and " & Vars("统计日期") & " >= '" & Vars("起始日期") & "'"
                 End If
             End If
 
             If Vars("截止日期") IsNot Nothing Then
-                If d3.sourcetype = 1 Then
+                If dt.sourcetype = 1 Then
                     filter &= " and " & Vars("统计日期") & " <= #" & Vars("截止日期") & "#"
 
-                ElseIf d3.sourcetype = 2 Then
+                ElseIf dt.sourcetype = 2 Then
                     filter &= " and " & Vars("统计日期") & " <= '" & Vars("截止日期") & "'"
                 End If
             End If

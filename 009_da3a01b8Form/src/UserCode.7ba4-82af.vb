@@ -259,7 +259,7 @@ Partial Module UserCode
 
         Dim command As New SQLCommand
         Dim reader As Foxtable.DataTable
-        Dim drdc As Foxtable.DataRow
+        Dim dr As Foxtable.DataRow
         For Each item In Connections
             If Vars("外部数据源") = item.Name Then
                 command.ConnectionName = Vars("外部数据源")
@@ -271,8 +271,8 @@ Partial Module UserCode
         For Each row In Vars("编辑表").Rows
             ' A row is locked when its 计量单位 appears among the distinct units in 存货名称, so rows with
             ' a known unit can't be edited.
-            drdc = reader.Find("单位= '" & row.Item("计量单位") & "'", "", 0)
-            If drdc IsNot Nothing Then
+            dr = reader.Find("单位= '" & row.Item("计量单位") & "'", "", 0)
+            If dr IsNot Nothing Then
                 row.locked = True
             Else
                 row.locked = False

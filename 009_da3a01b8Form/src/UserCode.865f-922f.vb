@@ -119,10 +119,10 @@ Partial Public Module UserCode
 
         Dim ta As Table = Tables(TableName)
 
-        Dim SeqSelf As Integer = ta.Compute("count(公司名称)", "" + TableName + " = '" + e.Node.FullPath + "'")
+        Dim cnt As Integer = ta.Compute("count(公司名称)", "" + TableName + " = '" + e.Node.FullPath + "'")
 
         '判断不能重复
-        If SeqSelf > 0 Then
+        If cnt > 0 Then
             MessageBox.Show("名称不能重复!")
             e.Cancel = True
         Else
@@ -212,7 +212,7 @@ Partial Public Module UserCode
             sql.CommandText = "Select * From {" & Vars.Var("窗口名称") & "} where " & Vars.Var("filter") & ""
         End If
         ' 执行Sql语句,返回DataTable
-        Dim dr As Foxtable.DataTable = sql.ExecuteReader
+        Dim dt As Foxtable.DataTable = sql.ExecuteReader
         Dim cols2 As String
         If Vars.Var("单据类型") = "成本预测" And Vars.Var("窗口名称") = "产品名称" Then
             cols2 = "产品名称0,产品名称1,产品名称2"
@@ -226,7 +226,7 @@ Partial Public Module UserCode
         End If
 
         Dim fl As New Filler
-        fl.SourceTable = dr
+        fl.SourceTable = dt
         fl.SourceCols = cols2
         fl.DataTable = DataTables("临时表")
         fl.DataCols = cols2
