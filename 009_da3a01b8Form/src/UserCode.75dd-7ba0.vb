@@ -93,8 +93,8 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_77d622bf(ByVal e As Foxtable.ControlEventArgs)
-        Dim Introws As Row
-        Dim IntColumn As Col
+        Dim r As Row
+        Dim c As Col
         If GlobalProperties.Vars.Var("年") = Nothing Then
             MessageBox.Show("选择年!")
         ElseIf GlobalProperties.Vars.Var("月") = Nothing Then
@@ -104,12 +104,12 @@ Partial Public Module UserCode
             If GlobalProperties.Vars.Var("父表t").Rows.count = 1 Then
                 MessageBox.Show("本月只有一张单据")
             End If
-            For Each Introws In GlobalProperties.Vars.Var("录入表")
+            For Each r In GlobalProperties.Vars.Var("录入表")
                 '循环列集合
-                For Each IntColumn In GlobalProperties.Vars.Var("录入表").cols
+                For Each c In GlobalProperties.Vars.Var("录入表").cols
                     '关键字不可为空  ' 
-                    If IntColumn.Visible = True And Introws.IsNull(IntColumn.Name) = True AndAlso IntColumn.AllowEdit = True Then
-                        MessageBox.Show($"{IntColumn.Name}为空")
+                    If c.Visible = True And r.IsNull(c.Name) = True AndAlso c.AllowEdit = True Then
+                        MessageBox.Show($"{c.Name}为空")
                         '退出代码 '
                         Exit Sub
                     End If
@@ -118,17 +118,17 @@ Partial Public Module UserCode
             ' The parent table is saved before the child table.
             GlobalProperties.Vars.Var("父表dt").Save()
             GlobalProperties.Vars.Var("子表dt").Save()
-            Introws = GlobalProperties.Vars.Var("父表t").Current
-            If Introws IsNot Nothing Then
+            r = GlobalProperties.Vars.Var("父表t").Current
+            If r IsNot Nothing Then
 
                 ' Moves to the previous bill, then reloads only that bill's lines under the same
                 ' filter.
                 GlobalProperties.Vars.Var("父表t").Position = GlobalProperties.Vars.Var("父表t").Position - 1
-                Introws = GlobalProperties.Vars.Var("父表t").current
+                r = GlobalProperties.Vars.Var("父表t").current
                 With GlobalProperties.Vars.Var("子表dt")
                     ' Single quotes are doubled so the bill number stays one literal, e.g. A'1
                     ' becomes 'A''1'.
-                    .LoadFilter = "[单据编号] = '" & ("" & Introws.Item("单据编号")).Replace("'", "''") & "' and " & GlobalProperties.Vars.Var("filter") & ""
+                    .LoadFilter = "[单据编号] = '" & ("" & r.Item("单据编号")).Replace("'", "''") & "' and " & GlobalProperties.Vars.Var("filter") & ""
                     .Load()
                 End With
             Else
@@ -266,8 +266,8 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_7ba091ab(ByVal e As Foxtable.ControlEventArgs)
-        Dim Introws As Row
-        Dim IntColumn As Col
+        Dim r As Row
+        Dim c As Col
         If GlobalProperties.Vars.Var("年") = Nothing Then
             MessageBox.Show("选择年!")
         ElseIf GlobalProperties.Vars.Var("月") = Nothing Then
@@ -276,12 +276,12 @@ Partial Public Module UserCode
             If GlobalProperties.Vars.Var("父表t").Rows.count = 1 Then
                 MessageBox.Show("本月只有一张单据")
             End If
-            For Each Introws In GlobalProperties.Vars.Var("录入表")
+            For Each r In GlobalProperties.Vars.Var("录入表")
                 '循环列集合
-                For Each IntColumn In GlobalProperties.Vars.Var("录入表").cols
+                For Each c In GlobalProperties.Vars.Var("录入表").cols
                     '关键字不可为空  ' 
-                    If IntColumn.Visible = True And Introws.IsNull(IntColumn.Name) = True AndAlso IntColumn.AllowEdit = True Then
-                        MessageBox.Show($"{IntColumn.Name}为空")
+                    If c.Visible = True And r.IsNull(c.Name) = True AndAlso c.AllowEdit = True Then
+                        MessageBox.Show($"{c.Name}为空")
                         '退出代码 '
                         Exit Sub
                     End If
@@ -289,14 +289,14 @@ Partial Public Module UserCode
             Next
             GlobalProperties.Vars.Var("父表dt").Save()
             GlobalProperties.Vars.Var("子表dt").Save()
-            Introws = GlobalProperties.Vars.Var("父表t").Current
-            If Introws IsNot Nothing Then
+            r = GlobalProperties.Vars.Var("父表t").Current
+            If r IsNot Nothing Then
 
                 ' Jumps to the first bill, then reloads its lines.
                 GlobalProperties.Vars.Var("父表t").Position = 0
-                Introws = GlobalProperties.Vars.Var("父表t").current
+                r = GlobalProperties.Vars.Var("父表t").current
                 With GlobalProperties.Vars.Var("子表dt")
-                    .LoadFilter = "[单据编号] = '" & ("" & Introws.Item("单据编号")).Replace("'", "''") & "' and " & GlobalProperties.Vars.Var("filter") & ""
+                    .LoadFilter = "[单据编号] = '" & ("" & r.Item("单据编号")).Replace("'", "''") & "' and " & GlobalProperties.Vars.Var("filter") & ""
                     .Load()
                 End With
             Else
