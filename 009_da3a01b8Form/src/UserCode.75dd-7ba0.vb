@@ -10,7 +10,6 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub AfterLoad_76a9d000(ByVal e As Foxtable.FormEventArgs)
-        Dim begindate As DateTime = DateTime.Now
         Dim sqlcmd As SQLCommand
         Dim dt As DataTable
         Dim Combinecaptionstr As String

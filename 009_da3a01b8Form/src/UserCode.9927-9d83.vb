@@ -228,7 +228,6 @@ Partial Public Module UserCode
         Dim pageCount As Integer
         Dim tableCount As Integer
         Dim i As Integer
-        Dim j As Integer
 
         For pageCount = 0 To System.Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1
             Dim tab As New C1.C1Preview.RenderTable()
