@@ -56,22 +56,22 @@ Partial Public Module UserCode
     End Sub
 
     Sub Click_741ced39(ByVal e As Foxtable.ControlEventArgs)
-        Dim r As Integer
+        Dim k As Integer
         Dim t As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
         Dim h As Integer = t.HeaderRows
 
         Dim b As New Foxtable.XLS.Book
         Dim s As Foxtable.XLS.Sheet = b.Sheets(0)
         t.CreateSheetHeader(s, 0, 0, True)
-        ' r counts only visible columns, so hidden columns leave no gaps. Example: visible,
+        ' k counts only visible columns, so hidden columns leave no gaps. Example: visible,
         ' hidden, visible fill sheet columns 0 and 1.
         For i As Integer = 0 To t.Cols.Count - 1
             If t.Cols(i).Visible = True Then
                 For j As Integer = 0 To t.Rows.Count(True) - 1
                     ' Data starts at row h because the header written above takes rows 0 to h-1.
-                    s(j + h, r).Value = t(j, i, True)
+                    s(j + h, k).Value = t(j, i, True)
                 Next
-                r += 1
+                k += 1
 
             End If
         Next

@@ -106,18 +106,18 @@ Partial Public Module UserCode
     Public Sub Click_9b1d0f1e(ByVal e As Foxtable.ControlEventArgs)
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
         Dim i, j As Integer
-        Dim c As Integer = Tb.HeaderRows
+        Dim h As Integer = Tb.HeaderRows
         Dim book As New Foxtable.XLS.Book()
         Dim sheet As Foxtable.XLS.Sheet = book.Sheets(0)
-        Dim j1 As Integer
+        Dim k As Integer
 
         Tb.CreateSheetHeader(sheet, 0, 0, True)
         For i = 0 To Tb.Cols.Count - 1
             If Tb.Cols(i).Visible Then
                 For j = 0 To Tb.Rows.Count(True) - 1
-                    sheet(j + c, j1).Value = Tb(j, i, True)
+                    sheet(j + h, k).Value = Tb(j, i, True)
                 Next
-                j1 = j1 + 1
+                k = k + 1
             End If
         Next
 
