@@ -169,19 +169,19 @@ Partial Public Module UserCode
         End If
         filter = Vars.Var("filter") & "" & filter
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
-        Dim st As New SQlCrossTableBuilder("统计表1", "数据库")
+        Dim b As New SQlCrossTableBuilder("统计表1", "数据库")
 
         Dim i As Integer
         For Each cn As Connection In GlobalProperties.Connections
-            If Vars.Var("外部数据源") = cn.Name Then st.ConnectionName = Vars.Var("外部数据源")
+            If Vars.Var("外部数据源") = cn.Name Then b.ConnectionName = Vars.Var("外部数据源")
         Next
         For i = 0 To Vars.Var("级数")
-            st.HGroups.AddDef("科目名称" & i & "")
+            b.HGroups.AddDef("科目名称" & i & "")
         Next
-        st.VGroups.AddDef("地块名称")
-        st.Totals.AddDef("金额", False)
-        st.Filter = filter & " And (业务性质='销售收入预测' or 业务性质='销售面积预测'or 业务性质='开发成本预测')"
-        st.Build()
+        b.VGroups.AddDef("地块名称")
+        b.Totals.AddDef("金额", False)
+        b.Filter = filter & " And (业务性质='销售收入预测' or 业务性质='销售面积预测'or 业务性质='开发成本预测')"
+        b.Build()
 
         Tb.DataSource = GlobalProperties.DataTables("统计表1")
         GlobalProperties.DataTables("统计表1").AllowEdit = False
@@ -197,16 +197,16 @@ Partial Public Module UserCode
             Next
             r1("合计") = r1("合计") / 2
         Next
-        Dim rt As Row
-        rt = GlobalProperties.Tables("统计表1").AddNew
+        Dim r As Row
+        r = GlobalProperties.Tables("统计表1").AddNew
 
-        rt("科目名称0") = "净利润"
+        r("科目名称0") = "净利润"
         Dim c0 As Col
         For Each c0 In Tb.Cols
             If c0.Name Like "*金额*" Then
-                rt(c0.Name) = Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*开发成本*'")
+                r(c0.Name) = Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*开发成本*'")
             End If
-            rt("合计") = Tb.Compute("sum(合计)", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(合计)", "科目名称0 like '*开发成本*'")
+            r("合计") = Tb.Compute("sum(合计)", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(合计)", "科目名称0 like '*开发成本*'")
         Next
 
 
