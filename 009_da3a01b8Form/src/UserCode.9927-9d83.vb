@@ -225,34 +225,34 @@ Partial Public Module UserCode
         Dim tbl As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
         Dim rowPerPage As Integer = 20
 
-        Dim pageCount As Integer
-        Dim tableCount As Integer
+        Dim page As Integer
+        Dim colIndex As Integer
         Dim i As Integer
 
-        For pageCount = 0 To System.Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1
+        For page = 0 To System.Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1
             Dim tab As New C1.C1Preview.RenderTable()
             tab.Style.GridLines.All = New C1.C1Preview.LineDef(Color.Gray)
             tab.CellStyle.Spacing.All = 1
 
-            For tableCount = 0 To tbl.Cols.Count - 1
-                tab.Cells(0, tableCount).Text = tbl.Cols(tableCount).Caption
-                For i = pageCount * rowPerPage To Math.Min((tbl.Rows.Count - 1), ((pageCount + 1) * rowPerPage - 1))
+            For colIndex = 0 To tbl.Cols.Count - 1
+                tab.Cells(0, colIndex).Text = tbl.Cols(colIndex).Caption
+                For i = page * rowPerPage To Math.Min((tbl.Rows.Count - 1), ((page + 1) * rowPerPage - 1))
 
-                    If tbl.Cols(tableCount).Name Like "*金额*" Then
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Text = Format(tbl.Rows(i)(tableCount), "#,##0.00")
+                    If tbl.Cols(colIndex).Name Like "*金额*" Then
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Text = Format(tbl.Rows(i)(colIndex), "#,##0.00")
                     Else
 
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Text = tbl.Rows(i)(tableCount)
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Text = tbl.Rows(i)(colIndex)
 
                     End If
                 Next
             Next
 
-            If pageCount < Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1 Then
+            If page < Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1 Then
                 tab.BreakAfter = C1.C1Preview.BreakEnum.Page
             End If
 
