@@ -15,7 +15,7 @@ Partial Public Module UserCode
     ''' </summary>
     Public Sub Click_935042a7(ByVal e As Foxtable.ControlEventArgs)
         '定义表
-        Dim dt As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
+        Dim t As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
         ' tjcb1 is the one grouping box that must be filled, which guarantees at least one group.
         If e.Form.Controls("tjcb1").value = Nothing Then
             MessageBox.Show("至少选择一个统计范围!")
@@ -180,12 +180,12 @@ Partial Public Module UserCode
         dsTemp1.Combine(arr,dsTemp3,arr)
         dsTemp1.Combine(arr,dsTemp4,arr)
         dsTemp1.Combine(arr,dsTemp2,arr)
-        dt.DataSource = dsTemp1
+        t.DataSource = dsTemp1
         Dim dTemp = GlobalProperties.DataTables("" & e.Form.Name & "_Table1").DataCols
         ' 期末 expressions refer to 期初_数量 and 期初_金额, so those two must be added first. IsNull turns
         ' a group missing from one source into 0. Example: opening in 100, opening out 30 gives 期初
         ' 70. With in 50 and out 20, 期末 is 70 + 50 - 20 = 100.
-        If dt.Cols.Contains("期初入库金额") Then
+        If t.Cols.Contains("期初入库金额") Then
             dTemp.Add("期初_数量", GetType(Double),"IsNull([期初入库数量],0) - ISNULL([期初出库数量],0)")
             dTemp.Add("期初_金额", GetType(Double),"IsNull([期初入库金额],0) - ISNULL([期初出库金额],0)")
             dTemp.Add("期末_数量", GetType(Double),"IsNull([期初_数量],0) +ISNULL([入库_数量],0)- ISNULL([出库_数量],0)")
@@ -193,15 +193,15 @@ Partial Public Module UserCode
         End If
         dTemp = Nothing
         ' These columns are only hidden, not removed, because the 期初 expressions still read them.
-        dt.Cols("期初入库数量").visible = False
-        dt.Cols("期初入库金额").visible = False
-        dt.Cols("期初出库数量").visible = False
-        dt.Cols("期初出库金额").visible = False
+        t.Cols("期初入库数量").visible = False
+        t.Cols("期初入库金额").visible = False
+        t.Cols("期初出库数量").visible = False
+        t.Cols("期初出库金额").visible = False
         ' With g group columns, 期初_数量 sits at index g+8, after the eight summed columns.
         ' Subtracting 8 places it at g, just after the groups. 期初_金额 then goes from g+9 to g+1.
-        dt.Cols("期初_数量").move(dt.Cols("期初_数量").index -8)
-        dt.Cols("期初_金额").move(dt.Cols("期初_金额").index -8)
-        dt.AutoSizeCols(2)
+        t.Cols("期初_数量").move(t.Cols("期初_数量").index -8)
+        t.Cols("期初_金额").move(t.Cols("期初_金额").index -8)
+        t.AutoSizeCols(2)
 
     End Sub
 
