@@ -15,9 +15,9 @@ Partial Public Module UserCode
         Dim Combinecaptionstr As String
         Dim t As Table
         Dim dataFiller As Filler
-        Dim intRow As Row
+        Dim r As Row
         t = GlobalProperties.Tables($"{e.Form.Name}_table1")
-        intRow = GlobalProperties.Vars.Var("父表t").Current
+        r = GlobalProperties.Vars.Var("父表t").Current
         ' The temporary table is emptied first so rows from an earlier opening do not carry over.
         GlobalProperties.DataTables("临时表").DeleteFor("")
         GlobalProperties.Vars.Var("查询表") = GlobalProperties.Tables($"{e.Form.Name}_table1")
@@ -189,14 +189,14 @@ Partial Public Module UserCode
         Dim t As Table
         '获取控件的值 '
         GlobalProperties.Vars.Var("地块名称") = e.Form.Controls("地块名称").text
-        Dim Val As String = e.Form.Controls("地块名称").text
+        Dim s As String = e.Form.Controls("地块名称").text
         t = GlobalProperties.Tables($"{e.Form.Name}_Table1")
         ' Empty text removes the filter. Other text is matched anywhere in 地块名称.
-        If Val = "" Then
+        If s = "" Then
             t.Filter = ""
         Else
-            Val = "'*" & Val & "*'"
-            t.Filter = "地块名称 Like " & Val
+            s = "'*" & s & "*'"
+            t.Filter = "地块名称 Like " & s
         End If
     End Sub
 
