@@ -59,10 +59,10 @@ Partial Public Module UserCode
         ' Values count as they are saved: without their spaces, and blank ones (deleted below) not
         ' at all.
         Dim li As New Generic.List(Of String)
-        Dim i1 As String
-        For Each i1 In dt.GetUniqueValues("Trim(" & Vars.Var("窗口名称") & ") <> ''", CType(Vars.Var("窗口名称"), String))
-            If Not li.Contains(i1.Replace(" ", "")) Then i = i + 1
-            li.Add(i1.Replace(" ", ""))
+        Dim s As String
+        For Each s In dt.GetUniqueValues("Trim(" & Vars.Var("窗口名称") & ") <> ''", CType(Vars.Var("窗口名称"), String))
+            If Not li.Contains(s.Replace(" ", "")) Then i = i + 1
+            li.Add(s.Replace(" ", ""))
         Next
         If dt.Compute("count(" & Vars.Var("窗口名称") & ")", "Trim(" & Vars.Var("窗口名称") & ") <> ''") <> i Then
             MessageBox.Show("" & Vars.Var("窗口名称") & "重复,不能保存!")
@@ -268,8 +268,8 @@ Partial Public Module UserCode
         GlobalProperties.DataTables.Item(Vars.Var("窗口名称")).deletefor("" & Vars.Var("窗口名称") & " Like '%个%' and " & Vars.Var("窗口名称") & " like '%体%'")
         Dim i As Integer = 0
         Dim li As Generic.List(Of String) = dt.GetUniqueValues("", CType(Vars.Var("窗口名称"), String))
-        Dim i1 As String
-        For Each i1 In li
+        Dim s As String
+        For Each s In li
             i = i + 1
         Next
         If dt.DataRows.Count <> i Then
