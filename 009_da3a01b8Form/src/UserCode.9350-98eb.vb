@@ -209,8 +209,8 @@ Partial Public Module UserCode
     ''' 按钮的Click事件
     ''' </summary>
     Public Sub Click_946b971e(ByVal e As Foxtable.ControlEventArgs)
-        Dim dtTable = CurrentTable
-        Dim st As String = dtTable.Cols(dtTable.ColSel).Name
+        Dim t = CurrentTable
+        Dim st As String = t.Cols(t.ColSel).Name
         Select Case st
             ' 存货名称 is refused here so that values are only entered one by one, never repeated down
             ' the column.
@@ -307,8 +307,8 @@ Partial Public Module UserCode
     ''' 按钮的Click事件
     ''' </summary>
     Public Sub Click_98ebd5bf(ByVal e As Foxtable.ControlEventArgs)
-        Dim dtTable = GlobalProperties.Tables("" & e.Form.Name & "_table1")
-        Dim st As String = dtTable.Cols(dtTable.ColSel).Name
+        Dim t = GlobalProperties.Tables("" & e.Form.Name & "_table1")
+        Dim st As String = t.Cols(t.ColSel).Name
         Foxtable.Syscmd.Edit.RepeatFill()
     End Sub
 
