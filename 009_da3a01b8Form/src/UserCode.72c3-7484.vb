@@ -54,22 +54,22 @@ Partial Public Module UserCode
     End Sub
 
     Sub Click_741ced39(ByVal e As Foxtable.ControlEventArgs)
-        Dim r As Integer
+        Dim k As Integer
         Dim t As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
         Dim h As Integer = t.HeaderRows
 
         Dim b As New Foxtable.XLS.Book
         Dim s As Foxtable.XLS.Sheet = b.Sheets(0)
         t.CreateSheetHeader(s, 0, 0, True)
-        ' r counts only visible columns, so hidden columns leave no gaps. Example: visible,
+        ' k counts only visible columns, so hidden columns leave no gaps. Example: visible,
         ' hidden, visible fill sheet columns 0 and 1.
         For i As Integer = 0 To t.Cols.Count - 1
             If t.Cols(i).Visible = True Then
                 For j As Integer = 0 To t.Rows.Count(True) - 1
                     ' Data starts at row h because the header written above takes rows 0 to h-1.
-                    s(j + h, r).Value = t(j, i, True)
+                    s(j + h, k).Value = t(j, i, True)
                 Next
-                r += 1
+                k += 1
 
             End If
         Next
@@ -81,7 +81,7 @@ Partial Public Module UserCode
     End Sub
 
     Sub Click_742b8db2(ByVal e As Foxtable.ControlEventArgs)
-        Dim d3 As Foxtable.DataTable = Datatables("数据库")
+        Dim dt As Foxtable.DataTable = Datatables("数据库")
         Vars("filter3") = "先按进度查询!"
         Vars("单据类型") = "开发发票预测"
         Dim filter As String
@@ -98,19 +98,19 @@ Partial Public Module UserCode
             If Vars("起始日期") IsNot Nothing Then
                 ' sourcetype 1 delimits dates with #, sourcetype 2 with quotes; any other type
                 ' adds no date condition.
-                If d3.sourcetype = 1 Then
+                If dt.sourcetype = 1 Then
                     filter &= " and " & Vars("统计日期") & " >= #" & Vars("起始日期") & "#"
 
-                ElseIf d3.sourcetype = 2 Then
+                ElseIf dt.sourcetype = 2 Then
                     filter &= " and " & Vars("统计日期") & " >= '" & Vars("起始日期") & "'"
                 End If
             End If
 
             If Vars("截止日期") IsNot Nothing Then
-                If d3.sourcetype = 1 Then
+                If dt.sourcetype = 1 Then
                     filter &= " and " & Vars("统计日期") & " <= #" & Vars("截止日期") & "#"
 
-                ElseIf d3.sourcetype = 2 Then
+                ElseIf dt.sourcetype = 2 Then
                     filter &= " and " & Vars("统计日期") & " <= '" & Vars("截止日期") & "'"
                 End If
             End If

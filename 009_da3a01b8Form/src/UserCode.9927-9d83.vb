@@ -16,31 +16,31 @@ Partial Public Module UserCode
         MessageBox.Show("保存成功!")
     End Sub
     Public Sub TextChanged_99dc89f5(ByVal e As Foxtable.ControlEventArgs)
-        If CType(e.Form.Controls("用户分组"), Object).text = "" Then
-            CType(e.Form.Controls("用户姓名"), Object).text = "管理员"
+        If e.Form.Controls("用户分组").text = "" Then
+            e.Form.Controls("用户姓名").text = "管理员"
             With Foxtable.GlobalProperties.DataTables("用户管理")
-                .LoadFilter = "[公司名称] = '" & Replace(CType(e.Form.Controls("公司名称"), Object).text, "'", "''") & "' and [用户姓名] = '" & "管理员" & "'"
+                .LoadFilter = "[公司名称] = '" & Replace(e.Form.Controls("公司名称").text, "'", "''") & "' and [用户姓名] = '" & "管理员" & "'"
                 .Load(True)
             End With
         Else
             With Foxtable.GlobalProperties.DataTables("用户管理")
-                .LoadFilter = "[公司名称] = '" & Replace(CType(e.Form.Controls("公司名称"), Object).text, "'", "''") & "' and [用户分组] = '" & Replace(CType(e.Form.Controls("用户分组"), Object).text, "'", "''") & "'"
+                .LoadFilter = "[公司名称] = '" & Replace(e.Form.Controls("公司名称").text, "'", "''") & "' and [用户分组] = '" & Replace(e.Form.Controls("用户分组").text, "'", "''") & "'"
                 .Load(True)
             End With
-            CType(e.Form.Controls("用户姓名"), Object).text = ""
+            e.Form.Controls("用户姓名").text = ""
         End If
     End Sub
     Public Sub Click_9a3b0054(ByVal e As Foxtable.ControlEventArgs)
-        Dim str As String = CType(e.Form.Controls("新密码1"), Object).Value
+        Dim str As String = e.Form.Controls("新密码1").Value
         With Foxtable.GlobalProperties.Tables("用户管理").Rows(0)
 
-            If CType(e.Form.Controls("旧密码"), Object).Value = .Item("用户密码") Then
-                If CType(e.Form.Controls("新密码1"), Object).Value <> CType(e.Form.Controls("新密码2"), Object).Value Then
+            If e.Form.Controls("旧密码").Value = .Item("用户密码") Then
+                If e.Form.Controls("新密码1").Value <> e.Form.Controls("新密码2").Value Then
                     MessageBox.Show("新密码不一致,请重新输入密码!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
                     Exit Sub
                 Else
-                    .Item("用户密码") = CType(e.Form.Controls("新密码1"), Object).Value
+                    .Item("用户密码") = e.Form.Controls("新密码1").Value
 
                 End If
             Else
@@ -57,10 +57,10 @@ Partial Public Module UserCode
         ' Values count as they are saved: without their spaces, and blank ones (deleted below) not
         ' at all.
         Dim li As New Generic.List(Of String)
-        Dim i1 As String
-        For Each i1 In dt.GetUniqueValues("Trim(" & Vars.Var("窗口名称") & ") <> ''", CType(Vars.Var("窗口名称"), String))
-            If Not li.Contains(i1.Replace(" ", "")) Then i = i + 1
-            li.Add(i1.Replace(" ", ""))
+        Dim s As String
+        For Each s In dt.GetUniqueValues("Trim(" & Vars.Var("窗口名称") & ") <> ''", CType(Vars.Var("窗口名称"), String))
+            If Not li.Contains(s.Replace(" ", "")) Then i = i + 1
+            li.Add(s.Replace(" ", ""))
         Next
         If dt.Compute("count(" & Vars.Var("窗口名称") & ")", "Trim(" & Vars.Var("窗口名称") & ") <> ''") <> i Then
             MessageBox.Show("" & Vars.Var("窗口名称") & "重复,不能保存!")
@@ -85,7 +85,7 @@ Partial Public Module UserCode
 
     End Sub
     Public Sub TextChanged_9acdd61f(ByVal e As Foxtable.ControlEventArgs)
-        Dim Keyword As String = CType(e.Form.Controls("TextBox1"), Object).Text
+        Dim Keyword As String = e.Form.Controls("TextBox1").Text
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
 
         If Keyword = "" Then
@@ -104,18 +104,18 @@ Partial Public Module UserCode
     Public Sub Click_9b1d0f1e(ByVal e As Foxtable.ControlEventArgs)
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
         Dim i, j As Integer
-        Dim c As Integer = Tb.HeaderRows
+        Dim h As Integer = Tb.HeaderRows
         Dim book As New Foxtable.XLS.Book()
         Dim sheet As Foxtable.XLS.Sheet = book.Sheets(0)
-        Dim j1 As Integer
+        Dim k As Integer
 
         Tb.CreateSheetHeader(sheet, 0, 0, True)
         For i = 0 To Tb.Cols.Count - 1
             If Tb.Cols(i).Visible Then
                 For j = 0 To Tb.Rows.Count(True) - 1
-                    sheet(j + c, j1).Value = Tb(j, i, True)
+                    sheet(j + h, k).Value = Tb(j, i, True)
                 Next
-                j1 = j1 + 1
+                k = k + 1
             End If
         Next
 
@@ -132,7 +132,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_9b6b2d1a(ByVal e As Foxtable.ControlEventArgs)
-        Dim Keyword As String = CType(e.Form.Controls("TextBox1"), Object).Text
+        Dim Keyword As String = e.Form.Controls("TextBox1").Text
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
 
         If Keyword = "" Then
@@ -167,19 +167,19 @@ Partial Public Module UserCode
         End If
         filter = Vars.Var("filter") & "" & filter
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
-        Dim st As New SQlCrossTableBuilder("统计表1", "数据库")
+        Dim b As New SQlCrossTableBuilder("统计表1", "数据库")
 
         Dim i As Integer
         For Each cn As Connection In GlobalProperties.Connections
-            If Vars.Var("外部数据源") = cn.Name Then st.ConnectionName = Vars.Var("外部数据源")
+            If Vars.Var("外部数据源") = cn.Name Then b.ConnectionName = Vars.Var("外部数据源")
         Next
         For i = 0 To Vars.Var("级数")
-            st.HGroups.AddDef("科目名称" & i & "")
+            b.HGroups.AddDef("科目名称" & i & "")
         Next
-        st.VGroups.AddDef("地块名称")
-        st.Totals.AddDef("金额", False)
-        st.Filter = filter & " And (业务性质='销售收入预测' or 业务性质='销售面积预测'or 业务性质='开发成本预测')"
-        st.Build()
+        b.VGroups.AddDef("地块名称")
+        b.Totals.AddDef("金额", False)
+        b.Filter = filter & " And (业务性质='销售收入预测' or 业务性质='销售面积预测'or 业务性质='开发成本预测')"
+        b.Build()
 
         Tb.DataSource = GlobalProperties.DataTables("统计表1")
         GlobalProperties.DataTables("统计表1").AllowEdit = False
@@ -195,16 +195,16 @@ Partial Public Module UserCode
             Next
             r1("合计") = r1("合计") / 2
         Next
-        Dim rt As Row
-        rt = GlobalProperties.Tables("统计表1").AddNew
+        Dim r As Row
+        r = GlobalProperties.Tables("统计表1").AddNew
 
-        rt("科目名称0") = "净利润"
+        r("科目名称0") = "净利润"
         Dim c0 As Col
         For Each c0 In Tb.Cols
             If c0.Name Like "*金额*" Then
-                rt(c0.Name) = Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*开发成本*'")
+                r(c0.Name) = Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(" & c0.Name & ")", "科目名称0 like '*开发成本*'")
             End If
-            rt("合计") = Tb.Compute("sum(合计)", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(合计)", "科目名称0 like '*开发成本*'")
+            r("合计") = Tb.Compute("sum(合计)", "科目名称0 like '*销售收入*'") - Tb.Compute("sum(合计)", "科目名称0 like '*开发成本*'")
         Next
 
 
@@ -223,35 +223,34 @@ Partial Public Module UserCode
         Dim tbl As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
         Dim rowPerPage As Integer = 20
 
-        Dim pageCount As Integer
-        Dim tableCount As Integer
+        Dim page As Integer
+        Dim colIndex As Integer
         Dim i As Integer
-        Dim j As Integer
 
-        For pageCount = 0 To System.Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1
+        For page = 0 To System.Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1
             Dim tab As New C1.C1Preview.RenderTable()
             tab.Style.GridLines.All = New C1.C1Preview.LineDef(Color.Gray)
             tab.CellStyle.Spacing.All = 1
 
-            For tableCount = 0 To tbl.Cols.Count - 1
-                tab.Cells(0, tableCount).Text = tbl.Cols(tableCount).Caption
-                For i = pageCount * rowPerPage To Math.Min((tbl.Rows.Count - 1), ((pageCount + 1) * rowPerPage - 1))
+            For colIndex = 0 To tbl.Cols.Count - 1
+                tab.Cells(0, colIndex).Text = tbl.Cols(colIndex).Caption
+                For i = page * rowPerPage To Math.Min((tbl.Rows.Count - 1), ((page + 1) * rowPerPage - 1))
 
-                    If tbl.Cols(tableCount).Name Like "*金额*" Then
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Text = Format(tbl.Rows(i)(tableCount), "#,##0.00")
+                    If tbl.Cols(colIndex).Name Like "*金额*" Then
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Text = Format(tbl.Rows(i)(colIndex), "#,##0.00")
                     Else
 
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
-                        tab.Cells(i - pageCount * rowPerPage + 1, tableCount).Text = tbl.Rows(i)(tableCount)
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignVert = C1.C1Preview.AlignVertEnum.Center
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
+                        tab.Cells(i - page * rowPerPage + 1, colIndex).Text = tbl.Rows(i)(colIndex)
 
                     End If
                 Next
             Next
 
-            If pageCount < Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1 Then
+            If page < Math.Ceiling(tbl.Rows.Count / rowPerPage) - 1 Then
                 tab.BreakAfter = C1.C1Preview.BreakEnum.Page
             End If
 
@@ -267,8 +266,8 @@ Partial Public Module UserCode
         GlobalProperties.DataTables.Item(Vars.Var("窗口名称")).deletefor("" & Vars.Var("窗口名称") & " Like '%个%' and " & Vars.Var("窗口名称") & " like '%体%'")
         Dim i As Integer = 0
         Dim li As Generic.List(Of String) = dt.GetUniqueValues("", CType(Vars.Var("窗口名称"), String))
-        Dim i1 As String
-        For Each i1 In li
+        Dim s As String
+        For Each s In li
             i = i + 1
         Next
         If dt.DataRows.Count <> i Then
