@@ -7,7 +7,7 @@ Partial Public Module UserCode
         Dim 录入表 As Table = Foxtable.GlobalProperties.Vars.Var("录入表")
         Dim 行高行 As Row = GlobalProperties.Tables("打印设置").Rows(0)
         Dim doc As New PrintDoc
-        Dim childcol As Integer
+        Dim rowNo As Integer
         Dim renderTable1 As New C1.C1Preview.RenderTable
         Dim rendertext1 As New C1.C1Preview.RenderText
         Dim rendertext As New C1.C1Preview.RenderText
@@ -37,7 +37,7 @@ Partial Public Module UserCode
         totalrow("数量") = 录入表.compute("sum(数量)")
         totalrow("金额") = 录入表.compute("sum(金额)")
         For q As Integer = 0 To Math.Ceiling(录入表.Rows.Count(True) / PerRowCount) - 1
-            childcol = 0
+            rowNo = 0
 
             rendertext = New C1.C1Preview.RenderText()
             rendertext.Style.FontBold = True
@@ -134,9 +134,9 @@ Partial Public Module UserCode
 
                 Dim colh As Integer
                 colh = 行高行.item("行高")
-                renderTable.Rows(childcol).Height = colh
-                renderTable.Rows(childcol + 1).Height = colh
-                childcol += 1
+                renderTable.Rows(rowNo).Height = colh
+                renderTable.Rows(rowNo + 1).Height = colh
+                rowNo += 1
                 renderTable.Cols(i).Width = 15
                 renderTable.Cells(1, i).SpanRows = GlobalProperties.Vars.Var("每页行数")
                 Dim trow As Row = 录入表.Rows.Item(录入表.Rows.Count(True) - 1, True)
