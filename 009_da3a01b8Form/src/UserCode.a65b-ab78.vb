@@ -9,7 +9,6 @@ Partial Public Module UserCode
         Dim doc As New PrintDoc
         Dim rowNo As Integer
         Dim renderTable1 As New C1.C1Preview.RenderTable
-        Dim rendertext1 As New C1.C1Preview.RenderText
         Dim rendertext As New C1.C1Preview.RenderText
 
 
@@ -191,8 +190,7 @@ Partial Public Module UserCode
         End If
         Dim hrow As Row = GlobalProperties.Vars.Var("父表t").current
 
-        Dim form = e.Form
-        form.Controls("单据编号").text = "单据编号" & hrow.item("单据编号")
+        e.Form.Controls("单据编号").text = "单据编号" & hrow.item("单据编号")
 
     End Sub
 
