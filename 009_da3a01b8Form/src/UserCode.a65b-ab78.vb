@@ -255,7 +255,7 @@ Partial Public Module UserCode
     End Sub
 
     Sub Click_aa73e0d3(ByVal e As Foxtable.ControlEventArgs)
-        GlobalProperties.Forms("单位名称").Open(2147483647, 2147483647)
+        GlobalProperties.Forms("单位名称").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
     Sub Click_aafa50d3(ByVal e As Foxtable.ControlEventArgs)
