@@ -8,10 +8,9 @@ Partial Public Module UserCode
     Public Sub Click_b7e28f6d(e As Foxtable.ControlEventArgs)
         '控件 Button1 的 Click 事件执行的代码
         Dim dt As Foxtable.DataTable = GlobalProperties.DataTables(e.Form.Name)
-        Dim dt2 As Foxtable.DataTable = GlobalProperties.DataTables(e.Form.Name)
         ' Before counting, rows whose value in the column named after the form contains both 个 and
         ' 体 are deleted, so they never count as duplicates.
-        dt2.DeleteFor("" + e.Form.Name + " Like '%个%' and " + e.Form.Name + " like '%体%'")
+        dt.DeleteFor("" + e.Form.Name + " Like '%个%' and " + e.Form.Name + " like '%体%'")
         Dim res As Integer = 0
         ' Adding is blocked when any value repeats, because the distinct count then falls below
         ' the row count. For example, 5 rows with 4 distinct values gives 4 ≠ 5.
