@@ -23,7 +23,7 @@ Partial Public Module UserCode
             Return
         End If
         Dim dr As Row = Tables(e.Form.Name & "_table1").AddNew
-        Tables("单位名称").Position = CInt(Tables(e.Form.Name & "_table1").Rows.count)
+        Tables("单位名称").Position = Tables(e.Form.Name & "_table1").Rows.count
     End Sub
 
     Public Sub AfterLoad_b8179be2(e As Foxtable.FormEventArgs)
