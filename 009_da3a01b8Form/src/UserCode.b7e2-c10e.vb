@@ -37,8 +37,8 @@ Partial Public Module UserCode
         Dim com As New Foxtable.SQLCommand
         ' ConnectionName is set only when 外部数据源 matches a defined connection. Otherwise it stays
         ' unset.
-        For Each t As Connection In GlobalProperties.Connections
-            If Vars("外部数据源") = t.Name Then
+        For Each conn As Connection In GlobalProperties.Connections
+            If Vars("外部数据源") = conn.Name Then
                 com.ConnectionName = Vars("外部数据源")
             End If
         Next
@@ -96,11 +96,11 @@ Partial Public Module UserCode
     Public Sub Click_b858144f(e As Foxtable.ControlEventArgs)
         '控件 Button6 的 Click 事件执行的代码
         For Each dr As Row In Vars("编辑表").Rows
-            For Each ed As Col In Vars("编辑表").cols
+            For Each col As Col In Vars("编辑表").cols
                 ' The first empty visible cell in any row stops the save, so nothing is saved
                 ' until every shown field is filled.
-                If dr.IsNull(ed.Name) AndAlso ed.Visible = True Then
-                    MessageBox.Show(ed.Name + "为空,保存失败!")
+                If dr.IsNull(col.Name) AndAlso col.Visible = True Then
+                    MessageBox.Show(col.Name + "为空,保存失败!")
                     Return
                 End If
             Next
@@ -268,9 +268,9 @@ Partial Public Module UserCode
                 End If
             Next
             For Each node As Foxtable.WinForm.TreeNode In .AllNodes
-                Dim ds As Foxtable.DataRow = dt.Find("" + n + "= '" + node.Name + "'")
-                If ds Is Nothing = False Then
-                    node.Text = ds("标题")
+                Dim dr As Foxtable.DataRow = dt.Find("" + n + "= '" + node.Name + "'")
+                If dr Is Nothing = False Then
+                    node.Text = dr("标题")
                 End If
             Next
         End With
@@ -283,8 +283,8 @@ Partial Public Module UserCode
 
             For i As Integer = 0 To .Items.Count - 1
                 .SetItemChecked(i, True)
-                Dim t As Row = Tables("用户管理").Rows(0)
-                t.Item(.Items(i)) = True
+                Dim r As Row = Tables("用户管理").Rows(0)
+                r.Item(.Items(i)) = True
             Next
         End With
     End Sub
