@@ -11,14 +11,14 @@ Partial Public Module UserCode
         ' Before counting, rows whose value in the column named after the form contains both 个 and
         ' 体 are deleted, so they never count as duplicates.
         dt.DeleteFor("" + e.Form.Name + " Like '%个%' and " + e.Form.Name + " like '%体%'")
-        Dim res As Integer = 0
+        Dim uniqueCount As Integer = 0
         ' Adding is blocked when any value repeats, because the distinct count then falls below
         ' the row count. For example, 5 rows with 4 distinct values gives 4 ≠ 5.
         Dim lst As List(Of String) = dt.GetUniqueValues("", e.Form.Name)
         For Each v As String In lst
-            res += 1
+            uniqueCount += 1
         Next
-        If dt.DataRows.Count <> res Then
+        If dt.DataRows.Count <> uniqueCount Then
             MessageBox.Show("" + e.Form.Name + "重复,不能增加!")
             Return
         End If
@@ -317,12 +317,12 @@ Partial Public Module UserCode
         '控件 Button1 的 Click 事件执行的代码
         Dim dt As Foxtable.DataTable = GlobalProperties.DataTables(Vars("窗口名称"))
         DataTables(Vars("窗口名称")).deletefor("" & Vars("窗口名称") & " Like '%个%' and " & Vars("窗口名称") & " like '%体%'")
-        Dim res As Integer = 0
+        Dim uniqueCount As Integer = 0
         Dim lst As List(Of String) = dt.GetUniqueValues("", Vars("窗口名称"))
         For Each v As String In lst
-            res += 1
+            uniqueCount += 1
         Next
-        If dt.DataRows.Count <> res Then
+        If dt.DataRows.Count <> uniqueCount Then
             MessageBox.Show("" & Vars("窗口名称") & "重复,不能增加!")
             Return
         End If
