@@ -137,13 +137,13 @@ Partial Public Module UserCode
         Dim Dtc As Foxtable.DataTable = DataTables(e.Form.Name)
         DataTables(e.Form.Name).DeleteFor("" & e.Form.Name & " Like '%个%' and " & e.Form.Name & " like '%体%'")
 
-        Dim Ucl As Integer = 0
+        Dim uniqueCount As Integer = 0
         Dim tstr As String
         Dim Lstr As List(Of String) = Dtc.GetUniqueValues("", e.Form.Name)
         For Each tstr In Lstr
-            Ucl = Ucl + 1
+            uniqueCount = uniqueCount + 1
         Next tstr
-        If Dtc.DataRows.Count <> Ucl Then
+        If Dtc.DataRows.Count <> uniqueCount Then
             MessageBox.Show("" & e.Form.Name & "重复,不能增加!")
         Else
             Dim Ro As Foxtable.Row

@@ -135,18 +135,18 @@ Partial Public Module UserCode
         Dim mel As Foxtable.DataTable
         mel = GlobalProperties.DataTables(Vars("窗口名称"))
 
-        Dim rownumber As Integer
-        rownumber = 0
+        Dim uniqueCount As Integer
+        uniqueCount = 0
 
         ' Counts the distinct values. Fewer distinct values than rows means a duplicate, e.g. 5
         ' rows A,B,B,C,D give 4, so the save is refused. Values count as they are saved: without
         ' their spaces, and blank ones (deleted below) not at all.
         Dim names As New List(Of String)
         For Each mysubname As String In mel.GetUniqueValues("Trim(" & Vars("窗口名称") & ") <> ''", Vars("窗口名称"))
-            If Not names.Contains(mysubname.Replace(" ", "")) Then rownumber = rownumber + 1
+            If Not names.Contains(mysubname.Replace(" ", "")) Then uniqueCount = uniqueCount + 1
             names.Add(mysubname.Replace(" ", ""))
         Next
-        If mel.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> rownumber Then
+        If mel.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> uniqueCount Then
             MessageBox.Show("" & Vars("窗口名称") & "重复,不能保存!")
             Exit Sub
         End If
