@@ -132,8 +132,8 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_e618eb87(ByVal e As Foxtable.ControlEventArgs)
-        Dim mel As Foxtable.DataTable
-        mel = GlobalProperties.DataTables(Vars("窗口名称"))
+        Dim dt As Foxtable.DataTable
+        dt = GlobalProperties.DataTables(Vars("窗口名称"))
 
         Dim uniqueCount As Integer
         uniqueCount = 0
@@ -142,11 +142,11 @@ Partial Public Module UserCode
         ' rows A,B,B,C,D give 4, so the save is refused. Values count as they are saved: without
         ' their spaces, and blank ones (deleted below) not at all.
         Dim names As New List(Of String)
-        For Each mysubname As String In mel.GetUniqueValues("Trim(" & Vars("窗口名称") & ") <> ''", Vars("窗口名称"))
+        For Each mysubname As String In dt.GetUniqueValues("Trim(" & Vars("窗口名称") & ") <> ''", Vars("窗口名称"))
             If Not names.Contains(mysubname.Replace(" ", "")) Then uniqueCount = uniqueCount + 1
             names.Add(mysubname.Replace(" ", ""))
         Next
-        If mel.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> uniqueCount Then
+        If dt.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> uniqueCount Then
             MessageBox.Show("" & Vars("窗口名称") & "重复,不能保存!")
             Exit Sub
         End If
