@@ -174,8 +174,8 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_e660a603(ByVal e As Foxtable.ControlEventArgs)
-        Dim t As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
-        Dim selectNode As WinForm.TreeNode = t.SelectedNode
+        Dim tree As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
+        Dim selectNode As WinForm.TreeNode = tree.SelectedNode
         If selectNode Is Nothing Then Exit Sub
         Dim tablename As String
         tablename = e.Form.Name
@@ -189,8 +189,8 @@ Partial Public Module UserCode
             Exit Sub
         End If
 
-        t.Select()
-        t.BeginEdit()
+        tree.Select()
+        tree.BeginEdit()
     End Sub
 
     Public Sub Click_e6c6fb29(ByVal e As Foxtable.ControlEventArgs)

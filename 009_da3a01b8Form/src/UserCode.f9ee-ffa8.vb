@@ -74,10 +74,10 @@ Partial Public Module UserCode
             Return
         End If
 
-        Dim t As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
+        Dim tree As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim node As Foxtable.WinForm.TreeNode
         Dim i As Integer
-        node = t.SelectedNode
+        node = tree.SelectedNode
         ' The count includes the selected row itself, so a result above 1 means another name
         ' sits under this node's full path.
         i = Tables(name).Compute("count(公司名称)", "" & name & " = '" & node.FullPath & "' or " & name & " like '" & node.FullPath & "\*'")
@@ -90,13 +90,13 @@ Partial Public Module UserCode
         MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
         If res = DialogResult.Yes Then
-            t = e.Form.Controls("TreeView1")
+            tree = e.Form.Controls("TreeView1")
             Dim node1 As Foxtable.WinForm.TreeNode
-            node1 = t.SelectedNode
+            node1 = tree.SelectedNode
             If Not node1 Is Nothing Then
                 node1.Delete()
             End If
-            t.Select()
+            tree.Select()
             r.Delete()
         End If
 
