@@ -18,7 +18,7 @@ Partial Public Module UserCode
     end if
         Dim Command As New SQLCommand '定义数据命令
         Dim dt As DataTable '定义数据命令执行的结果表
-        Dim newRow As DataRow, Connect As Connection
+        Dim dr As DataRow, Connect As Connection
         ' The query uses the connection named as 外部数据源 if one exists; otherwise it uses the
         ' default source.
         For Each Connect In Connections
@@ -30,8 +30,8 @@ Partial Public Module UserCode
         dt = Command.ExecuteReader()
         For Each Row As Row In vars.var("编辑表").Rows
             ' A division already used in 主表 gets a locked row, so it cannot be edited here.
-            newRow = dt.Find("事业部= '" & Row("事业部") & "'")
-            If newRow IsNot Nothing Then
+            dr = dt.Find("事业部= '" & Row("事业部") & "'")
+            If dr IsNot Nothing Then
                 Row.Locked = True
             Else
                 Row.Locked = False
@@ -299,20 +299,20 @@ Partial Public Module UserCode
 
         Dim treeView1 As Foxtable.WinForm.TreeView = CType(e.Form.Controls("TreeView1"), Foxtable.WinForm.TreeView)
 
-        Dim tmp As DataTable = DataTables(tablename)
+        Dim dt As DataTable = DataTables(tablename)
         treeView1.CreateTree(tablename, tablename, "\", "", "")
         ' The first pass must run before any text changes, because FullPath is built from node
         ' text. Each node stores its stored path in Name, and the second pass then finds rows by
         ' Name.
         For Each n1 In treeView1.AllNodes
-            Dim row As DataRow = tmp.Find("" & tablename & " = '" & n1.FullPath & "'")
+            Dim row As DataRow = dt.Find("" & tablename & " = '" & n1.FullPath & "'")
             If row Is Nothing = False Then
                 n1.Name = row.Item(tablename)
             End If
         Next
 
         For Each n1 In treeView1.AllNodes
-            Dim row As DataRow = tmp.Find("" & tablename & "= '" & n1.Name & "'")
+            Dim row As DataRow = dt.Find("" & tablename & "= '" & n1.Name & "'")
             If row Is Nothing = False Then
                 ' Nodes show the 标题 column instead of the path.
                 n1.Text = row.Item("标题")

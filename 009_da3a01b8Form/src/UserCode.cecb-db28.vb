@@ -277,8 +277,8 @@ Partial Public Module UserCode
         Dim c As Foxtable.Col
         Dim FormName As String
 
-        Dim mytable As Foxtable.Row
-        mytable = Vars.Var("父表t").current
+        Dim crow As Foxtable.Row
+        crow = Vars.Var("父表t").current
         Vars.Var("窗口名称") = "地块名称"
         DataTables("临时表").DeleteFor("")
 
