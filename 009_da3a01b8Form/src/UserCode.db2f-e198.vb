@@ -58,14 +58,14 @@ Partial Public Module UserCode
             sg.GroupOn = "*"
             ' The list starts as Nothing, so the result has a leading comma. For example, numeric
             ' columns 数量 and 金额 give ",数量,金额".
-            Dim shoujia As String = Nothing
+            Dim totalCols As String = Nothing
             For Each c As Col In t.Cols
                 If c.IsNumeric = True Then
-                    shoujia = shoujia & "," & c.Name
+                    totalCols = totalCols & "," & c.Name
 
                 End If
             Next
-            sg.TotalOn = shoujia
+            sg.TotalOn = totalCols
             sg.Caption = "总计"
             t.SubtotalGroups.Add(sg)
             t.Subtotal(False)
@@ -81,13 +81,13 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_db80d3e6(ByVal e As Foxtable.ControlEventArgs)
-        Dim obj As Double
+        Dim total As Double
         Dim tb As Object
         tb = Foxtable.GlobalProperties.Vars.Var("录入表")
         ' Sums only the current selection rectangle of the 录入表 table.
-        obj = tb.Aggregate(AggregateEnum.Sum, tb.TopRow, tb.LeftCol, tb.BottomRow, tb.RightCol)
+        total = tb.Aggregate(AggregateEnum.Sum, tb.TopRow, tb.LeftCol, tb.BottomRow, tb.RightCol)
         tb = Nothing
-        MessageBox.Show(obj)
+        MessageBox.Show(total)
 
     End Sub
 
@@ -171,7 +171,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_df0c5c37(ByVal e As Foxtable.ControlEventArgs)
-        Dim tvname As String = e.Form.Name
+        Dim tablename As String = e.Form.Name
         Dim tv As Foxtable.WinForm.TreeView = CType(e.Form.Controls("TreeView1"), Foxtable.WinForm.TreeView)
 
         Dim changeNode As Foxtable.WinForm.TreeNode
@@ -183,10 +183,10 @@ Partial Public Module UserCode
             tv.SelectedNode = changeNode
             tv.Select()
             tv.BeginEdit()
-            newRow = Foxtable.GlobalProperties.Tables(tvname).AddNew
+            newRow = Foxtable.GlobalProperties.Tables(tablename).AddNew
             ' The new row stores the child node's full path in the column named after the form,
             ' matching the tree built in AfterLoad.
-            newRow.Item(tvname) = changeNode.FullPath
+            newRow.Item(tablename) = changeNode.FullPath
         End If
         '改写DataTable中的节点数据
     End Sub
