@@ -58,9 +58,9 @@ Partial Public Module UserCode
         Dim rd As String
         For Each ctl As Foxtable.WinForm.Control In e.Form.Controls
             If TypeOf ctl Is Foxtable.WinForm.RadioButton Then
-                Dim rut As Foxtable.WinForm.RadioButton = ctl
-                If rut.Checked = True Then
-                    rd = rut.Name
+                Dim rb As Foxtable.WinForm.RadioButton = ctl
+                If rb.Checked = True Then
+                    rd = rb.Name
                 End If
             End If
         Next
@@ -71,15 +71,15 @@ Partial Public Module UserCode
         If Vars!地块名称 = Nothing Then MessageBox.Show("选择地块名称!") : Return
         Dim statable As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
         Dim cross As New SQlCrossTableBuilder("统计表1", "数据库")
-        For Each S As Foxtable.Connection In Connections
+        For Each conn As Foxtable.Connection In Connections
             ' If no connection matches 外部数据源, the builder keeps its default connection.
-            If Vars!外部数据源 = S.Name Then
+            If Vars!外部数据源 = conn.Name Then
                 cross.ConnectionName = Vars!外部数据源
             End If
         Next
         ' The range is inclusive, so 级数+1 group levels are created, 科目名称0 through 科目名称{级数}.
-        For isu As Integer = 0 To Vars!级数
-            cross.HGroups.AddDef("科目名称" & isu & "")
+        For level As Integer = 0 To Vars!级数
+            cross.HGroups.AddDef("科目名称" & level & "")
         Next
         cross.VGroups.AddDef("" & rd & "")
         '<汇总列定义 2>
