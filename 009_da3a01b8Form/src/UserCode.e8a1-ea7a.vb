@@ -152,7 +152,6 @@ Partial Public Module UserCode
         Dim t As New C1.C1Preview.RenderTable()
         '页头部分定义
         Dim hd As New C1.C1Preview.RenderText()
-        Dim hd2 As New C1.C1Preview.RenderText()
         doc.PageSetting.TopMargin = 35          '上边距
         doc.PageSetting.BottomMargin = 160   '下边距
         '设定横向打印
