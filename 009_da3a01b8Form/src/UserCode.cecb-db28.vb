@@ -260,16 +260,16 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_da75eb1a(ByVal e As Foxtable.ControlEventArgs)
-        Dim n As String = e.Form.Controls("TextBox1").Text
+        Dim strText As String = e.Form.Controls("TextBox1").Text
         Dim t = Tables("" & e.Form.Name & "_table1")
 
-        If n = "" Then
+        If strText = "" Then
             t.Filter = ""
         Else
             ' Example: "abc" becomes 单位名称 Like '*abc*', which matches the text anywhere in the
             ' name.
-            n = "'*" & n & "*'"
-            t.Filter = "单位名称 Like " & n
+            strText = "'*" & strText & "*'"
+            t.Filter = "单位名称 Like " & strText
         End If
     End Sub
     Public Sub AfterLoad_db11d4fe(ByVal e As Foxtable.FormEventArgs)

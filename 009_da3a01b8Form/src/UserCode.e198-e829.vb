@@ -46,18 +46,18 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_e2a5cfc9(ByVal e As Foxtable.ControlEventArgs)
-        Dim a As String
+        Dim strText As String
 
-        a = e.Form.Controls("TextBox1").text '得到玩家输入的内容
+        strText = e.Form.Controls("TextBox1").text '得到玩家输入的内容
         Dim table As Table
         table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
-        If a = "" Then
+        If strText = "" Then
             table.Filter = ""
         Else
             ' Doubling single quotes keeps a typed quote from ending the literal, and * on both
             ' sides matches anywhere. For example, O'Neil becomes '*O''Neil*'.
-            a = "'*" & a.Replace("'", "''") & "*'"
-            table.Filter = "" & Vars("查询名称") & " Like " & a
+            strText = "'*" & strText.Replace("'", "''") & "*'"
+            table.Filter = "" & Vars("查询名称") & " Like " & strText
         End If
 
     End Sub

@@ -134,16 +134,16 @@ Partial Public Module UserCode
 
 
     Public Sub TextChanged_fc6a9a8c(ByVal e As Foxtable.ControlEventArgs)
-        Dim f As String = e.Form.Controls("TextBox1").Text
+        Dim strText As String = e.Form.Controls("TextBox1").Text
         Dim t As Table
         t = Tables(e.Form.Name & "_table1")
-        If f = "" Then
+        If strText = "" Then
             t.Filter = ""
         Else
             ' Wildcards on both sides match the text anywhere in the name; an empty box clears the
             ' filter.
-            f = "'*" & f & "*'"
-            t.Filter = "" & e.Form.Name & " Like " & f
+            strText = "'*" & strText & "*'"
+            t.Filter = "" & e.Form.Name & " Like " & strText
         End If
     End Sub
 
