@@ -8,23 +8,22 @@ Partial Public Module UserCode
     Public Sub Click_b7e28f6d(e As Foxtable.ControlEventArgs)
         '控件 Button1 的 Click 事件执行的代码
         Dim dt As Foxtable.DataTable = GlobalProperties.DataTables(e.Form.Name)
-        Dim dt2 As Foxtable.DataTable = GlobalProperties.DataTables(e.Form.Name)
         ' Before counting, rows whose value in the column named after the form contains both 个 and
         ' 体 are deleted, so they never count as duplicates.
-        dt2.DeleteFor("" + e.Form.Name + " Like '%个%' and " + e.Form.Name + " like '%体%'")
-        Dim res As Integer = 0
+        dt.DeleteFor("" + e.Form.Name + " Like '%个%' and " + e.Form.Name + " like '%体%'")
+        Dim uniqueCount As Integer = 0
         ' Adding is blocked when any value repeats, because the distinct count then falls below
         ' the row count. For example, 5 rows with 4 distinct values gives 4 ≠ 5.
         Dim lst As List(Of String) = dt.GetUniqueValues("", e.Form.Name)
         For Each v As String In lst
-            res += 1
+            uniqueCount += 1
         Next
-        If dt.DataRows.Count <> res Then
+        If dt.DataRows.Count <> uniqueCount Then
             MessageBox.Show("" + e.Form.Name + "重复,不能增加!")
             Return
         End If
         Dim dr As Row = Tables(e.Form.Name & "_table1").AddNew
-        Tables("单位名称").Position = CInt(Tables(e.Form.Name & "_table1").Rows.count)
+        Tables("单位名称").Position = Tables(e.Form.Name & "_table1").Rows.count
     End Sub
 
     Public Sub AfterLoad_b8179be2(e As Foxtable.FormEventArgs)
@@ -38,8 +37,8 @@ Partial Public Module UserCode
         Dim com As New Foxtable.SQLCommand
         ' ConnectionName is set only when 外部数据源 matches a defined connection. Otherwise it stays
         ' unset.
-        For Each t As Connection In GlobalProperties.Connections
-            If Vars("外部数据源") = t.Name Then
+        For Each conn As Connection In GlobalProperties.Connections
+            If Vars("外部数据源") = conn.Name Then
                 com.ConnectionName = Vars("外部数据源")
             End If
         Next
@@ -97,11 +96,11 @@ Partial Public Module UserCode
     Public Sub Click_b858144f(e As Foxtable.ControlEventArgs)
         '控件 Button6 的 Click 事件执行的代码
         For Each dr As Row In Vars("编辑表").Rows
-            For Each ed As Col In Vars("编辑表").cols
+            For Each col As Col In Vars("编辑表").cols
                 ' The first empty visible cell in any row stops the save, so nothing is saved
                 ' until every shown field is filled.
-                If dr.IsNull(ed.Name) AndAlso ed.Visible = True Then
-                    MessageBox.Show(ed.Name + "为空,保存失败!")
+                If dr.IsNull(col.Name) AndAlso col.Visible = True Then
+                    MessageBox.Show(col.Name + "为空,保存失败!")
                     Return
                 End If
             Next
@@ -269,9 +268,9 @@ Partial Public Module UserCode
                 End If
             Next
             For Each node As Foxtable.WinForm.TreeNode In .AllNodes
-                Dim ds As Foxtable.DataRow = dt.Find("" + n + "= '" + node.Name + "'")
-                If ds Is Nothing = False Then
-                    node.Text = ds("标题")
+                Dim dr As Foxtable.DataRow = dt.Find("" + n + "= '" + node.Name + "'")
+                If dr Is Nothing = False Then
+                    node.Text = dr("标题")
                 End If
             Next
         End With
@@ -284,8 +283,8 @@ Partial Public Module UserCode
 
             For i As Integer = 0 To .Items.Count - 1
                 .SetItemChecked(i, True)
-                Dim t As Row = Tables("用户管理").Rows(0)
-                t.Item(.Items(i)) = True
+                Dim r As Row = Tables("用户管理").Rows(0)
+                r.Item(.Items(i)) = True
             Next
         End With
     End Sub
@@ -318,12 +317,12 @@ Partial Public Module UserCode
         '控件 Button1 的 Click 事件执行的代码
         Dim dt As Foxtable.DataTable = GlobalProperties.DataTables(Vars("窗口名称"))
         DataTables(Vars("窗口名称")).deletefor("" & Vars("窗口名称") & " Like '%个%' and " & Vars("窗口名称") & " like '%体%'")
-        Dim res As Integer = 0
+        Dim uniqueCount As Integer = 0
         Dim lst As List(Of String) = dt.GetUniqueValues("", Vars("窗口名称"))
         For Each v As String In lst
-            res += 1
+            uniqueCount += 1
         Next
-        If dt.DataRows.Count <> res Then
+        If dt.DataRows.Count <> uniqueCount Then
             MessageBox.Show("" & Vars("窗口名称") & "重复,不能增加!")
             Return
         End If

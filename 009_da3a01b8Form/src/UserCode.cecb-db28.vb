@@ -257,16 +257,16 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_da75eb1a(ByVal e As Foxtable.ControlEventArgs)
-        Dim n As String = e.Form.Controls("TextBox1").Text
+        Dim strText As String = e.Form.Controls("TextBox1").Text
         Dim t = Tables("" & e.Form.Name & "_table1")
 
-        If n = "" Then
+        If strText = "" Then
             t.Filter = ""
         Else
             ' Example: "abc" becomes 单位名称 Like '*abc*', which matches the text anywhere in the
             ' name.
-            n = "'*" & n & "*'"
-            t.Filter = "单位名称 Like " & n
+            strText = "'*" & strText & "*'"
+            t.Filter = "单位名称 Like " & strText
         End If
     End Sub
     Public Sub AfterLoad_db11d4fe(ByVal e As Foxtable.FormEventArgs)
@@ -274,8 +274,8 @@ Partial Public Module UserCode
         Dim c As Foxtable.Col
         Dim FormName As String
 
-        Dim mytable As Foxtable.Row
-        mytable = Vars.Var("父表t").current
+        Dim crow As Foxtable.Row
+        crow = Vars.Var("父表t").current
         Vars.Var("窗口名称") = "地块名称"
         DataTables("临时表").DeleteFor("")
 

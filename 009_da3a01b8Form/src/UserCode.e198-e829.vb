@@ -46,18 +46,18 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub TextChanged_e2a5cfc9(ByVal e As Foxtable.ControlEventArgs)
-        Dim a As String
+        Dim strText As String
 
-        a = e.Form.Controls("TextBox1").text '得到玩家输入的内容
+        strText = e.Form.Controls("TextBox1").text '得到玩家输入的内容
         Dim table As Table
         table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
-        If a = "" Then
+        If strText = "" Then
             table.Filter = ""
         Else
             ' Doubling single quotes keeps a typed quote from ending the literal, and * on both
             ' sides matches anywhere. For example, O'Neil becomes '*O''Neil*'.
-            a = "'*" & a.Replace("'", "''") & "*'"
-            table.Filter = "" & Vars("查询名称") & " Like " & a
+            strText = "'*" & strText.Replace("'", "''") & "*'"
+            table.Filter = "" & Vars("查询名称") & " Like " & strText
         End If
 
     End Sub
@@ -132,21 +132,21 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_e618eb87(ByVal e As Foxtable.ControlEventArgs)
-        Dim mel As Foxtable.DataTable
-        mel = GlobalProperties.DataTables(Vars("窗口名称"))
+        Dim dt As Foxtable.DataTable
+        dt = GlobalProperties.DataTables(Vars("窗口名称"))
 
-        Dim rownumber As Integer
-        rownumber = 0
+        Dim uniqueCount As Integer
+        uniqueCount = 0
 
         ' Counts the distinct values. Fewer distinct values than rows means a duplicate, e.g. 5
         ' rows A,B,B,C,D give 4, so the save is refused. Values count as they are saved: without
         ' their spaces, and blank ones (deleted below) not at all.
         Dim names As New List(Of String)
-        For Each mysubname As String In mel.GetUniqueValues("Trim(" & Vars("窗口名称") & ") <> ''", Vars("窗口名称"))
-            If Not names.Contains(mysubname.Replace(" ", "")) Then rownumber = rownumber + 1
+        For Each mysubname As String In dt.GetUniqueValues("Trim(" & Vars("窗口名称") & ") <> ''", Vars("窗口名称"))
+            If Not names.Contains(mysubname.Replace(" ", "")) Then uniqueCount = uniqueCount + 1
             names.Add(mysubname.Replace(" ", ""))
         Next
-        If mel.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> rownumber Then
+        If dt.Compute("count(" & Vars("窗口名称") & ")", "Trim(" & Vars("窗口名称") & ") <> ''") <> uniqueCount Then
             MessageBox.Show("" & Vars("窗口名称") & "重复,不能保存!")
             Exit Sub
         End If
@@ -174,8 +174,8 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_e660a603(ByVal e As Foxtable.ControlEventArgs)
-        Dim t As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
-        Dim selectNode As WinForm.TreeNode = t.SelectedNode
+        Dim tree As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
+        Dim selectNode As WinForm.TreeNode = tree.SelectedNode
         If selectNode Is Nothing Then Exit Sub
         Dim tablename As String
         tablename = e.Form.Name
@@ -189,8 +189,8 @@ Partial Public Module UserCode
             Exit Sub
         End If
 
-        t.Select()
-        t.BeginEdit()
+        tree.Select()
+        tree.BeginEdit()
     End Sub
 
     Public Sub Click_e6c6fb29(ByVal e As Foxtable.ControlEventArgs)
