@@ -880,11 +880,11 @@ End Sub
 
     Public Sub Click_7b87aef4(ByVal e As RibbonButtonEventArgs)
         Dim dr As DataRow
-        Dim strOnlineUser As DataTable = DataTables("日志")
+        Dim dt As DataTable = DataTables("日志")
         ' Single quotes in the user and computer names are doubled so they stay inside the quoted
         ' filter values. Only rows for this user on this computer are loaded.
-        strOnlineUser.LoadFilter = "[在线用户] = '" & Replace(User.Name, "'", "''") & "' and [计算机名称]='" & Replace(SysInfo.ComputerName, "'", "''") & "'"
-        strOnlineUser.Load()
+        dt.LoadFilter = "[在线用户] = '" & Replace(User.Name, "'", "''") & "' and [计算机名称]='" & Replace(SysInfo.ComputerName, "'", "''") & "'"
+        dt.Load()
         dr = DataTables("日志").Find("[在线用户] = '" & Replace(User.Name, "'", "''") & "' and [计算机名称]='" & Replace(SysInfo.ComputerName, "'", "''") & "'")
         If Not dr Is Nothing Then
             Dim p As Integer
