@@ -241,9 +241,9 @@ End Sub
         ' Enabled state is recomputed on every hover, so a user switch takes effect the next time
         ' the pointer enters the menu.
         If User.Name = "开发者" Then
-            CType(e.MenuButton, RibbonItem).Enabled = True
+            e.MenuButton.Enabled = True
         Else
-            CType(e.MenuButton, RibbonItem).Enabled = False
+            e.MenuButton.Enabled = False
         End If
 
     End Sub
@@ -441,18 +441,18 @@ End Sub
         ' This reads only the first row of 限制, so that table must have at least one row. Any value
         ' other than 否 enables the menu.
         If Tables("限制").Rows(0)("房产") = "否" Then
-            CType(e.MenuButton, RibbonItem).Enabled = False
+            e.MenuButton.Enabled = False
         Else
-            CType(e.MenuButton, RibbonItem).Enabled = True
+            e.MenuButton.Enabled = True
         End If
     End Sub
 
     Public Sub MouseEnter_2c2237c0(ByVal e As RibbonMenuButtonEventArgs)
         ' This is the same rule as the 房产 menu, but it uses the 工业 column.
         If Tables("限制").Rows(0)("工业") = "否" Then
-            CType(e.MenuButton, RibbonItem).Enabled = False
+            e.MenuButton.Enabled = False
         Else
-            CType(e.MenuButton, RibbonItem).Enabled = True
+            e.MenuButton.Enabled = True
         End If
     End Sub
 
