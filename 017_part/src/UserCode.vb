@@ -241,9 +241,9 @@ End Sub
         ' Enabled state is recomputed on every hover, so a user switch takes effect the next time
         ' the pointer enters the menu.
         If User.Name = "开发者" Then
-            CType(e.MenuButton, RibbonItem).Enabled = True
+            e.MenuButton.Enabled = True
         Else
-            CType(e.MenuButton, RibbonItem).Enabled = False
+            e.MenuButton.Enabled = False
         End If
 
     End Sub
@@ -441,18 +441,18 @@ End Sub
         ' This reads only the first row of 限制, so that table must have at least one row. Any value
         ' other than 否 enables the menu.
         If Tables("限制").Rows(0)("房产") = "否" Then
-            CType(e.MenuButton, RibbonItem).Enabled = False
+            e.MenuButton.Enabled = False
         Else
-            CType(e.MenuButton, RibbonItem).Enabled = True
+            e.MenuButton.Enabled = True
         End If
     End Sub
 
     Public Sub MouseEnter_2c2237c0(ByVal e As RibbonMenuButtonEventArgs)
         ' This is the same rule as the 房产 menu, but it uses the 工业 column.
         If Tables("限制").Rows(0)("工业") = "否" Then
-            CType(e.MenuButton, RibbonItem).Enabled = False
+            e.MenuButton.Enabled = False
         Else
-            CType(e.MenuButton, RibbonItem).Enabled = True
+            e.MenuButton.Enabled = True
         End If
     End Sub
 
@@ -880,11 +880,11 @@ End Sub
 
     Public Sub Click_7b87aef4(ByVal e As RibbonButtonEventArgs)
         Dim dr As DataRow
-        Dim strOnlineUser As DataTable = DataTables("日志")
+        Dim dt As DataTable = DataTables("日志")
         ' Single quotes in the user and computer names are doubled so they stay inside the quoted
         ' filter values. Only rows for this user on this computer are loaded.
-        strOnlineUser.LoadFilter = "[在线用户] = '" & Replace(User.Name, "'", "''") & "' and [计算机名称]='" & Replace(SysInfo.ComputerName, "'", "''") & "'"
-        strOnlineUser.Load()
+        dt.LoadFilter = "[在线用户] = '" & Replace(User.Name, "'", "''") & "' and [计算机名称]='" & Replace(SysInfo.ComputerName, "'", "''") & "'"
+        dt.Load()
         dr = DataTables("日志").Find("[在线用户] = '" & Replace(User.Name, "'", "''") & "' and [计算机名称]='" & Replace(SysInfo.ComputerName, "'", "''") & "'")
         If Not dr Is Nothing Then
             Dim p As Integer
