@@ -5,16 +5,6 @@ Imports System.Linq
 Imports System.Xml.Linq
 Imports SWF = System.Windows.Forms
 
-Namespace Foxtable
-
-    ''' <summary>The name and text of a tree node, as the host lets code set them.</summary>
-    Public Interface CustomTreeNodeProperty
-        Property Name As String
-        Property Text As String
-    End Interface
-
-End Namespace
-
 Namespace Foxtable.WinForm
 
     Public Class TreeView
@@ -127,14 +117,13 @@ Namespace Foxtable.WinForm
     End Class
 
     Public Class TreeNode
-        Implements CustomTreeNodeProperty
         Friend ReadOnly Base As SWF.TreeNode
 
         Friend Sub New(n As SWF.TreeNode)
             Base = n
         End Sub
 
-        Public Property Name As String Implements CustomTreeNodeProperty.Name
+        Public Property Name As String
             Get
                 Return Base.Name
             End Get
@@ -143,7 +132,7 @@ Namespace Foxtable.WinForm
             End Set
         End Property
 
-        Public Property Text As String Implements CustomTreeNodeProperty.Text
+        Public Property Text As String
             Get
                 Return Base.Text
             End Get
