@@ -107,10 +107,10 @@ End Sub
 
         ' A print-setting row keyed by the ribbon item name is added only when none exists yet.
         ' The new row is not saved here.
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产销售报表.Open()
     End Sub
@@ -128,10 +128,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产销售预测报表.Open()
     End Sub
@@ -146,10 +146,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产开发预测报表.Open()
     End Sub
@@ -169,10 +169,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产开发报表.Open()
     End Sub
@@ -192,10 +192,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -211,10 +211,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -229,10 +229,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -278,15 +278,15 @@ End Sub
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
         ' 单据类型 is the ribbon item name here, not a joined string, and 行业 is not set, so it keeps
         ' whatever value an earlier handler left.
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -314,15 +314,15 @@ End Sub
         Vars!业务类型 = "生产"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -331,15 +331,15 @@ End Sub
         Vars!业务类型 = "销售"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -349,15 +349,15 @@ End Sub
         Vars!业务类型 = "采购"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -367,15 +367,15 @@ End Sub
         Vars!业务类型 = "销售"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -385,15 +385,15 @@ End Sub
         Vars!业务类型 = "其他"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -402,15 +402,15 @@ End Sub
         Vars!业务类型 = "销售"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -429,10 +429,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业存货余额表.Open()
     End Sub
@@ -468,10 +468,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产明细账.Open()
     End Sub
@@ -486,10 +486,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产明细账.Open()
     End Sub
@@ -507,10 +507,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -530,10 +530,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -548,10 +548,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -566,10 +566,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -584,10 +584,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -658,10 +658,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -678,15 +678,15 @@ End Sub
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
         ' Here 单据类型 is the ribbon item name, unlike the other 房产 handlers, which join the business
         ' type and the button text.
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产交房.Open()
     End Sub
@@ -700,15 +700,15 @@ End Sub
         Vars!业务类型 = "开发"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产交房.Open()
     End Sub
@@ -741,10 +741,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -759,10 +759,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产明细账.Open()
     End Sub
@@ -795,15 +795,15 @@ End Sub
         Vars!业务类型 = "其他"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -829,15 +829,15 @@ End Sub
         Vars!业务类型 = "销售"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
@@ -964,10 +964,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业存货明细账.Open()
     End Sub
@@ -982,10 +982,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产单据.Open()
     End Sub
@@ -1022,10 +1022,10 @@ End Sub
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!房产明细账.Open()
     End Sub
@@ -1062,15 +1062,15 @@ End Sub
         Vars!业务类型 = "生产"
         Vars!业务性质 = e.Button.Text
         Vars!单据名称 = Vars!业务类型 & e.Button.Text
-        Vars!单据类型 = CType(e.Button, RibbonItem).Name
+        Vars!单据类型 = e.Button.Name
 
         DataTables("打印设置").LoadFilter = "[_Identify] is not null"
         DataTables("打印设置").Load
 
-        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & CType(e.Button, RibbonItem).Name & "'")
+        Dim count As Integer = Tables("打印设置").Compute("count(项目名称)", "项目名称='" & e.Button.Name & "'")
         If count = 0 Then
             Dim r As Foxtable.Row = Tables("打印设置").AddNew()
-            r!项目名称 = CType(e.Button, RibbonItem).Name
+            r!项目名称 = e.Button.Name
         End If
         Forms!工业单据.Open()
     End Sub
