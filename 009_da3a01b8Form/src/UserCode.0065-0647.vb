@@ -59,7 +59,7 @@ Partial Public Module UserCode
          Dim tab As Table
          Dim filter As String
          Dim dbTable As Foxtable.DataTable = GlobalProperties.DataTables("数据库")
-         Dim tablebuilder As SQlCrossTableBuilder
+         Dim tablebuilder As SQLCrossTableBuilder
          Vars.Var("filter3") = "先按进度查询!"
          Vars.Var("单据类型") = "开发发票"
          If Vars.Var("截止日期") = Nothing Then
@@ -99,7 +99,7 @@ Partial Public Module UserCode
              ' 生成SQL需要的表
              tab = GlobalProperties.Tables(""&e.form.Name & "_table1")
              '创建专用于SQL数据库的对象，设置源表名为"数据库"
-             tablebuilder = New SQlCrossTableBuilder("统计表1", "数据库")
+             tablebuilder = New SQLCrossTableBuilder("统计表1", "数据库")
              '设置外部数据连接
              For Each conn1 As Connection In GlobalProperties.Connections
                  ' The connection is set only when 外部数据源 matches an existing connection name.

@@ -77,7 +77,7 @@ Partial Public Module UserCode
         Next
         Dim t As Foxtable.Table
         t = GlobalProperties.Tables(e.Form.Name & "_table1")
-        Dim cb As New Foxtable.SQlCrossTableBuilder("统计表1", "数据库")
+        Dim cb As New Foxtable.SQLCrossTableBuilder("统计表1", "数据库")
         For Each conn As Foxtable.Connection In GlobalProperties.Connections
             ' The command uses a named connection only when Vars("外部数据源") matches an existing one;
             ' otherwise it keeps the default connection.

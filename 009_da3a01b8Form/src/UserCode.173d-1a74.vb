@@ -9,7 +9,7 @@ Partial Public Module UserCode
     Public Sub Click_173db9af(ByVal e As Foxtable.ControlEventArgs)
         Dim strfilter3 As String
         Dim ft As Table
-        Dim cb As SQlCrossTableBuilder
+        Dim cb As SQLCrossTableBuilder
         Dim r As Foxtable.DataRow
         Dim c As DataCol
 
@@ -70,7 +70,7 @@ Partial Public Module UserCode
 
 
         ft = GlobalProperties.Tables(e.Form.Name & "_table1")
-        cb = New SQlCrossTableBuilder("统计表", "数据库")
+        cb = New SQLCrossTableBuilder("统计表", "数据库")
 
 
         ' ConnectionName is set only when 外部数据源 names an existing connection. Otherwise the

@@ -65,7 +65,7 @@ Partial Module UserCode
                 End If
                 Dim tb As Foxtable.Table
                 tb = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
-                Dim cr = New SQlCrossTableBuilder("统计表", "数据库")
+                Dim cr = New SQLCrossTableBuilder("统计表", "数据库")
                 ' ConnectionName is set only when 外部数据源 names an existing connection. Otherwise
                 ' the builder keeps its default source.
                 For Each Conn In GlobalProperties.Connections
@@ -229,7 +229,7 @@ Partial Module UserCode
                 End If
                 Dim tb As Foxtable.Table
                 tb = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
-                Dim cr = New SQlCrossTableBuilder("统计表", "数据库")
+                Dim cr = New SQLCrossTableBuilder("统计表", "数据库")
                 For Each Conn In GlobalProperties.Connections
                     If GlobalProperties.Vars.Var("外部数据源") = Conn.Name Then
                         cr.ConnectionName = GlobalProperties.Vars.Var("外部数据源")

@@ -296,7 +296,7 @@ Partial Public Module UserCode
     Sub Click_2815c097(ByVal e As Foxtable.ControlEventArgs) '发票
         Dim t As Table = Tables("" & e.Form.Name & "_table1")
         ' Builds 统计表2 from 发票 with one column per 公司名称 and rows per the five grouping fields.
-        Dim cb As New SQlCrossTableBuilder("统计表2", "发票")
+        Dim cb As New SQLCrossTableBuilder("统计表2", "发票")
         cb.ConnectionName = "erp"
         cb.HGroups.AddDef("合同编号")
         cb.HGroups.AddDef("业务员")

@@ -64,7 +64,7 @@ Partial Public Module UserCode
         Next
 
         Dim t As Table = Tables("" & e.Form.Name & "_table1")
-        Dim ctb As New SQlCrossTableBuilder("统计表1", "数据库")
+        Dim ctb As New SQLCrossTableBuilder("统计表1", "数据库")
         For Each c As Connection In Connections
             If Vars("外部数据源") = c.Name Then
                 ctb.ConnectionName = Vars("外部数据源")

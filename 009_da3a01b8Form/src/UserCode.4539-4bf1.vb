@@ -91,7 +91,7 @@ Partial Public Module UserCode
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Public Sub Click_48a7dea5(ByVal e As Foxtable.ControlEventArgs)
-        Dim cb As Foxtable.SqlCrossTableBuilder
+        Dim cb As Foxtable.SQLCrossTableBuilder
 
         Dim DateFilter As String
 
@@ -137,7 +137,7 @@ Partial Public Module UserCode
         Else
             Dim tb As Table = Tables("" & e.Form.Name & "_table1")
 
-            cb = New Foxtable.SqlCrossTableBuilder("统计表1", "数据库")
+            cb = New Foxtable.SQLCrossTableBuilder("统计表1", "数据库")
             For Each conn As Foxtable.Connection In Foxtable.GlobalProperties.Connections
                 ' The connection is set only when the stored name matches an existing connection;
                 ' otherwise the builder keeps its default source.

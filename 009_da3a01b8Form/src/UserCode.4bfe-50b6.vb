@@ -48,7 +48,7 @@ Partial Public Module UserCode
 
             Dim Table1 = GlobalProperties.Tables("" & e.Form.Name & "_table1")
 
-            Dim builder As New SQlCrossTableBuilder("统计表1", "数据库") ' 交叉表名
+            Dim builder As New SQLCrossTableBuilder("统计表1", "数据库") ' 交叉表名
             ' ConnectionName is set only when 外部数据源 names an existing connection; otherwise the
             ' builder keeps its default source.
             For Each conn As Connection In GlobalProperties.Connections

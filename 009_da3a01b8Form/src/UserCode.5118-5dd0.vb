@@ -57,7 +57,7 @@ Partial Public Module UserCode
         End If
 
         stable = Tables("" & e.Form.Name & "_table1")
-        Dim cb As New SQlCrossTableBuilder("统计表", "数据库")
+        Dim cb As New SQLCrossTableBuilder("统计表", "数据库")
         Dim cn As Connection
         ' ConnectionName is set only when a connection with that name exists; otherwise the
         ' builder keeps its default.

@@ -65,7 +65,7 @@ Partial Module UserCode
         '获取统计表
         Dim dt1 As Foxtable.Table = Foxtable.GlobalProperties.Tables(e.Form.Name & "_table1")
         '创建交叉表生成器对象
-        Dim cb As New Foxtable.SQlCrossTableBuilder("统计表1", "数据库")
+        Dim cb As New Foxtable.SQLCrossTableBuilder("统计表1", "数据库")
 
         '设置交叉表连接（外部交叉表语句要求找到外部连接才能执行）
         For Each cn As Foxtable.Connection In GlobalProperties.Connections

@@ -152,7 +152,7 @@ Partial Module UserCode
 				Next
 
 				Dim tb1 As Table = Tables(e.Form.Name & "_table1")
-				Dim csb As New Foxtable.SQlCrossTableBuilder("统计表1", "数据库")
+				Dim csb As New Foxtable.SQLCrossTableBuilder("统计表1", "数据库")
 				'处理外部数据源
 				Dim con As Foxtable.Connection
 				For Each con In Foxtable.GlobalProperties.Connections

@@ -127,7 +127,7 @@ Partial Public Module UserCode
             End If
 
             Dim t As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
-            Dim b As New Foxtable.SQlCrossTableBuilder("统计表1", "数据库")
+            Dim b As New Foxtable.SQLCrossTableBuilder("统计表1", "数据库")
 
             Dim s As Foxtable.Connection
             ' ConnectionName is set only when 外部数据源 matches an existing connection; otherwise the

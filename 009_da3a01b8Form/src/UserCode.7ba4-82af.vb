@@ -75,7 +75,7 @@ Partial Module UserCode
 
         '生成交叉表,汇总各地块的付款与收款预测金额
         Dim Table As Table = Tables("" & e.Form.Name & "_table1")
-        Dim builder As New SqlCrossTableBuilder("统计表1", "数据库")
+        Dim builder As New SQLCrossTableBuilder("统计表1", "数据库")
         ' The connection is set only when the variable names an existing connection; otherwise the
         ' default is used.
         For Each item In Connections

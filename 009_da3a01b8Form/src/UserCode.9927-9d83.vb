@@ -167,7 +167,7 @@ Partial Public Module UserCode
         End If
         filter = Vars.Var("filter") & "" & filter
         Dim Tb As Table = GlobalProperties.Tables("" & e.Form.Name & "_table1")
-        Dim b As New SQlCrossTableBuilder("统计表1", "数据库")
+        Dim b As New SQLCrossTableBuilder("统计表1", "数据库")
 
         Dim i As Integer
         For Each cn As Connection In GlobalProperties.Connections

@@ -273,7 +273,7 @@ Partial Public Module UserCode
 
         Dim dtname As String = e.Form.Name & "_table1"
         Dim table1 As Table = GlobalProperties.Tables(dtname)
-        Dim Builder As New SQlCrossTableBuilder("统计表1", "数据库")
+        Dim Builder As New SQLCrossTableBuilder("统计表1", "数据库")
         Builder.ConnectionName = "erp"
         Builder.HGroups.AddDef("业务员")
         Builder.HGroups.AddDef("单位名称")

@@ -230,7 +230,7 @@ Partial Public Module UserCode
     Public Sub Click_d944873f(ByVal e As Foxtable.ControlEventArgs)
         Dim t = Tables("" & e.Form.Name & "_table1")
 
-        Dim MyBuilder As New Foxtable.SQlCrossTableBuilder("统计表1", "数据库")
+        Dim MyBuilder As New Foxtable.SQLCrossTableBuilder("统计表1", "数据库")
 
         MyBuilder.ConnectionName = "erp"
         MyBuilder.HGroups.AddDef("合同编号")

@@ -63,7 +63,7 @@ Partial Public Module UserCode
         End If
         If Vars!地块名称 = Nothing Then MessageBox.Show("选择地块名称!") : Return
         Dim statable As Foxtable.Table = Tables("" & e.Form.Name & "_table1")
-        Dim cross As New SQlCrossTableBuilder("统计表1", "数据库")
+        Dim cross As New SQLCrossTableBuilder("统计表1", "数据库")
         For Each conn As Foxtable.Connection In Connections
             ' If no connection matches 外部数据源, the builder keeps its default connection.
             If Vars!外部数据源 = conn.Name Then
