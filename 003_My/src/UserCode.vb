@@ -12,14 +12,14 @@ Sub DataColChanged(ByVal e As Foxtable.DataColEventArgs)
 	
 	' A level change sets 员工姓名, whose own change checks the changed row.
 	If e.DataCol.Name <> "员工姓名" Then Return
-	Dim DRC As Foxtable.DataRow
-	DRC = e.DataRow
+	Dim r As Foxtable.DataRow
+	r = e.DataRow
 	Dim rowCount As Integer
 	' Apostrophes are doubled so names containing one keep the quoted filter valid.
-	rowCount = Tables("员工姓名").Compute("count(员工姓名)", "员工姓名='" & Replace(DRC("员工姓名") & "", "'", "''") & "' and " & Vars.Var("filter") & "")
+	rowCount = Tables("员工姓名").Compute("count(员工姓名)", "员工姓名='" & Replace(r("员工姓名") & "", "'", "''") & "' and " & Vars.Var("filter") & "")
 	' The count includes this row, so above one means a duplicate exists.
 	If rowCount > 1 Then    '如果有相同的项那么就删除当前这个 与其他的不同的名称图表变成一个
-		DRC.Delete()   '把相同的名称给删除
+		r.Delete()   '把相同的名称给删除
 	End If
 End Sub
 
